@@ -1,0 +1,20 @@
+using System;
+
+namespace Finanzmanager.Utilities.XDB.Exception
+{
+    /// <summary>
+    /// Thrown when a criteria node is neither a BinaryOperator nor a GroupOperator.
+    /// </summary>
+    public class NotSupportedCriteriaOperator : System.Exception
+    {
+        public NotSupportedCriteriaOperator(string Message) : base(Message)
+        {
+            
+        }
+
+        public NotSupportedCriteriaOperator(string Message, System.Exception InnerException) : base(Message, InnerException)
+        {
+
+        }
+    }
+}

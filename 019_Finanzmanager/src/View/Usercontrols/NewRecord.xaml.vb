@@ -1,0 +1,52 @@
+Imports System.Windows.Controls
+
+Namespace Finanzmanager.View.Usercontrols
+Public Class NewRecord
+    Private LastErrorTime As Date
+    Private ErrorControls As New List(Of Object)
+
+    ''' <summary>
+    ''' Save stays disabled while any tracked control has a validation error and is re-enabled only
+    ''' once the list is empty.
+    ''' </summary>
+    Private Sub TextBox_Error(sender As Object, e As System.Windows.Controls.ValidationErrorEventArgs)
+        If e.Action = ValidationErrorEventAction.Added Then
+            CmdSave.IsEnabled = False
+            LastErrorTime = Now
+            If ErrorControls.Contains(sender) = False Then ErrorControls.Add(sender)
+        Else
+            ' A removal arriving within 500 ms of the last added error is ignored, so that control
+            ' stays listed and Save stays disabled.
+            Select Case Now.Subtract(LastErrorTime)
+                Case Is < New TimeSpan(0, 0, 0, 0, 500)
+                Case Else
+                    ErrorControls.Remove(sender)
+                    If ErrorControls.Count = 0 Then CmdSave.IsEnabled = True
+            End Select
+        End If
+    End Sub
+
+
+    Private Sub NewRecord_KeyUp(sender As Object, e As System.Windows.Input.KeyEventArgs) Handles Me.KeyUp
+        ' Enter saves from anywhere except the note box.
+        If e.Key = Windows.Input.Key.Enter AndAlso txtNotiz.IsFocused = False Then
+            CmdSave.Command.Execute(CmdSave.CommandParameter)
+        End If
+    End Sub
+
+    Private Sub NewRecord_Loaded(sender As Object, e As System.Windows.RoutedEventArgs) Handles Me.Loaded
+        ' Focus the amount when SetIsFocused is set, otherwise TxtVer.
+        If TxtBetrag.SetIsFocused = True Then
+            TxtBetrag.Focus()
+            TxtBetrag.SelectAll()
+        Else
+            TxtVer.Focus()
+            TxtVer.SelectAll()
+        End If
+    End Sub
+
+    Private Sub TxtBetrag_GotKeyboardFocus(sender As Object, e As System.Windows.Input.KeyboardFocusChangedEventArgs) Handles TxtBetrag.GotKeyboardFocus
+        DirectCast(sender, TextBox).SelectAll()
+    End Sub
+End Class
+End Namespace

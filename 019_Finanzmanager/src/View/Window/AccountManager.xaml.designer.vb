@@ -1,0 +1,32 @@
+Namespace Finanzmanager.View.Window
+Partial Public Class AccountManager
+    Inherits Global.System.Windows.Window
+    
+    '''<summary>
+    '''TreeviewAcc-Steuerelement.
+    '''</summary>
+    '''<remarks>
+    '''Automatisch generiertes Feld.
+    '''Zum Ändern kann das Feld in die Codedatei hinter der Deklaration verschoben werden.
+    '''</remarks>
+    Friend WithEvents TreeviewAcc As Global.System.Windows.Controls.TreeView
+    
+    '''<summary>
+    '''StackPanelAuswahl-Steuerelement.
+    '''</summary>
+    '''<remarks>
+    '''Automatisch generiertes Feld.
+    '''Zum Ändern kann das Feld in die Codedatei hinter der Deklaration verschoben werden.
+    '''</remarks>
+    Friend WithEvents StackPanelAuswahl As Global.System.Windows.Controls.StackPanel
+    
+    '''<summary>
+    '''TxtBezeichnung-Steuerelement.
+    '''</summary>
+    '''<remarks>
+    '''Automatisch generiertes Feld.
+    '''Zum Ändern kann das Feld in die Codedatei hinter der Deklaration verschoben werden.
+    '''</remarks>
+    Friend WithEvents TxtBezeichnung As Global.System.Windows.Controls.TextBox
+End Class
+End Namespace

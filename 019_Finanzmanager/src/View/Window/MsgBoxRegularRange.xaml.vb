@@ -1,0 +1,10 @@
+Namespace Finanzmanager.View.Window
+#Region "MsgBoxRegularRange"
+
+    Partial Public Class MsgBoxRegularRange
+
+    End Class
+
+#End Region
+
+End Namespace

@@ -1,0 +1,5 @@
+Namespace Finanzmanager.View.Window
+    Partial Public Class UpdateDialog
+
+    End Class
+End Namespace
