@@ -179,7 +179,7 @@ namespace Finanzmanager.Utilities.Logging
 
             // The integer division happens before the cast, so the size is whole megabytes: 2.9 MB
             // counts as 2, and trimming starts only at MaxFileSize+1 MB.
-            if (Math.Round((double)(new FileInfo(Logfile).Length / 1024 / 1024), 4) > MaxFileSize)
+            if (System.Math.Round((double)(new FileInfo(Logfile).Length / 1024 / 1024), 4) > MaxFileSize)
             {
                 return true;
             }

@@ -1,6 +1,6 @@
 using System;
 
-namespace Finanzmanager.Utilities.XDB.Exception
+namespace Finanzmanager.Utilities.XDB.Exceptions
 {
     /// <summary>
     /// Thrown when a criteria node is neither a BinaryOperator nor a GroupOperator.

@@ -1,6 +1,6 @@
 using System;
 
-namespace Finanzmanager.Utilities.XDB.Exception
+namespace Finanzmanager.Utilities.XDB.Exceptions
 {
     /// <summary>
     /// Thrown when a query string cannot be parsed or fails the top-level type checks.

@@ -10,6 +10,7 @@ namespace Finanzmanager.Utilities.XDB.Model
         public enum EValueType
         {
             String,
+            Text = String,
             Number,
             Date
         }

@@ -1,6 +1,6 @@
 using DevExpress.Data.Filtering;
 using DevExpress.Data.Filtering.Exceptions;
-using Finanzmanager.Utilities.XDB.Exception;
+using Finanzmanager.Utilities.XDB.Exceptions;
 using System;
 using System.Linq;
 using System.Xml.Linq;
