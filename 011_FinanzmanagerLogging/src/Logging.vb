@@ -26,6 +26,9 @@ Public Class Logger
     iWarning = 1
     iNormal = 2
     iDebug = 3
+    ' Names the callers use for the same levels.
+    Fehler = iError
+    Debug = iDebug
   End Enum
 
   ''' <summary>

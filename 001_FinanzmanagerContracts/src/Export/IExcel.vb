@@ -7,6 +7,8 @@ Namespace Finanzmanager.Contracts.Export
 
         Event MonthCreationSuccessful()
 
+        ReadOnly Property CanCreateXLSX As Boolean
+
         ''' <summary>
         ''' Callers that omit CSVForEachYear get True; success is reported as a Boolean.
         ''' </summary>

@@ -19,7 +19,11 @@ namespace Finanzmanager.Utilities.Logging
             Warning = 1,
             Hint = 2,
             Normal = 3,
-            Debug = 4
+            Debug = 4,
+            // Names the callers use for the same levels.
+            FATAL = Error, error = Error,
+            NORMAL = Normal, info = Normal,
+            DEBUG = Debug, debug = Debug, MOST = Debug, All = Debug
         }
 
         public string LogFilePath { get; } = string.Empty;
