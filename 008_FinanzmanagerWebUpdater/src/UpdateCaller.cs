@@ -32,7 +32,7 @@ namespace Finanzmanager.WebUpdater
             this._SaveAsDialog = saveasdialog;
         }
 
-        public void Check4UpdateAsync(int delay)
+        public void Check4UpdateAsync(int delay = 0)
         {
             this._UPD.Delay = delay;
             this._UPDTask = new SearchUpdateTask(this._UPD.SearchUpdate);
