@@ -7,7 +7,7 @@ runner="$packages/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe"
 mkdir -p tests/results
 export MONO_IOMAP=all
 mono "$runner" tests/CSharp/bin/Finanzmanager.Tests/Finanzmanager.Tests.dll \
-     tests/VB/bin/Finanzmanager.Tests.VB/Finanzmanager.Tests.VB.dll -noshadow -xml tests/results/results.xml
+     tests/VB/bin/Finanzmanager.Tests.VB/Finanzmanager.Tests.VB.dll -noshadow -noappdomain -xml tests/results/results.xml
 status=$?
 total=$(grep -o '<assembly [^>]*' tests/results/results.xml | grep -o ' passed="[0-9]*"' | grep -o '[0-9]*' | awk "{s+=\$1} END {print s+0}")
 failed=$(grep -o '<assembly [^>]*' tests/results/results.xml | grep -o ' \(failed\|errors\)="[0-9]*"' | grep -o '[0-9]*' | awk "{s+=\$1} END {print s+0}")

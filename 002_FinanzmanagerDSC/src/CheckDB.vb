@@ -13,9 +13,9 @@ Public Class CheckDB
   Private Function PrüfeMonatsSpalte(Connection As String) As Boolean
     Dim db As New Finanzmanager.Database.Database
     Dim table As Contracts.Database.ITable = New Finanzmanager.Database.Table
-    For Each jb As Contracts.Database.ITable.Table In db.GetYearTables(Connection)
+    For Each jb As Contracts.Publictypes.Database.Table In db.GetAllTables(Connection, False).Where(Function(t) IsNumeric(t.Name))
       'auf die Jahrestabelle prüfen
-      Dim data As System.Data.DataSet = table.ReadTable(Connection, "Select * From " & jb.Name)
+      Dim data As System.Data.DataSet = table.ReadTable(Connection, "Select * From [" & jb.Name & "]")
       If data.Tables.Count > 0 Then
         Dim tb As System.Data.DataTable = data.Tables(0)
         'die Werte in der MOnatsspalte prüfen
@@ -37,11 +37,11 @@ Public Class CheckDB
               ' on with the next record.
               Dim d As Date = sDate
               If IsDate(d) Then
-                Dim list As New List(Of Contracts.Database.ITable.UpdateValues)
-                Dim u As New Contracts.Database.ITable.UpdateValues
+                Dim list As New List(Of Contracts.Publictypes.Database.UpdateValue)
+                Dim u As New Contracts.Publictypes.Database.UpdateValue
                 With u
                   With .Content
-                    Dim g As New Contracts.Database.ITable.UpdateValues.Values
+                    Dim g As New Contracts.Publictypes.Database.UpdateValue.Value
                     g.Column = "Monat"
                     g.NewValue = d.Month.ToString
                     .Add(g)
@@ -50,7 +50,7 @@ Public Class CheckDB
                 End With
                 list.Add(u)
                 'Und der Update für den Monatswert
-                table.UpdateLine(Connection, New Contracts.Database.ITable.Table With {.Name = jb.Name}, list)
+                table.UpdateLine(Connection, New Contracts.Publictypes.Database.Table With {.Name = "[" & jb.Name & "]"}, list)
               End If
             Catch ex As Exception
               MsgBox("Fehler beim Umwandeln des Wertes " & sDate & " in einen Datumswert." & vbNewLine & "Datensatznummer: " & id, MsgBoxStyle.Exclamation)

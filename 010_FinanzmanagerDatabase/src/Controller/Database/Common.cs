@@ -104,7 +104,7 @@ namespace Finanzmanager.Database.Controller.Database
                 {
                     // With SkipSystemTables false every schema row is kept, whatever its
                     // TABLE_TYPE.
-                    if (!SkipSystemTables || row["TABLE_TYPE"].ToString() == "TABLE")
+                    if (!SkipSystemTables || row["TABLE_TYPE"].ToString().ToUpper() == "TABLE")
                     {
                         tables.Add(new Finanzmanager.Contracts.Publictypes.Database.Table()
                         {
@@ -138,7 +138,7 @@ namespace Finanzmanager.Database.Controller.Database
                 {
                     // Tables whose names are numeric are left out; only the other user tables
                     // count as special tables.
-                    if (row["TABLE_TYPE"].ToString() == "TABLE" && !Utilities.Common.IsNumeric(row["TABLE_NAME"]))
+                    if (row["TABLE_TYPE"].ToString().ToUpper() == "TABLE" && !Utilities.Common.IsNumeric(row["TABLE_NAME"]))
                     {
                         tables.Add(new Finanzmanager.Contracts.Publictypes.Database.Table()
                         {
