@@ -50,6 +50,7 @@ namespace Finanzmanager.DataAccess.Controller
         /// Gets an instance of the unity container injected by the constructor
         /// </summary>
         public IUnityContainer IUnityContainer { get; }
+        protected IUnityContainer Unity => IUnityContainer;
 
         public ControllerBase(IUnityContainer Unity)
         {
@@ -65,7 +66,7 @@ namespace Finanzmanager.DataAccess.Controller
         /// <param name="Row">Data row with the data of the column</param>
         /// <param name="DefaultValue">Default value for the return value</param>
         /// <returns>Returns the row value as integer</returns>
-        protected int GetRowValueInt(DataTable Table, string ColumnName, DataRow Row, int DefaultValue)
+        protected int GetRowValueInt(DataTable Table, string ColumnName, DataRow Row, int DefaultValue = 0)
         {
             // GetRowValue returns null for a missing column and for DBNull, so both fall back to
             // DefaultValue.
@@ -92,7 +93,7 @@ namespace Finanzmanager.DataAccess.Controller
         /// <param name="Row">Data row with the data of the column</param>
         /// <param name="DefaultValue">Default value for the return value</param>
         /// <returns>Returns the row value as string</returns>
-        protected string GetRowValueStr(DataTable Table, string ColumnName, DataRow Row, string DefaultValue)
+        protected string GetRowValueStr(DataTable Table, string ColumnName, DataRow Row, string DefaultValue = "")
         {
             object Value = GetRowValue(Table, ColumnName, Row);
             if (Value == null)
@@ -116,7 +117,7 @@ namespace Finanzmanager.DataAccess.Controller
         /// <param name="Row">Data row with the data of the column</param>
         /// <param name="DefaultValue">Default value for the return value</param>
         /// <returns>Returns the row value as decimal</returns>
-        protected decimal GetRowValueDec(DataTable Table, string ColumnName, DataRow Row, decimal DefaultValue)
+        protected decimal GetRowValueDec(DataTable Table, string ColumnName, DataRow Row, decimal DefaultValue = 0m)
         {
             object Value = GetRowValue(Table, ColumnName, Row);
             if (Value == null)
@@ -163,7 +164,7 @@ namespace Finanzmanager.DataAccess.Controller
         /// <param name="Row">Data row with the data of the column</param>
         /// <param name="DefaultValue">Default value for the return value</param>
         /// <returns>Returns the row value as boolean</returns>
-        protected bool GetRowValueBool(DataTable Table, string ColumnName, DataRow Row, bool DefaultValue)
+        protected bool GetRowValueBool(DataTable Table, string ColumnName, DataRow Row, bool DefaultValue = false)
         {
             object Value = GetRowValue(Table, ColumnName, Row);
             if (Value == null)

@@ -12,7 +12,7 @@ namespace Finanzmanager.DataAccess.Contract.Table
         List<Finanzmanager.Model.BankAccount> GetAll();
         List<Finanzmanager.Model.BankAccount> GetAll(int UserID);
         Finanzmanager.Model.BankAccount GetBankAccount(int UserID, int ID);
-        bool Insert(Finanzmanager.Model.BankAccount BankAccount, ref int CreatedID);
+        bool Insert(Finanzmanager.Model.BankAccount BankAccount, out int CreatedID);
         bool Update(Finanzmanager.Model.BankAccount BankAccount);
         bool Delete(string Where);
         bool Delete(Finanzmanager.Model.BankAccount BankAccount);

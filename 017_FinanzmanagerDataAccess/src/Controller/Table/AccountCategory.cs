@@ -9,6 +9,7 @@ namespace Finanzmanager.DataAccess.Controller.Table
     using Finanzmanager.Model;
 
     using Microsoft.Practices.Unity;
+    using DatabaseInfo = Finanzmanager.DataAccess.DatabaseInfo;
 
     /// <summary>
     /// Data access for the account category table, which maps rows to a CategoryBase tree and
@@ -215,7 +216,7 @@ namespace Finanzmanager.DataAccess.Controller.Table
                 if (!TableManager.InsertLine(DatabaseInfo.Connection, new Table
                                                                       {
                                                                           Name = DatabaseInfo.TN_AccountCategories
-                                                                      }, dtFilter, out id))
+                                                                      }, dtFilter, ref id))
                 {
                     return false;
                 }
@@ -288,6 +289,15 @@ namespace Finanzmanager.DataAccess.Controller.Table
         }
 
         #endregion
+
+        public bool UpdateColumn(string ColumnName, object NewValue, string Where)
+        {
+            throw new System.NotSupportedException("Not implemented!!!");
+        }
+        public bool UpdateColumns(Dictionary<string, object> KeyValueCollection, string Where)
+        {
+            throw new System.NotSupportedException("Not implemented!!!");
+        }
 
         #endregion
     }

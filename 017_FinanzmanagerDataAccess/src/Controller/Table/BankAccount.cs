@@ -9,6 +9,7 @@ namespace Finanzmanager.DataAccess.Controller.Table
     using Finanzmanager.Model;
 
     using Microsoft.Practices.Unity;
+    using DatabaseInfo = Finanzmanager.DataAccess.DatabaseInfo;
 
     /// <summary>
     /// Data access for the bank account table, including the cascade removal of bookings and
@@ -105,10 +106,11 @@ namespace Finanzmanager.DataAccess.Controller.Table
                     CreatedID = 0;
                     return true;
                 }
+                CreatedID = 0;
                 return TableManager.InsertLine(DatabaseInfo.Connection, new Table
                                                                         {
                                                                             Name = DatabaseInfo.TN_BankAccounts
-                                                                        }, dt, out CreatedID);
+                                                                        }, dt, ref CreatedID);
             }
             catch
             {

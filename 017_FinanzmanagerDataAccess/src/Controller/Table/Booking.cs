@@ -16,6 +16,7 @@ using System.Linq.Expressions;
 
 namespace Finanzmanager.DataAccess.Controller.Table
 {
+    using Table = Finanzmanager.Contracts.Publictypes.Database.Table;
     public class Booking : ControllerBase, IBooking
     {
         #region Constructor
@@ -127,22 +128,22 @@ namespace Finanzmanager.DataAccess.Controller.Table
                 List<Finanzmanager.Model.BankAccount> BankAccounts = ((IBankAccount)IUnityContainer.Resolve(typeof(IBankAccount))).GetAll();
 
                 Step = "loading user ...";
-                List<User> Users = ((IUser)IUnityContainer.Resolve(typeof(IUser))).GetAll();
+                List<Model.User> Users = ((IUser)IUnityContainer.Resolve(typeof(IUser))).GetAll();
 
                 Step = "loading categories ...";
-                List<Category> Categories = (!OnlyForBankAccountBalance ? ((ICategory)IUnityContainer.Resolve(typeof(ICategory))).GetAll() : null);
+                List<Model.Category> Categories = (!OnlyForBankAccountBalance ? ((ICategory)IUnityContainer.Resolve(typeof(ICategory))).GetAll() : null);
 
                 Step = "loading bank accounts ...";
-                List<SplitBookingEntry> SplitEntries = (!OnlyForBankAccountBalance ?((ISplitBookingEntry)IUnityContainer.Resolve(typeof(ISplitBookingEntry))).GetAll() : null);
+                List<Model.SplitBookingEntry> SplitEntries = (!OnlyForBankAccountBalance ?((ISplitBookingEntry)IUnityContainer.Resolve(typeof(ISplitBookingEntry))).GetAll() : null);
 
                 Step = "loading tags ...";
-                List<Tag> Tags = (!OnlyForBankAccountBalance ? ((ITag)IUnityContainer.Resolve(typeof(ITag))).GetAll(): null);
+                List<Model.Tag> Tags = (!OnlyForBankAccountBalance ? ((ITag)IUnityContainer.Resolve(typeof(ITag))).GetAll(): null);
 
                 Step = "loading tag - bookings relation ...";
-                List<TagRelation> TagRelations = (!OnlyForBankAccountBalance ? ((ITagRelation)IUnityContainer.Resolve(typeof(ITagRelation))).GetAll(TagRelation.EAssociatedItemType.Booking) : null);
+                List<Model.TagRelation> TagRelations = (!OnlyForBankAccountBalance ? ((ITagRelation)IUnityContainer.Resolve(typeof(ITagRelation))).GetAll(Model.TagRelation.EAssociatedItemType.Booking) : null);
 
                 // Delete regular out of the result
-                List<RegularBookingBooking> RegularBooingBookings = !IncludeDeletedRegular? ((Main)IUnityContainer.Resolve(typeof(Main))).RegularBookingBooking.GetAll() : new List<RegularBookingBooking>();
+                List<Model.RegularBookingBooking> RegularBooingBookings = !IncludeDeletedRegular? ((Main)IUnityContainer.Resolve(typeof(Main))).RegularBookingBooking.GetAll() : new List<Model.RegularBookingBooking>();
                 // Only links whose booking was marked deleted are kept, so the loop below can drop
                 // those rows; when deleted regular bookings are wanted the list stays empty and
                 // nothing is skipped.
@@ -208,7 +209,7 @@ namespace Finanzmanager.DataAccess.Controller.Table
                         {
                             // 0 means no cagetory
                             string CategoryName = GetRowValueStr(Table, "CategoryName", Row, "");
-                            Value.Category = new Category() { ID = 0, ParentID = -1, Name = CategoryName };
+                            Value.Category = new Model.Category() { ID = 0, ParentID = -1, Name = CategoryName };
                         }
 
                         // split entries
@@ -221,7 +222,7 @@ namespace Finanzmanager.DataAccess.Controller.Table
                                 // Split bookings get a synthetic category with ID -2 in place of
                                 // the stored one, labelled from the language resources with a
                                 // German fallback.
-                                Value.Category = new Category() { ID = -2, ParentID = -3, Name = GetLanguageValue("Global", "SplitBookingCategoryLabel", "Splittbuchung") };
+                                Value.Category = new Model.Category() { ID = -2, ParentID = -3, Name = GetLanguageValue("Global", "SplitBookingCategoryLabel", "Splittbuchung") };
                                 
                                 // Each split entry takes the parent's Kind and a back reference to
                                 // the parent booking.
@@ -242,10 +243,10 @@ namespace Finanzmanager.DataAccess.Controller.Table
                         // no tags are attached.
                         TagRelations.FindAll(lTagRelation => lTagRelation.AssociatedItemID == Value.ID).ForEach(lTagRelation =>
                         {
-                            Tag tag = Tags.Find(lTag => lTag.ID.Equals(lTagRelation.TagID));
+                            Model.Tag tag = Tags.Find(lTag => lTag.ID.Equals(lTagRelation.TagID));
                             if (tag != null)
                             {
-                                Value.Tags.Add(new Tag(tag));
+                                Value.Tags.Add(new Model.Tag(tag));
                             }
                         });
                     }
@@ -383,7 +384,7 @@ namespace Finanzmanager.DataAccess.Controller.Table
             catch (Exception ex) { throw new Exception("Function [GetAll(Where)].", ex); }
         }
 
-        public List<Model.Booking> GetAll(User User, bool OnlyForBankAccountBalance = false, bool IncludeDeletedRegular = false)
+        public List<Model.Booking> GetAll(Model.User User, bool OnlyForBankAccountBalance = false, bool IncludeDeletedRegular = false)
         {
             try
             {
@@ -435,7 +436,7 @@ namespace Finanzmanager.DataAccess.Controller.Table
             catch { throw; }
         }
 
-        public List<Model.Booking> GetYearContent(string Year, User User, List<Model.Booking> SourceValues = null, bool IncludeDeletedRegular = false)
+        public List<Model.Booking> GetYearContent(string Year, Model.User User, List<Model.Booking> SourceValues = null, bool IncludeDeletedRegular = false)
         {
             try
             {
@@ -457,7 +458,7 @@ namespace Finanzmanager.DataAccess.Controller.Table
         /// <summary>
         /// Users must not be null; bookings without a user are never returned.
         /// </summary>
-        public List<Model.Booking> GetYearContent(string Year, List<User> Users, List<Model.Booking> SourceValues = null, bool IncludeDeletedRegular = false)
+        public List<Model.Booking> GetYearContent(string Year, List<Model.User> Users, List<Model.Booking> SourceValues = null, bool IncludeDeletedRegular = false)
         {
             try
             {
@@ -491,7 +492,7 @@ namespace Finanzmanager.DataAccess.Controller.Table
             catch { throw; }
         }
 
-        public List<Model.Booking> GetMonthContent(string Year, byte Month, User User, List<Model.Booking> SourceValues = null, bool IncludeDeletedRegular = false)
+        public List<Model.Booking> GetMonthContent(string Year, byte Month, Model.User User, List<Model.Booking> SourceValues = null, bool IncludeDeletedRegular = false)
         {
             try
             {
@@ -504,7 +505,7 @@ namespace Finanzmanager.DataAccess.Controller.Table
             catch { throw; }
         }
 
-        public List<Model.Booking> GetMonthContent(string Year, byte Month, List<User> Users, List<Model.Booking> SourceValues = null, bool IncludeDeletedRegular = false)
+        public List<Model.Booking> GetMonthContent(string Year, byte Month, List<Model.User> Users, List<Model.Booking> SourceValues = null, bool IncludeDeletedRegular = false)
         {
             try
             {
@@ -809,7 +810,7 @@ namespace Finanzmanager.DataAccess.Controller.Table
                         Successful = o.SplitBookingEntry.Insert(ref Booking);
                     }
                 }
-                this.SaveTagRelations(Booking.ID, TagRelation.EAssociatedItemType.Booking, Booking.Tags);
+                this.SaveTagRelations(Booking.ID, Model.TagRelation.EAssociatedItemType.Booking, Booking.Tags);
                 this.RaiseJournalInfoEventBooking(Booking, "");
 
                 return Successful;
@@ -917,7 +918,7 @@ namespace Finanzmanager.DataAccess.Controller.Table
                         {
                             throw new Exception(String.Format("Could not save split entries for booking = {0}", oBooking.ID));
                         }
-                        this.SaveTagRelations(oBooking.ID, TagRelation.EAssociatedItemType.Booking, oBooking.Tags);
+                        this.SaveTagRelations(oBooking.ID, Model.TagRelation.EAssociatedItemType.Booking, oBooking.Tags);
                     }
                 }
                 return true;
@@ -962,7 +963,7 @@ namespace Finanzmanager.DataAccess.Controller.Table
                         throw new Exception(String.Format("Could not save split entries for booking = {0}", Booking.ID));
                     }
 
-                    this.SaveTagRelations(Booking.ID, TagRelation.EAssociatedItemType.Booking, Booking.Tags);
+                    this.SaveTagRelations(Booking.ID, Model.TagRelation.EAssociatedItemType.Booking, Booking.Tags);
                 }
 
                 this.RaiseJournalInfoEventBooking(Booking, "");

@@ -51,7 +51,7 @@ namespace Finanzmanager.DataAccess.Controller.Table
                 // less by the ID update get no tag relations saved.
                 BookingTemplates.ForEach(lBookingTemplate =>
                 {
-                    if (lBookingTemplate.ID > 0) { SaveTagRelations(lBookingTemplate.ID, TagRelation.EAssociatedItemType.BookingTemplate, lBookingTemplate.Tags); }
+                    if (lBookingTemplate.ID > 0) { SaveTagRelations(lBookingTemplate.ID, Model.TagRelation.EAssociatedItemType.BookingTemplate, lBookingTemplate.Tags); }
                 });
                 // Returns true once the rows are stored. Failures from saving tag relations
                 // surface only as exceptions, because their return values are not checked here.
@@ -82,7 +82,7 @@ namespace Finanzmanager.DataAccess.Controller.Table
                 lBookingTemplate = UpdateModelBaseId<Model.BookingTemplate>(_DataTable, _DataTuple.Item2, lBookingTemplate);
                 // The result of this method is the result of saving the tag relations. The
                 // template row itself has already been stored, or an exception was thrown.
-                return SaveTagRelations(BookingTemplate.ID, TagRelation.EAssociatedItemType.BookingTemplate, BookingTemplate.Tags);
+                return SaveTagRelations(BookingTemplate.ID, Model.TagRelation.EAssociatedItemType.BookingTemplate, BookingTemplate.Tags);
             }
             catch { throw; }
         }
@@ -105,7 +105,7 @@ namespace Finanzmanager.DataAccess.Controller.Table
                 // IsChanged is cleared only when the row update succeeds. The tags are saved
                 // whatever the outcome, and only their result is returned.
                 if (TableManager.UpdateLine(DatabaseInfo.Connection, new Contracts.Publictypes.Database.Table() { Name = DatabaseInfo.TN_BookingTemplates }, new List<Contracts.Publictypes.Database.UpdateValue>() { lUpdateValue })) { BookingTemplate.IsChanged = false; }
-                return SaveTagRelations(BookingTemplate.ID, TagRelation.EAssociatedItemType.BookingTemplate, BookingTemplate.Tags);
+                return SaveTagRelations(BookingTemplate.ID, Model.TagRelation.EAssociatedItemType.BookingTemplate, BookingTemplate.Tags);
             }
             catch { throw; }
         }
@@ -128,7 +128,7 @@ namespace Finanzmanager.DataAccess.Controller.Table
         /// </summary>
         /// <param name="User">user</param>
         /// <returns>List of Bookings or NULL</returns>
-        public List<Model.BookingTemplate> GetAll(User User)
+        public List<Model.BookingTemplate> GetAll(Model.User User)
         {
             try
             {
@@ -373,11 +373,11 @@ namespace Finanzmanager.DataAccess.Controller.Table
                 // All bank accounts, users, categories, tags and tag relations are loaded once
                 // before the loop. Each row then resolves its references in memory with Find
                 // instead of issuing one query per row.
-                List<BankAccount> _BankAccounts = IUnityContainer.Resolve<IBankAccount>().GetAll();
-                List<User> _Users = IUnityContainer.Resolve<IUser>().GetAll();
-                List<Category> _Categories = IUnityContainer.Resolve<ICategory>().GetAll();
-                List<Tag> _TagList = IUnityContainer.Resolve<ITag>().GetAll();
-                List<TagRelation> _TagRelation = IUnityContainer.Resolve<ITagRelation>().GetAll(TagRelation.EAssociatedItemType.BookingTemplate);
+                List<Model.BankAccount> _BankAccounts = IUnityContainer.Resolve<IBankAccount>().GetAll();
+                List<Model.User> _Users = IUnityContainer.Resolve<IUser>().GetAll();
+                List<Model.Category> _Categories = IUnityContainer.Resolve<ICategory>().GetAll();
+                List<Model.Tag> _TagList = IUnityContainer.Resolve<ITag>().GetAll();
+                List<Model.TagRelation> _TagRelation = IUnityContainer.Resolve<ITagRelation>().GetAll(Model.TagRelation.EAssociatedItemType.BookingTemplate);
 
                 foreach (DataRow lRow in Table.Rows)
                 {
@@ -407,7 +407,7 @@ namespace Finanzmanager.DataAccess.Controller.Table
                     // template's ID. Relations that point to an unknown tag are skipped, and each
                     // found tag is added as a new Tag built from the loaded one, not as the shared
                     // instance.
-                    if (_TagRelation != null && _TagList != null) { _TagRelation.FindAll(lTagRelation => { return (lTagRelation.AssociatedItemID == _BookingTemplate.ID); }).ForEach(lTagRelation => { Tag _TagFind = _TagList.Find(lTag => { return (lTag.ID.Equals(lTagRelation.TagID)); }); if (_TagFind != null) { _BookingTemplate.Tags.Add(new Tag(_TagFind)); } }); }
+                    if (_TagRelation != null && _TagList != null) { _TagRelation.FindAll(lTagRelation => { return (lTagRelation.AssociatedItemID == _BookingTemplate.ID); }).ForEach(lTagRelation => { Model.Tag _TagFind = _TagList.Find(lTag => { return (lTag.ID.Equals(lTagRelation.TagID)); }); if (_TagFind != null) { _BookingTemplate.Tags.Add(new Model.Tag(_TagFind)); } }); }
                     // Filling the properties above may mark the model as changed, so the flag is
                     // reset last. A freshly loaded template then counts as unmodified.
                     _BookingTemplate.IsChanged = false;

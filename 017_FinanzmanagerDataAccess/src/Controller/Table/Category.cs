@@ -2,7 +2,6 @@ using Finanzmanager.Contracts.Publictypes.Database;
 using Finanzmanager.DataAccess.Contract;
 using Finanzmanager.DataAccess.Contract.Table;
 using Finanzmanager.Model;
-using Finanzmanager.Controller;
 using Microsoft.Practices.Unity;
 using System.Collections.Generic;
 using System.Data;
@@ -10,6 +9,7 @@ using System.Linq;
 
 namespace Finanzmanager.DataAccess.Controller.Table
 {
+    using Table = Finanzmanager.Contracts.Publictypes.Database.Table;
     /// <summary>
     /// konkretes Untermodul für den Zugriff auf die Datenquelle
     /// </summary>
@@ -188,7 +188,7 @@ namespace Finanzmanager.DataAccess.Controller.Table
                 int lNewID = 0;
 
                 if(!TableManager.InsertLine(DatabaseInfo.Connection, new Table() { Name = DatabaseInfo.TN_BookingCategories },
-                    lLogin, out lNewID))
+                    lLogin, ref lNewID))
                 {
                     return false;
                 }

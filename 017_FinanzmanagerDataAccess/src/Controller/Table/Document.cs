@@ -2,7 +2,6 @@ using Finanzmanager.Contracts.Publictypes.Database;
 using Finanzmanager.DataAccess.Contract;
 using Finanzmanager.DataAccess.Contract.Table;
 using Finanzmanager.Model;
-using Finanzmanager.Controller;
 using Microsoft.Practices.Unity;
 using System;
 using System.Collections.Generic;
@@ -10,6 +9,7 @@ using System.Data;
 
 namespace Finanzmanager.DataAccess.Controller.Table
 {
+    using Table = Finanzmanager.Contracts.Publictypes.Database.Table;
     /// <summary>
     /// konkretes Untermodul für den Zugriff auf die Datenquelle
     /// </summary>
@@ -170,7 +170,7 @@ namespace Finanzmanager.DataAccess.Controller.Table
 
                 int lNewID = 0;
 
-                if(!TableManager.InsertLine(DatabaseInfo.Connection, new Table() { Name = DatabaseInfo.TN_Documents }, lTable, out lNewID))
+                if(!TableManager.InsertLine(DatabaseInfo.Connection, new Table() { Name = DatabaseInfo.TN_Documents }, lTable, ref lNewID))
                 {
                     throw new Exception("Unable to create new document in table!");
                 }
@@ -341,5 +341,14 @@ namespace Finanzmanager.DataAccess.Controller.Table
         }
 
         #endregion End of Insert, Update, Delete
+
+        public bool UpdateColumn(string ColumnName, object NewValue, string Where)
+        {
+            throw new System.NotSupportedException("Not implemented!!!");
+        }
+        public bool UpdateColumns(Dictionary<string, object> KeyValueCollection, string Where)
+        {
+            throw new System.NotSupportedException("Not implemented!!!");
+        }
     }
 }

@@ -2,7 +2,6 @@ using Finanzmanager.Contracts.Publictypes.Database;
 using Finanzmanager.DataAccess.Contract;
 using Finanzmanager.DataAccess.Contract.Table;
 using Finanzmanager.Model;
-using Finanzmanager.Controller;
 using Microsoft.Practices.Unity;
 using System.Collections.Generic;
 using System.Data;
@@ -10,6 +9,7 @@ using System.Linq;
 
 namespace Finanzmanager.DataAccess.Controller.Table
 {
+    using Table = Finanzmanager.Contracts.Publictypes.Database.Table;
     /// <summary>
     /// konkretes Untermodul für den Zugriff auf die Datenquelle
     /// </summary>
@@ -199,7 +199,7 @@ namespace Finanzmanager.DataAccess.Controller.Table
 
                 int lNewID = 0;
 
-                if(!TableManager.InsertLine(DatabaseInfo.Connection, new Table() { Name = DatabaseInfo.TN_DocumentCategories }, lTable, out lNewID))
+                if(!TableManager.InsertLine(DatabaseInfo.Connection, new Table() { Name = DatabaseInfo.TN_DocumentCategories }, lTable, ref lNewID))
                 {
                     return false;
                 }
@@ -244,6 +244,15 @@ namespace Finanzmanager.DataAccess.Controller.Table
             });
 
             return Categories;
+        }
+
+        public bool UpdateColumn(string ColumnName, object NewValue, string Where)
+        {
+            throw new System.NotSupportedException("Not implemented!!!");
+        }
+        public bool UpdateColumns(Dictionary<string, object> KeyValueCollection, string Where)
+        {
+            throw new System.NotSupportedException("Not implemented!!!");
         }
     }
 }

@@ -10,6 +10,7 @@ using System.Linq;
 
 namespace Finanzmanager.DataAccess.Controller.Table
 {
+    using Table = Finanzmanager.Contracts.Publictypes.Database.Table;
     /// <summary>
     /// Abbildung der Periodischen Buchungen
     /// </summary>
@@ -149,11 +150,11 @@ namespace Finanzmanager.DataAccess.Controller.Table
                 // Every lookup list is loaded once per call, before the row loop. Each call
                 // therefore reads all bank accounts, users, categories, tags and booking tag
                 // links, even for a single row.
-                List<BankAccount> BankAccounts = IUnityContainer.Resolve<IBankAccount>().GetAll();
-                List<User> Users = IUnityContainer.Resolve<IUser>().GetAll();
-                List<Category> Categories = IUnityContainer.Resolve<ICategory>().GetAll();
-                List<Tag> Tags = IUnityContainer.Resolve<ITag>().GetAll();
-                List<TagRelation> TagRelations = IUnityContainer.Resolve<ITagRelation>().GetAll(TagRelation.EAssociatedItemType.RegularBooking);
+                List<Model.BankAccount> BankAccounts = IUnityContainer.Resolve<IBankAccount>().GetAll();
+                List<Model.User> Users = IUnityContainer.Resolve<IUser>().GetAll();
+                List<Model.Category> Categories = IUnityContainer.Resolve<ICategory>().GetAll();
+                List<Model.Tag> Tags = IUnityContainer.Resolve<ITag>().GetAll();
+                List<Model.TagRelation> TagRelations = IUnityContainer.Resolve<ITagRelation>().GetAll(Model.TagRelation.EAssociatedItemType.RegularBooking);
 
                 foreach (DataRow lDataRow in Table.Rows)
                 {
@@ -211,7 +212,7 @@ namespace Finanzmanager.DataAccess.Controller.Table
                     if (lRegularBooking.Category == null)
                     {
                         string CategoryName = GetRowValueStr(Table, "CategoryName", lDataRow);
-                        lRegularBooking.Category = new Category() { ID = 0, ParentID = -1, Name = CategoryName };
+                        lRegularBooking.Category = new Model.Category() { ID = 0, ParentID = -1, Name = CategoryName };
                     }
                     #endregion
 
@@ -225,7 +226,7 @@ namespace Finanzmanager.DataAccess.Controller.Table
                         TagRelations.FindAll(lTagRelation => lTagRelation.AssociatedItemID == lRegularBooking.ID).ForEach(
                                              lTagRelation =>
                                              {
-                                                 Tag lTag = Tags.Find(lTag1 => lTag1.ID.Equals(lTagRelation.TagID));
+                                                 Model.Tag lTag = Tags.Find(lTag1 => lTag1.ID.Equals(lTagRelation.TagID));
                                                  // A link whose tag no longer exists is skipped
                                                  // instead of failing the row.
                                                  if (lTag != null)
@@ -233,7 +234,7 @@ namespace Finanzmanager.DataAccess.Controller.Table
                                                      // Each tag is wrapped in new Tag(...) so each
                                                      // booking gets its own Tag object instead of the
                                                      // shared lookup instance.
-                                                     lRegularBooking.Tags.Add(new Tag(lTag));
+                                                     lRegularBooking.Tags.Add(new Model.Tag(lTag));
                                                  }
                                              });
                     }
@@ -396,7 +397,7 @@ namespace Finanzmanager.DataAccess.Controller.Table
                 {
                     // This overload does not assign new IDs to the bookings, so the tag links use
                     // whatever ID each booking already carries.
-                    if (!SaveTagRelations(lRegularBooking.ID, TagRelation.EAssociatedItemType.RegularBooking, lRegularBooking.Tags)) return false;
+                    if (!SaveTagRelations(lRegularBooking.ID, Model.TagRelation.EAssociatedItemType.RegularBooking, lRegularBooking.Tags)) return false;
                 }
 
                 return true;
@@ -432,7 +433,7 @@ namespace Finanzmanager.DataAccess.Controller.Table
                 RegularBooking.ID = NewID;
                 RegularBooking.IsChanged = false;
 
-                return SaveTagRelations(RegularBooking.ID, TagRelation.EAssociatedItemType.RegularBooking, RegularBooking.Tags);
+                return SaveTagRelations(RegularBooking.ID, Model.TagRelation.EAssociatedItemType.RegularBooking, RegularBooking.Tags);
             }
             catch
             {
@@ -465,7 +466,7 @@ namespace Finanzmanager.DataAccess.Controller.Table
                 RegularBooking.ID = newID;
                 RegularBooking.IsChanged = false;
 
-                return SaveTagRelations(RegularBooking.ID, TagRelation.EAssociatedItemType.RegularBooking, RegularBooking.Tags);
+                return SaveTagRelations(RegularBooking.ID, Model.TagRelation.EAssociatedItemType.RegularBooking, RegularBooking.Tags);
             }
             catch
             {
@@ -544,7 +545,7 @@ namespace Finanzmanager.DataAccess.Controller.Table
                 RegularBooking.IsChanged = false;
 
                 // The tag links are saved after every update, even when only plain fields changed.
-                return SaveTagRelations(RegularBooking.ID, TagRelation.EAssociatedItemType.RegularBooking, RegularBooking.Tags);
+                return SaveTagRelations(RegularBooking.ID, Model.TagRelation.EAssociatedItemType.RegularBooking, RegularBooking.Tags);
             }
             catch
             {

@@ -9,7 +9,7 @@ namespace Finanzmanager.DataAccess.Controller.Table
     /// <summary>
     /// Data access for virtual folders, each holding a name and a path.
     /// </summary>
-    internal class VirtualFolder : ControllerBase, Contract.Table.IVirtualFolder
+    public class VirtualFolder : ControllerBase, Contract.Table.IVirtualFolder
     {
         public VirtualFolder(IUnityContainer Unity)
             : base(Unity)
