@@ -75,7 +75,7 @@ Public Class TextBoxDatePicker
         End Get
     End Property
 
-    Private ReadOnly Property Calendar As Calendar
+    Private ReadOnly Property Calendar As System.Windows.Controls.Calendar
         Get
             Return CalendarPopup.Child
         End Get

@@ -161,7 +161,7 @@ Public Class CSVConfigurator
 
             ' Each Amount mapping overwrites both Art and Betrag, so only one is accepted.
             ' Category, Purpose and Notice may be mapped several times and are joined.
-            If assigned.FindAll(Function(lAssignControl) lAssignControl.SelectedValue = AssignControl.Column.Amount).Count() > 1 Then
+            If assigned.FindAll(Function(lAssignControl) lAssignControl.SelectedValue = Columns.Amount).Count() > 1 Then
                 MsgBox(If(UseEnglish, "The amount has been mapped more than once!", "Der Betrag wurde mehrmals zugeordnet!"), MsgBoxStyle.Exclamation)
                 Return
             End If
@@ -231,26 +231,26 @@ Public Class CSVConfigurator
                     Dim Assigns As AssignControl = Assigned.Find(Function(lAssignControl) lAssignControl.ColumnName = Spalte.ColumnName)
                     If IsNothing(Assigns) Then Continue For
                     Select Case Assigns.SelectedValue
-                        Case AssignControl.Column.Amount
+                        Case Columns.Amount
                             Dim Amount As Decimal = ParseAmount(Zeile(Spalte))
                             ' The sign decides income or expense, and Betrag always holds the
                             ' magnitude. For example, -12.50 is stored as an expense with amount
                             ' 12.50.
                             NewRow("Art") = If(Amount < 0, My.Resources.Ausgabe, My.Resources.Einnahmen)
                             NewRow("Betrag") = Math.Abs(Amount)
-                        Case AssignControl.Column.Category
+                        Case Columns.Category
                             ' The first value is stored without a separator. Later Category and
                             ' Purpose values are appended with a space, and Notice values with a
                             ' line break.
                             NewRow("Kategorie") += If(String.IsNullOrWhiteSpace(NewRow("Kategorie").ToString), Zeile(Spalte), " " & Zeile(Spalte))
-                        Case AssignControl.Column.Date
+                        Case Columns.Date
                             Dim Datum As String = Zeile(Spalte).ToString().Trim.Replace(ChrW(34), "")
                             ' Quotes are stripped first. A value that is still not a date gets the
                             ' current date and time instead.
                             NewRow("Datum") = If(Not IsDate(Datum), Now, CDate(Datum))
-                        Case AssignControl.Column.Notice
+                        Case Columns.Notice
                             NewRow("Notiz") += If(String.IsNullOrWhiteSpace(NewRow("Notiz").ToString), Zeile(Spalte), vbNewLine & Zeile(Spalte))
-                        Case AssignControl.Column.Purpose
+                        Case Columns.Purpose
                             NewRow("Verwendungszweck") += If(String.IsNullOrWhiteSpace(NewRow("Verwendungszweck").ToString), Zeile(Spalte), " " & Zeile(Spalte))
                         Case Else : Continue For
                     End Select
