@@ -24,7 +24,7 @@ Public Class CheckDB
         Dim ds As System.Data.DataSet
 
 
-        For Each Tab In DB.GetYearTables(Connection)
+        For Each Tab As ITable.Table In DB.GetYearTables(Connection)
 
             ds = TB.ReadTable(Connection, "Select * From " + Tab.Name)
 

@@ -38,7 +38,7 @@ Public Class TabelleAnlegen
             Dim Values_Table As New DataTable
             For Each DefaultLine In Table.DefaultContent
                 Dim Row As DataRow = Values_Table.NewRow
-                For Each SingleValue In DefaultLine.RowContent
+                For Each SingleValue In DefaultLine.Contents
                     Dim Collumn As New DataColumn()
                     Collumn.ColumnName = SingleValue.ColumnName
                     Collumn.DataType = Converter.FromStringToSystemType(SingleValue.Typ)
@@ -47,7 +47,7 @@ Public Class TabelleAnlegen
                     Else
                         Collumn = Values_Table.Columns(Collumn.ColumnName)
                     End If
-                    Row(Collumn) = SingleValue.Content
+                    Row(Collumn) = SingleValue.Value
                 Next
                 Values_Table.Rows.Add(Row)
             Next

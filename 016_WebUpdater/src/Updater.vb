@@ -450,7 +450,7 @@ Public Class Updater
     Public Function SearchUpdate() As SearchResult
         If _Delay > 0 Then Thread.Sleep(_Delay)
 
-        If IsURLAvailable("http://www.w3.org") Then
+        If IsURLAvailable(My.Settings.ConnectionCheckURL) Then
             Try
                 ReadVersionFile(_VersionFileURL)
                 If _CurrentVersion > _InstalledVersion Then

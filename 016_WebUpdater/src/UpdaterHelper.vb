@@ -25,6 +25,12 @@ Public Class UpdateCaller
         _SaveAsDialog = saveasdialog
     End Sub
 
+    Public Sub Check4UpdateAsync(ByVal delay As Integer)
+        _UPD.Delay = delay
+        _UPDTask = AddressOf _UPD.SearchUpdate
+        _UPDTask.BeginInvoke(AddressOf UpdateAvailableCallback, Nothing)
+    End Sub
+
 
     Public Property Abort_Operation() As Boolean
 

@@ -92,7 +92,7 @@ Public Class XmlTableReader
                                         For Each fElement As System.Xml.Linq.XElement In rElement.Elements("Column")
                                             Rc.RowContent.Add(New Contracts.Xml.IXmlTableReader.XmlTable.XmlRowContent.Content With {
                                                               .Typ = fElement.Attribute("Typ").Value,
-                                                              .Content = fElement.Attribute("Value").Value,
+                                                              .Value = fElement.Attribute("Value").Value,
                                                               .ColumnName = fElement.Attribute("Name").Value})
                                         Next
                                         Row.Add(Rc)
@@ -151,7 +151,7 @@ Public Class XmlTableReader
                                     For Each fElement As System.Xml.Linq.XElement In rElement.Elements("Column")
                                         Rc.RowContent.Add(New Contracts.Xml.IXmlTableReader.XmlTable.XmlRowContent.Content With {
                                                           .Typ = fElement.Attribute("Typ").Value,
-                                                          .Content = fElement.Attribute("Value").Value,
+                                                          .Value = fElement.Attribute("Value").Value,
                                                           .ColumnName = fElement.Attribute("Name").Value})
                                     Next
                                     Row.Add(Rc)

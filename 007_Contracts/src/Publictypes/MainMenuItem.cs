@@ -233,6 +233,8 @@ namespace Contracts.Publictypes {
         public enum ItemTyp {
             Separator,
             Normal,
+            MenuItem,
+            MenuOverride,
         }
     }
 }
