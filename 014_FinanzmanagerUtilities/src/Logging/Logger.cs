@@ -45,7 +45,7 @@ namespace Finanzmanager.Utilities.Logging
         }
         private LogWriter LogWriter { get; }
         public ELogLevel LogLevel { get; }
-        public void WriteLog(string Message, Exception Exc, object ExceptionClass, ELogLevel MessageLevel = ELogLevel.Error)
+        public void WriteLog(string Message, Exception Exc, object ExceptionClass = null, ELogLevel MessageLevel = ELogLevel.Error)
         {
             if (ExceptionClass != null)
             {

@@ -87,7 +87,7 @@ namespace Finanzmanager.Utilities.XDB
 
         #region Methods
 
-        public enum EWriteAction { Insert = 1, Update }
+        public enum EWriteAction { Insert = 1, Update, APPEND = Insert }
 
         public Version GetVersion()
         {
@@ -110,31 +110,31 @@ namespace Finanzmanager.Utilities.XDB
         /// <summary>
         /// Inserts the specified x path.
         /// </summary>
-        /// <param name="xPath">The xPath, where to save the value.</param>
-        /// <param name="Value">The value to save.</param>
+        /// <param name="key">The xPath, where to save the value.</param>
+        /// <param name="value">The value to save.</param>
         /// <returns>True, if successfull</returns>
         /// <exception cref="System.Exception">
         /// Error in Methode [Insert]!
         /// </exception>
-        public bool Insert(string xPath, string Value)
+        public bool Insert(string key, string value)
         {
             try
             {
                 XDocument lXDocument = this.GetXDocument();
                 // Every path lives under the content node and is lowercased, so element names
                 // written here are always lowercase.
-                xPath = $"{Provider.CONTENT_PATH}/{xPath}".ToLower();
+                key = $"{Provider.CONTENT_PATH}/{key}".ToLower();
 
-                if(this.VerifyxElement(lXDocument.Root, xPath, true))
+                if(this.VerifyxElement(lXDocument.Root, key, true))
                 {
-                    XElement lXElement = this.GetxElement(lXDocument.Root, xPath);
+                    XElement lXElement = this.GetxElement(lXDocument.Root, key);
 
                     if(lXElement == null) { throw new NullReferenceException("Node das not exist!"); }
                     // An unchanged value skips the cache update, so the timestamp is not bumped
                     // and no write is scheduled.
-                    if(lXElement.Value != Value)
+                    if(lXElement.Value != value)
                     {
-                        lXElement.Value = Value;
+                        lXElement.Value = value;
                         return this.UpdateDatabaseCache(lXDocument);
                     }
 
@@ -228,6 +228,18 @@ namespace Finanzmanager.Utilities.XDB
             { throw new Exception(@"Error in Methode [Insert]!", e); }
         }
 
+        /// <summary>
+        /// Inserts like Insert(xPath, Name, Value, Action); a persistent write is saved to the file at once.
+        /// </summary>
+        public bool Insert(string key, string dataType, object meta, EWriteAction writeAction, bool persistent, bool RemoveMissingProperties = false)
+        {
+            bool lResult = this.Insert(key, dataType, meta, writeAction, RemoveMissingProperties);
+            if(lResult && persistent) { this.WriteXmlToFile(); }
+            return lResult;
+        }
+
+        public int Update(Where where, string tableName, string dataType, object meta) { return this.Update(where, tableName, dataType, meta, false); }
+
         public int Update(Where Where, string xPath, string Name, object Value, bool RemoveMissingProperties = false)
         {
             try
@@ -287,14 +299,14 @@ namespace Finanzmanager.Utilities.XDB
             { throw new Exception("Error in Methode [ReadValue(Of T)]!", e); }
         }
 
-        public List <object> ReadValues(string xPath)
+        public List <dynamic> ReadValues(string tableName)
         {
             try
             {
                 List <dynamic> Values = new List <dynamic>();
 
                 XDocument lXDocument = this.GetXDocument();
-                xPath = $"{Provider.CONTENT_PATH}/{xPath}".ToLower();
+                string xPath = $"{Provider.CONTENT_PATH}/{tableName}".ToLower();
 
                 List <XElement> lXElements = this.GetxElements(lXDocument.Root, xPath);
                 if(lXElements.Count > 0)
@@ -321,21 +333,21 @@ namespace Finanzmanager.Utilities.XDB
             { throw new Exception("Error in Methode [List<dynamic> ReadValues]!", e); }
         }
 
-        public List <object> ReadValues(Where Where, string xPath, string Name)
+        public List <object> ReadValues(Where where, string tableName, string dataType)
         {
             try
             {
                 List <dynamic> Values = new List <dynamic>();
 
                 XDocument lXDocument = this.GetXDocument();
-                xPath = $"{Provider.CONTENT_PATH}/{xPath}".ToLower();
+                string xPath = $"{Provider.CONTENT_PATH}/{tableName}".ToLower();
 
                 XElement lXElement = this.GetxElement(lXDocument.Root, xPath);
                 if(lXElement == null) { return new List <dynamic>(); }
 
-                foreach(var lItemXElement in lXElement.Elements(Name))
+                foreach(var lItemXElement in lXElement.Elements(dataType))
                 {
-                    if(Where.IsMatch(lItemXElement))
+                    if(where.IsMatch(lItemXElement))
                     {
                         dynamic lObject = new DynamicObject();
                         lObject.Name = lItemXElement.Name.LocalName.ToString();
@@ -433,23 +445,23 @@ namespace Finanzmanager.Utilities.XDB
             return this.Delete(Where, xPath, Name);
         }
 
-        public bool Delete(Where Where, string xPath, string Name)
+        public bool Delete(Where where, string tableName, string dataType)
         {
             try
             {
                 List <XElement> lXElements = new List <XElement>();
-                if(string.IsNullOrEmpty(Name) || string.IsNullOrEmpty(Name))
+                if(string.IsNullOrEmpty(dataType) || string.IsNullOrEmpty(dataType))
                 { throw new NullReferenceException("Not all necessary fields set!"); }
 
                 XDocument lXDocument = this.GetXDocument();
-                xPath = $"{Provider.CONTENT_PATH}/{xPath}".ToLower();
+                string xPath = $"{Provider.CONTENT_PATH}/{tableName}".ToLower();
 
                 XElement lXElement = this.GetxElement(lXDocument.Root, xPath);
                 if(lXElement == null) { throw new NullReferenceException("Source node does not exist!"); }
 
-                foreach(var lItemXElement in lXElement.Elements(Name))
+                foreach(var lItemXElement in lXElement.Elements(dataType))
                 {
-                    if(Where.IsMatch(lItemXElement)) { lXElements.Add(lItemXElement); }
+                    if(where.IsMatch(lItemXElement)) { lXElements.Add(lItemXElement); }
                 }
 
                 lXElements.ForEach(lxElement =>
@@ -866,9 +878,9 @@ namespace Finanzmanager.Utilities.XDB
                    || !Database.Exists || !this.LastXmlWriteTimeStamp.HasValue
                    || Database.LastWriteTime > this.LastXmlWriteTimeStamp.Value || IgnoreCache)
                 {
-                    // A missing or malformed file is replaced by default content in memory only.
-                    // It reaches disk on the next write.
-                    if(!this.VerifyDatabase()) { XmlCache = this.GetDefaultDatabaseContent(); }
+                    // A missing or malformed file is replaced by default content in memory only
+                    // (or by the changes not yet written). It reaches disk on the next write.
+                    if(!this.VerifyDatabase()) { XmlCache = XmlCache ?? this.GetDefaultDatabaseContent(); }
                     else
                     {
                         this.LastXmlWriteTimeStamp = Database.LastWriteTime;

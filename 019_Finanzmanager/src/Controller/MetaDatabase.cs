@@ -209,15 +209,15 @@ namespace Finanzmanager.Controller
                     // records the name itself as its previous name.
                     string previous = (meta.ContainsKey("previous") && !string.IsNullOrWhiteSpace(meta["previous"])) ? meta["previous"] : meta["name"];
                     return Provider.Insert(key: JournalTags, dataType: "tag",
-                        meta: new { id = int.Parse(meta["id"]), name = meta["name"], previous_name = previous, action = meta["action"], lastchanged = DateTime.Now.Ticks },
+                        meta: new { id = int.Parse(meta["id"]), name = meta["name"], previousName = previous, action = meta["action"], lastchanged = DateTime.Now.Ticks },
                         writeAction: EWriteAction.APPEND, persistent: true);
                 }
                 else
                 {
-                    // On update, previous_name is copied from the stored entry instead of from
+                    // On update, previousName is copied from the stored entry instead of from
                     // meta, so the name recorded on first insert stays fixed across later renames.
                     return Provider.Update(where: new Where($"[id] = {int.Parse(meta["id"])}"), tableName: JournalTags, dataType: "tag",
-                        meta: new { id = int.Parse(meta["id"]), name = meta["name"], previous_name = entry.previousName, action = meta["action"], lastchanged = DateTime.Now.Ticks }) > 0;
+                        meta: new { id = int.Parse(meta["id"]), name = meta["name"], previousName = entry.previousName, action = meta["action"], lastchanged = DateTime.Now.Ticks }) > 0;
                 }
             }
             catch (Exception e)

@@ -15,6 +15,7 @@ namespace Finanzmanager.Utilities.XDB.Model
             Greater,
             Less,
             LowerOrEqual,
+            LessOrEqual = LowerOrEqual,
             GreaterOrEqual,
         }
         private EOperator _Value;

@@ -134,7 +134,7 @@ namespace Finanzmanager.Utilities.XDB.Model
             GroupOperator lObj = (o as GroupOperator);
             Rule lRule = new Rule
             {
-                OperatorType = (Rule.EOperatorType)Enum.Parse(typeof(Rule.EOperatorType), lObj.OperatorType.ToString())
+                OperatorType = (Rule.EOperatorType)Enum.Parse(typeof(Rule.EOperatorType), lObj.OperatorType.ToString(), true)
             };
             foreach (object oPerand in lObj.Operands)
             {                
