@@ -31,6 +31,7 @@ using System.Windows;
 using System.Windows.Controls;
 using System.Windows.Markup;
 using System.Windows.Threading;
+using EventArgs = System.EventArgs;
 using Functions = Finanzmanager.Classes.Functions;
 using License = Finanzmanager.Classes.Services.License;
 using ProgramSetting = Finanzmanager.Repositories.ProgramSetting;
@@ -267,6 +268,10 @@ namespace Finanzmanager
             // passed.
             IUContainer.Resolve<ContentReader>().ReadAll();
             IUContainer.Resolve<SettingsXml>().CreateBackup();
+
+            // Start-up ends here: the views show the data read and the window takes input.
+            IUContainer.Resolve<ProgramInfo>().IsApplicationOnStartup = false;
+            MainWindow.IsHitTestVisible = true;
         }
 
         #region Private Methods

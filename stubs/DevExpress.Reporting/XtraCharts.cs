@@ -4,7 +4,7 @@ using DevExpress.Utils;
 
 namespace DevExpress.XtraCharts
 {
-    public enum ScaleType { Qualitative }
+    public enum ScaleType { Qualitative, DateTime }
 
     public enum BarSeriesLabelPosition { Center }
 
@@ -65,8 +65,22 @@ namespace DevExpress.XtraCharts
         public void EndInit() { }
     }
 
+    /// <summary>How a series is drawn; without one the bars stand side by side.</summary>
+    public abstract class SeriesViewBase
+    {
+    }
+
+    public class LineSeriesView : SeriesViewBase
+    {
+    }
+
+    public class StackedBarSeriesView : SeriesViewBase
+    {
+    }
+
     public class SeriesBase
     {
+        public SeriesViewBase View { get; set; }
         public string ArgumentDataMember { get; set; }
         public ScaleType ArgumentScaleType { get; set; }
         public SideBySideBarSeriesLabel Label { get; set; }

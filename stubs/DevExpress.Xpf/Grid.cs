@@ -315,6 +315,8 @@ namespace DevExpress.Xpf.Grid
         {
             var lSource = ItemsSource is DataTable lTable ? lTable.DefaultView : ItemsSource as IEnumerable;
             _SourceRows = lSource == null ? new List<object>() : lSource.Cast<object>().ToList();
+            // A tree list with a child path shows every node, each after its parent.
+            if (View is TreeListView lTree && !string.IsNullOrEmpty(lTree.ChildNodesPath)) _SourceRows = lTree.WithChildNodes(_SourceRows);
         }
 
         private void OnFilterChanged()
@@ -476,6 +478,8 @@ namespace DevExpress.Xpf.Grid
             if (OldView != null) OldView.DataControl = null;
             if (NewView != null) NewView.DataControl = this;
             _Presenter.Content = NewView;
+            ReadSourceRows();
+            UpdateVisibleRows();
             NewView?.RebuildColumns();
             NewView?.ShowRows();
         }
@@ -598,6 +602,8 @@ namespace DevExpress.Xpf.Grid
             _Grid.ContextMenu = new ContextMenu();
             _Grid.ContextMenuOpening += Grid_ContextMenuOpening;
             _Grid.MouseDoubleClick += Grid_MouseDoubleClick;
+            // The row menu items take the view's data context, so their bindings work before a menu is opened.
+            RowCellMenuCustomizations.CollectionChanged += (o, e) => { if (e.NewItems != null) foreach (BarItem lItem in e.NewItems) AddLogicalChild(lItem); };
         }
 
         public DataControlBase DataControl { get; internal set; }
@@ -948,6 +954,20 @@ namespace DevExpress.Xpf.Grid
 
         /// <summary>The nodes, one per row the grid shows.</summary>
         public TreeList.TreeListNodeCollection Nodes => _Nodes;
+
+        /// <summary>The property of a row that holds its child rows.</summary>
+        public string ChildNodesPath { get; set; }
+
+        internal List<object> WithChildNodes(IEnumerable<object> Rows)
+        {
+            var lRows = new List<object>();
+            foreach (var lRow in Rows)
+            {
+                lRows.Add(lRow);
+                if (DataControlBase.GetFieldValue(lRow, ChildNodesPath) is IEnumerable lChildren) lRows.AddRange(WithChildNodes(lChildren.Cast<object>()));
+            }
+            return lRows;
+        }
 
         public void ExpandAllNodes()
         {

@@ -188,4 +188,10 @@ namespace Visifire.Charts
     }
 
     public class ColorSets : List<ColorSet> { }
+
+    /// <summary>What a drawn part of the chart carries in its Tag: the chart element it stands for.</summary>
+    public class ElementData
+    {
+        public FrameworkElement Element { get; set; }
+    }
 }

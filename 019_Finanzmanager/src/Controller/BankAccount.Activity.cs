@@ -1,6 +1,6 @@
 using Finanzmanager.Classes.Functions;
 using Finanzmanager.Classes.Functions.Comparer;
-using Finanzmanager.CustomTypes;
+using BankAccountBalance = Finanzmanager.CustomTypes.BankAccountBalance;
 using Finanzmanager.Model;
 using Microsoft.Practices.Unity;
 using System;

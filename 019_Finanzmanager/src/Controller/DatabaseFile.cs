@@ -1,13 +1,10 @@
-using ACB.Core.Extensions;
 using DevExpress.Xpf.Printing;
 using Finanzmanager.Classes.Functions;
-using Finanzmanager.Contracts.IO;
 using Finanzmanager.Contracts.Repository;
 using Finanzmanager.Contracts.Xml;
 using Finanzmanager.DataAccess;
 using Finanzmanager.Model;
 using Finanzmanager.Repositories;
-using Finanzmanager.View.Dialog;
 using Finanzmanager.View.Window;
 using Finanzmanager.ViewModel.Usercontrol.Backstage;
 using Microsoft.Practices.Unity;
@@ -87,11 +84,11 @@ namespace Finanzmanager.Controller
         /// <value>
         /// The program setting.
         /// </value>
-        private ProgramSetting ProgramSetting
+        private Repositories.ProgramSetting ProgramSetting
         {
             get
             {
-                return IUContainer.Resolve<ProgramSetting>();
+                return IUContainer.Resolve<Repositories.ProgramSetting>();
             }
         }
 

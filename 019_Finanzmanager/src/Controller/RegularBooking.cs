@@ -764,42 +764,42 @@ namespace Finanzmanager.Controller
 
                 switch (Booking.Intervall)
                 {
-                    case Finanzmanager.Model.RegularBooking.IntervallTypes.weekly:
+                    case Finanzmanager.Model.RegularBooking.IntervallTypes.Wöchentlich:
                         Start = Start.AddDays(7);
                         break;
-                    case Finanzmanager.Model.RegularBooking.IntervallTypes.biweekly:
+                    case Finanzmanager.Model.RegularBooking.IntervallTypes.Jede_2_Woche:
                         Start = Start.AddDays(2 * 7);
                         break;
-                    case Finanzmanager.Model.RegularBooking.IntervallTypes.fourweekly:
+                    case Finanzmanager.Model.RegularBooking.IntervallTypes.Jede_3_Woche:
                         Start = Start.AddDays(3 * 7);
                         break;
-                    case Finanzmanager.Model.RegularBooking.IntervallTypes.monthly:
+                    case Finanzmanager.Model.RegularBooking.IntervallTypes.Monatlich:
                         Start = Start.AddMonths(1);
                         break;
-                    case Finanzmanager.Model.RegularBooking.IntervallTypes.monthlyOn15th:
+                    case Finanzmanager.Model.RegularBooking.IntervallTypes.MitteMonat:
                         // The monthlyOn15th and monthlyOnEnd steps snap to the 15th or to the
                         // month's last day, and they drop the time of day.
                         Start = new DateTime(Start.AddMonths(1).Year, Start.AddMonths(1).Month, 15);
                         break;
-                    case Finanzmanager.Model.RegularBooking.IntervallTypes.monthlyOnEnd:
+                    case Finanzmanager.Model.RegularBooking.IntervallTypes.EndeMonat:
                         Start = new DateTime(Start.AddMonths(1).Year, Start.AddMonths(1).Month, DateTime.DaysInMonth(Start.AddMonths(1).Year, Start.AddMonths(1).Month));
                         break;
-                    case Finanzmanager.Model.RegularBooking.IntervallTypes.bimonthly:
+                    case Finanzmanager.Model.RegularBooking.IntervallTypes.Jeden_2_Monat:
                         Start = Start.AddMonths(2);
                         break;
-                    case Finanzmanager.Model.RegularBooking.IntervallTypes.quarterly:
+                    case Finanzmanager.Model.RegularBooking.IntervallTypes.Jeden_3_Monat:
                         Start = Start.AddMonths(3);
                         break;
-                    case Finanzmanager.Model.RegularBooking.IntervallTypes.quadmonthly:
+                    case Finanzmanager.Model.RegularBooking.IntervallTypes.Jeden_4_Monat:
                         Start = Start.AddMonths(4);
                         break;
-                    case Finanzmanager.Model.RegularBooking.IntervallTypes.quintmonthly:
+                    case Finanzmanager.Model.RegularBooking.IntervallTypes.Jeden_5_Monat:
                         Start = Start.AddMonths(5);
                         break;
-                    case Finanzmanager.Model.RegularBooking.IntervallTypes.biannual:
+                    case Finanzmanager.Model.RegularBooking.IntervallTypes.Halbjährlich:
                         Start = Start.AddMonths(6);
                         break;
-                    case Finanzmanager.Model.RegularBooking.IntervallTypes.annual:
+                    case Finanzmanager.Model.RegularBooking.IntervallTypes.Jährlich:
                         Start = Start.AddYears(1);
                         break;
                     default:
@@ -827,29 +827,29 @@ namespace Finanzmanager.Controller
 
             switch (Booking.Intervall)
             {
-                case Finanzmanager.Model.RegularBooking.IntervallTypes.weekly:
+                case Finanzmanager.Model.RegularBooking.IntervallTypes.Wöchentlich:
                     return Last.AddDays(7);
-                case Finanzmanager.Model.RegularBooking.IntervallTypes.biweekly:
+                case Finanzmanager.Model.RegularBooking.IntervallTypes.Jede_2_Woche:
                     return Last.AddDays(2 * 7);
-                case Finanzmanager.Model.RegularBooking.IntervallTypes.fourweekly:
+                case Finanzmanager.Model.RegularBooking.IntervallTypes.Jede_3_Woche:
                     return Last.AddDays(3 * 7);
-                case Finanzmanager.Model.RegularBooking.IntervallTypes.monthly:
+                case Finanzmanager.Model.RegularBooking.IntervallTypes.Monatlich:
                     return Last.AddMonths(1);
-                case Finanzmanager.Model.RegularBooking.IntervallTypes.monthlyOn15th:
+                case Finanzmanager.Model.RegularBooking.IntervallTypes.MitteMonat:
                     return new DateTime(Last.AddMonths(1).Year, Last.AddMonths(1).Month, 15);
-                case Finanzmanager.Model.RegularBooking.IntervallTypes.monthlyOnEnd:
+                case Finanzmanager.Model.RegularBooking.IntervallTypes.EndeMonat:
                     return new DateTime(Last.AddMonths(1).Year, Last.AddMonths(1).Month, DateTime.DaysInMonth(Last.AddMonths(1).Year, Last.AddMonths(1).Month));
-                case Finanzmanager.Model.RegularBooking.IntervallTypes.bimonthly:
+                case Finanzmanager.Model.RegularBooking.IntervallTypes.Jeden_2_Monat:
                     return Last.AddMonths(2);
-                case Finanzmanager.Model.RegularBooking.IntervallTypes.quarterly:
+                case Finanzmanager.Model.RegularBooking.IntervallTypes.Jeden_3_Monat:
                     return Last.AddMonths(3);
-                case Finanzmanager.Model.RegularBooking.IntervallTypes.quadmonthly:
+                case Finanzmanager.Model.RegularBooking.IntervallTypes.Jeden_4_Monat:
                     return Last.AddMonths(4);
-                case Finanzmanager.Model.RegularBooking.IntervallTypes.quintmonthly:
+                case Finanzmanager.Model.RegularBooking.IntervallTypes.Jeden_5_Monat:
                     return Last.AddMonths(5);
-                case Finanzmanager.Model.RegularBooking.IntervallTypes.biannual:
+                case Finanzmanager.Model.RegularBooking.IntervallTypes.Halbjährlich:
                     return Last.AddMonths(6);
-                case Finanzmanager.Model.RegularBooking.IntervallTypes.annual:
+                case Finanzmanager.Model.RegularBooking.IntervallTypes.Jährlich:
                     return Last.AddYears(1);
                 default:
                     throw new Exception(string.Format("Type is not valid IntervallType: <{0}>", Booking.Intervall));
@@ -892,7 +892,7 @@ namespace Finanzmanager.Controller
                     {
                         switch (RegularBooking.Intervall)
                         {
-                            case Finanzmanager.Model.RegularBooking.IntervallTypes.monthlyOn15th:
+                            case Finanzmanager.Model.RegularBooking.IntervallTypes.MitteMonat:
                                 // The monthlyOn15th and monthlyOnEnd templates move their first
                                 // date to the 15th or to the last day of the start month. A
                                 // template starting on the 20th therefore books on the 15th of
@@ -900,7 +900,7 @@ namespace Finanzmanager.Controller
                                 // IsDateValidForBooking then drops it.
                                 Current = new DateTime(Current.Year, Current.Month, 15, Current.Hour, Current.Minute, Current.Second);
                                 break;
-                            case Finanzmanager.Model.RegularBooking.IntervallTypes.monthlyOnEnd:
+                            case Finanzmanager.Model.RegularBooking.IntervallTypes.EndeMonat:
                                 Current = new DateTime(Current.Year, Current.Month, DateTime.DaysInMonth(Current.Year, Current.Month), Current.Hour, Current.Minute, Current.Second);
                                 break;
                         }
@@ -913,7 +913,7 @@ namespace Finanzmanager.Controller
 
                     switch (RegularBooking.Intervall)
                     {
-                        case Finanzmanager.Model.RegularBooking.IntervallTypes.weekly:
+                        case Finanzmanager.Model.RegularBooking.IntervallTypes.Wöchentlich:
                             // The loop ends with the first step past the target year. So each call
                             // walks from the start date, and a template starting long ago makes
                             // many steps for a late year.
@@ -929,7 +929,7 @@ namespace Finanzmanager.Controller
                                 }
                             }
                             break;
-                        case Finanzmanager.Model.RegularBooking.IntervallTypes.biweekly:
+                        case Finanzmanager.Model.RegularBooking.IntervallTypes.Jede_2_Woche:
                             while (Current.Year <= int.Parse(TargetYear))
                             {
                                 Current = Current.AddDays(2 * 7);
@@ -942,7 +942,7 @@ namespace Finanzmanager.Controller
                                 }
                             }
                             break;
-                        case Finanzmanager.Model.RegularBooking.IntervallTypes.fourweekly:
+                        case Finanzmanager.Model.RegularBooking.IntervallTypes.Jede_3_Woche:
                             while (Current.Year <= int.Parse(TargetYear))
                             {
                                 Current = Current.AddDays(3 * 7);
@@ -955,7 +955,7 @@ namespace Finanzmanager.Controller
                                 }
                             }
                             break;
-                        case Finanzmanager.Model.RegularBooking.IntervallTypes.monthly:
+                        case Finanzmanager.Model.RegularBooking.IntervallTypes.Monatlich:
                             int i = 0;
                             while (Current.Year <= int.Parse(TargetYear))
                             {
@@ -974,7 +974,7 @@ namespace Finanzmanager.Controller
                                 }
                             }
                             break;
-                        case Finanzmanager.Model.RegularBooking.IntervallTypes.monthlyOn15th:
+                        case Finanzmanager.Model.RegularBooking.IntervallTypes.MitteMonat:
                             int x = 0;
                             while (Current.Year <= int.Parse(TargetYear))
                             {
@@ -990,7 +990,7 @@ namespace Finanzmanager.Controller
                                 }
                             }
                             break;
-                        case Finanzmanager.Model.RegularBooking.IntervallTypes.monthlyOnEnd:
+                        case Finanzmanager.Model.RegularBooking.IntervallTypes.EndeMonat:
                             int x0 = 0;
                             while (Current.Year <= int.Parse(TargetYear))
                             {
@@ -1006,7 +1006,7 @@ namespace Finanzmanager.Controller
                                 }
                             }
                             break;
-                        case Finanzmanager.Model.RegularBooking.IntervallTypes.bimonthly:
+                        case Finanzmanager.Model.RegularBooking.IntervallTypes.Jeden_2_Monat:
                             int Two = 0;
                             while (Current.Year <= int.Parse(TargetYear))
                             {
@@ -1021,7 +1021,7 @@ namespace Finanzmanager.Controller
                                 }
                             }
                             break;
-                        case Finanzmanager.Model.RegularBooking.IntervallTypes.quarterly:
+                        case Finanzmanager.Model.RegularBooking.IntervallTypes.Jeden_3_Monat:
                             int Three = 0;
                             while (Current.Year <= int.Parse(TargetYear))
                             {
@@ -1036,7 +1036,7 @@ namespace Finanzmanager.Controller
                                 }
                             }
                             break;
-                        case Finanzmanager.Model.RegularBooking.IntervallTypes.quadmonthly:
+                        case Finanzmanager.Model.RegularBooking.IntervallTypes.Jeden_4_Monat:
                             int Four = 0;
                             while (Current.Year <= int.Parse(TargetYear))
                             {
@@ -1051,7 +1051,7 @@ namespace Finanzmanager.Controller
                                 }
                             }
                             break;
-                        case Finanzmanager.Model.RegularBooking.IntervallTypes.quintmonthly:
+                        case Finanzmanager.Model.RegularBooking.IntervallTypes.Jeden_5_Monat:
                             int Five = 0;
                             while (Current.Year <= int.Parse(TargetYear))
                             {
@@ -1066,7 +1066,7 @@ namespace Finanzmanager.Controller
                                 }
                             }
                             break;
-                        case Finanzmanager.Model.RegularBooking.IntervallTypes.biannual:
+                        case Finanzmanager.Model.RegularBooking.IntervallTypes.Halbjährlich:
                             int Six = 0;
                             while (Current.Year <= int.Parse(TargetYear))
                             {
@@ -1081,7 +1081,7 @@ namespace Finanzmanager.Controller
                                 }
                             }
                             break;
-                        case Finanzmanager.Model.RegularBooking.IntervallTypes.annual:
+                        case Finanzmanager.Model.RegularBooking.IntervallTypes.Jährlich:
                             int annual = 0;
                             while (Current.Year <= int.Parse(TargetYear))
                             {

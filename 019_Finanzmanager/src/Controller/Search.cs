@@ -90,7 +90,7 @@ namespace Finanzmanager.Controller
             catch (Exception ex)
             {
                 App.ShowMsgBox(ex.Message, System.Windows.MessageBoxButton.OK, System.Windows.MessageBoxImage.Exclamation);
-                App.GlobalExceptionHandler(Finanzmanager.Classes.Functions.Common.CreateNewException("Class [Controller.Search] Sub [RunSearch]", ex), logError: true);
+                App.GlobalExceptionHandler(Finanzmanager.Classes.Functions.Common.CreateNewException("Class [Controller.Search] Sub [RunSearch]", ex), true);
             }
         }
         #endregion
@@ -298,7 +298,7 @@ namespace Finanzmanager.Controller
         private List<Booking> GetBookingsOfUser(User User)
         {
             ProgramInfo ProgramInfo = IUContainer.Resolve<ProgramInfo>();
-            ProgramSetting ProgramSetting = IUContainer.Resolve<ProgramSetting>();
+            Repositories.ProgramSetting ProgramSetting = IUContainer.Resolve<Repositories.ProgramSetting>();
             Main Main = IUContainer.Resolve<Main>();
 
             List<Booking> Bookings = new List<Booking>(Main.Booking.GetAll(User, false, false));

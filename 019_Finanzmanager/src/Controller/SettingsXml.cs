@@ -72,7 +72,7 @@ namespace Finanzmanager.Controller
             }
             catch (Exception ex)
             {
-                App.GlobalExceptionHandler(Common.CreateNewException("Function [XmlContentCheck]", ex), logError: true);
+                App.GlobalExceptionHandler(Common.CreateNewException("Function [XmlContentCheck]", ex), true);
                 return false;
             }
         }

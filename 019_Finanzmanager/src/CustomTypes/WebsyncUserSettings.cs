@@ -41,7 +41,7 @@ namespace Finanzmanager.CustomTypes
             {
                 // Unix time in whole seconds, recomputed on each read. For example, 86400 means
                 // one day after the epoch.
-                return (int)Math.Abs((DateTime.Now.ToUniversalTime() - new DateTime(1970, 1, 1, 0, 0, 0)).TotalSeconds);
+                return (int)System.Math.Abs((DateTime.Now.ToUniversalTime() - new DateTime(1970, 1, 1, 0, 0, 0)).TotalSeconds);
             }
         }
 

@@ -12,5 +12,29 @@ namespace Finanzmanager.Properties {
                 return defaultInstance;
             }
         }
+        
+        [global::System.Configuration.UserScopedSettingAttribute()]
+        [global::System.Diagnostics.DebuggerNonUserCodeAttribute()]
+        [global::System.Configuration.DefaultSettingValueAttribute("False")]
+        public bool AutoHidePanels {
+            get {
+                return ((bool)(this["AutoHidePanels"]));
+            }
+            set {
+                this["AutoHidePanels"] = value;
+            }
+        }
+        
+        [global::System.Configuration.UserScopedSettingAttribute()]
+        [global::System.Diagnostics.DebuggerNonUserCodeAttribute()]
+        [global::System.Configuration.DefaultSettingValueAttribute("False")]
+        public bool DoNotShowValueLabelsForZeroValues {
+            get {
+                return ((bool)(this["DoNotShowValueLabelsForZeroValues"]));
+            }
+            set {
+                this["DoNotShowValueLabelsForZeroValues"] = value;
+            }
+        }
     }
 }

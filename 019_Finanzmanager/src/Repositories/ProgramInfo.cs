@@ -1,4 +1,4 @@
-using Finanzmanager.CustomTypes;
+using BankAccountBalance = Finanzmanager.CustomTypes.BankAccountBalance;
 using Finanzmanager.Model;
 using System;
 using System.Collections.Generic;

@@ -9,7 +9,6 @@ using System.Windows.Automation;
 using System.ComponentModel;
 using Finanzmanager.Controller;
 using System.Runtime.CompilerServices;
-using FM.Contracts;
 
 namespace Finanzmanager.Repositories
 {

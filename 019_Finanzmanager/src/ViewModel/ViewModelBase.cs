@@ -21,7 +21,7 @@ namespace Finanzmanager.ViewModel
     {
         public event PropertyChangedEventHandler PropertyChanged;
 
-        protected void OnPropertyChanged(string PropertyName)
+        protected void OnPropertyChanged([System.Runtime.CompilerServices.CallerMemberName] string PropertyName = null)
         {
             // Bindings must be notified on the UI thread, so calls from background threads are
             // queued there and run later, not before this returns.
@@ -43,6 +43,7 @@ namespace Finanzmanager.ViewModel
         public DatabaseInfo DatabaseInfo { get { return IUContainer.Resolve<DatabaseInfo>(); } }
         public ProgramInfo ProgramInfo { get { return IUContainer.Resolve<ProgramInfo>(); } }
         public Repositories.ProgramSetting ProgramSetting { get { return IUContainer.Resolve<Repositories.ProgramSetting>(); } }
+        protected T Resolve<T>(params ResolverOverride[] overrides) { return IUContainer.Resolve<T>(overrides); }
 
         /// <summary>
         /// ViewModel constructor

@@ -17,7 +17,7 @@ namespace Finanzmanager.Classes.Functions
     /// <summary>
     /// Shared constants and static helpers used across the application.
     /// </summary>
-    public class Common
+    public static class Common
     {
         #region Regex Const
         /// <summary>
@@ -193,7 +193,7 @@ namespace Finanzmanager.Classes.Functions
         /// <summary>
         /// Replace text ignoring case
         /// </summary>
-        public static string ReplaceString(string Text, string ValueToReplace, string ReplaceValue)
+        public static string ReplaceString(this string Text, string ValueToReplace, string ReplaceValue)
         {
             // ValueToReplace is used as a regex pattern, so special characters in it are not
             // matched literally.

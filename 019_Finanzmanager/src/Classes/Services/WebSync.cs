@@ -8,7 +8,6 @@ using System.Text;
 using System.Windows;
 using System.Xml.Linq;
 using Finanzmanager.AES;
-using Finanzmanager.CustomTypes;
 using Finanzmanager.CustomTypes.WebSync;
 using Finanzmanager.Model;
 using Finanzmanager.Utilities;
@@ -893,7 +892,7 @@ namespace Finanzmanager.Classes.Services
                 WriteLog("Processing update bank account values finished");
             }
         }
-        public bool UpdateUserSettings(WebSyncUserSettings Settings) 
+        public bool UpdateUserSettings(CustomTypes.WebSyncUserSettings Settings) 
         {
             try 
             {
@@ -988,7 +987,7 @@ namespace Finanzmanager.Classes.Services
 
 				// Bookings go out in chunks, one POST per chunk. If a later chunk fails, the
 				// earlier chunks are already stored on the server, yet the method returns false.
-				foreach (List<KeyValuePair<string, Booking>> splittedBookingPerRequest in bookingData.SplitArray(1000, 10)) 
+				foreach (List<KeyValuePair<string, Booking>> splittedBookingPerRequest in Common.SplitArray(bookingData, 1000, 10)) 
                 {
 					IList<object> bookingList = new List<object>();
 					foreach (KeyValuePair<string, Booking> pairData in splittedBookingPerRequest) 

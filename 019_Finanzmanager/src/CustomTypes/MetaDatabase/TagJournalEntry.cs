@@ -3,7 +3,6 @@ using System.Windows.Controls;
 using System.Timers;
 using System.Runtime.CompilerServices;
 using System.Data.SqlClient;
-using FM.Model;
 
 namespace Finanzmanager.CustomTypes.MetaDatabase
 {

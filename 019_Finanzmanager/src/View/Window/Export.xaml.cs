@@ -9,6 +9,7 @@ namespace Finanzmanager.View.Window
     {
         public Export()
         {
+            InitializeComponent();
         }
     }
 }

@@ -8,7 +8,6 @@ using DevExpress.Xpf.Editors;
 using DevExpress.Xpf.Grid;
 using DevExpress.Xpf.Grid.LookUp;
 
-using FM.Model;
 
 using Finanzmanager.ViewModel;
 

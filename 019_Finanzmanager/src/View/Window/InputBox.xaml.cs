@@ -4,10 +4,7 @@
 
 using DevExpress.Xpf.Core;
 
-using FM.DataAccess;
-using FM.Model;
 
-using Finanzmanager.Utility;
 using Finanzmanager.ViewModel;
 
 using System.Windows;

@@ -2,7 +2,6 @@ using DevExpress.Mvvm.UI;
 using DevExpress.Xpf.Core;
 using DevExpress.Xpf.DocumentViewer.Reports.Native;
 using Finanzmanager.Utilities;
-using Finanzmanager.View.UserControls;
 using Finanzmanager.ViewModel.Control;
 using System.Windows;
 using System.Windows.Controls;
@@ -17,7 +16,7 @@ namespace Finanzmanager.View.Window
     {
         public ManageDocuments()
         {
-
+            InitializeComponent();
         }
         private void TreeViewItem_MouseRightButtonDown(object sender, MouseButtonEventArgs e)
         {

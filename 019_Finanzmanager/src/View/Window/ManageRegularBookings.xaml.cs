@@ -1,7 +1,6 @@
 using DevExpress.Mvvm.UI;
 using DevExpress.Xpf.Core;
 using DevExpress.Xpf.DocumentViewer.Reports.Native;
-using Finanzmanager.View.UserControls;
 using System.Linq;
 using System.Windows;
 using System.Windows.Controls;

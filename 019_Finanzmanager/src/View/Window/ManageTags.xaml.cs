@@ -9,6 +9,13 @@ namespace Finanzmanager.View.Window
     {
         public ManageTags()
         {
+            InitializeComponent();
+        }
+
+        private void Tags_InitializingNewItem(object sender, System.Windows.Controls.InitializingNewItemEventArgs e)
+        {
+            // The new row goes to the view model, which stores it on its first change.
+            (DataContext as ViewModel.Window.ManageTags)?.AttachedCommands["AddingNewRow"].Execute(e.NewItem);
         }
     }
 }

@@ -15,6 +15,7 @@ namespace Finanzmanager.View.Window
         /// </summary>
         public ManageUser()
         {
+            InitializeComponent();
         }
     }
 }

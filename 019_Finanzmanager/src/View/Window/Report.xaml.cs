@@ -9,6 +9,11 @@ namespace Finanzmanager.View.Window
 
     public partial class Report : ThemedWindow
     {
+        public Report()
+        {
+            InitializeComponent();
+        }
+
         #region # events
         /// <summary>
         /// Only tag rows get the context menu; for any other row the menu is suppressed by setting

@@ -4,7 +4,6 @@ using System.ComponentModel;
 using CA = Finanzmanager.Classes.Functions.Common;
 using Booking = Finanzmanager.Model.Booking;
 using System.Collections.Generic;
-using CMD = Finanzmanager.DataAccess.Repositories.List.CategoryList;
 using Finanzmanager.CustomTypes;
 using DataAnnotations = System.ComponentModel.DataAnnotations;
 

@@ -12,7 +12,6 @@ using Finanzmanager.Model;
 using Finanzmanager.CustomTypes;
 using Finanzmanager.Classes.Functions;
 using Finanzmanager.ViewModel.Control;
-using Finanzmanager.ViewModel.Common;
 
 namespace Finanzmanager.ViewModel.CategoryStatistic
 {

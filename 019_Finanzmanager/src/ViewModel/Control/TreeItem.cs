@@ -13,9 +13,13 @@ using CoreSvgPalette = DevExpress.Xpf.Core.WpfSvgPalette;
 using DevExpress.Xpf.Core.Native;
 using System.Windows.Media.Imaging;
 using Finanzmanager.Classes.Functions;
+using Common = Finanzmanager.Utilities.Common;
 
 namespace Finanzmanager.ViewModel.Control
 {
+    using System;
+    using System.Collections.Generic;
+
     public class TreeItem : INotifyPropertyChanged
     {
         /// <summary>

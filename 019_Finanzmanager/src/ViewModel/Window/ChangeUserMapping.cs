@@ -1,5 +1,4 @@
 using DevExpress.Data.Extensions;
-using FM.Contracts;
 using Finanzmanager.Classes;
 using Finanzmanager.Classes.Functions;
 using Finanzmanager.Classes.Helper.View;
@@ -7,7 +6,7 @@ using Finanzmanager.DataAccess;
 using Finanzmanager.Enums;
 using Finanzmanager.Model;
 using Finanzmanager.Utilities.CustomTypes;
-using FMUtilities.Convert;
+using Microsoft.Practices.Unity;
 using System;
 using System.Collections;
 using System.Collections.Generic;

@@ -20,6 +20,8 @@ using System.Windows;
 
 namespace Finanzmanager.ViewModel.Window
 {
+    using System.Collections.Generic;
+
     /// <summary>
     /// This view model builds the month and category trees and writes the filtered bookings as
     /// semicolon-separated rows on a BackgroundWorker. Once the file is written, it is opened.

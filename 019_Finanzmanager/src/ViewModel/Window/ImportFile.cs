@@ -14,17 +14,16 @@ using Finanzmanager.Model.Base;
 using Finanzmanager.Utilities;
 using Finanzmanager.Classes;
 using Finanzmanager.Classes.Functions;
-using Finanzmanager.Classes.ProgramSettings;
 using Finanzmanager.Import.Rule.Model;
 using Finanzmanager.Utilities.CustomTypes;
 using Microsoft.Practices.Unity;
 using Microsoft.Win32;
-using Finanzmanager.Classes.Helper.FileHandling;
 using Finanzmanager.View.Window;
 using System.IO;
 using Finanzmanager.Classes.Helper.View;
-using Finanzmanager.Utilities.LanguageResource;
 using Common = Finanzmanager.Classes.Functions.Common;
+using BankAccount = Finanzmanager.Model.BankAccount;
+using Rule = Finanzmanager.Import.Rule.Model.Rule;
 
 namespace Finanzmanager.ViewModel.Window
 {
@@ -545,7 +544,7 @@ namespace Finanzmanager.ViewModel.Window
 
                 this.IUContainer.Resolve<WindowController>().ShowDialog(EditBookingWindow, null);
 
-                if (EditBookingWindow.DialogResult == DialogResults.Yes)
+                if (EditBookingWindow.DialogResult == Enums.WindowResults.Ok)
                 {
                     // The dialog edits a copy. Only after confirmation are the changes copied
                     // back, and the entry is selected for import again.

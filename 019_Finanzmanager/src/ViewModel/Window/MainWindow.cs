@@ -1,10 +1,10 @@
+using Finanzmanager.CustomTypes;
+
 namespace Finanzmanager.ViewModel.Window
 {
-    using Classes.Application;
     using Classes.Functions;
     using Classes.Helper.View;
     using Controller;
-    using CustomTypes;
     using DataAccess;
     using Microsoft.Practices.Unity;
     using Model;
@@ -24,6 +24,8 @@ namespace Finanzmanager.ViewModel.Window
     using SwitchWorkspaceButton = Control.SwitchWorkspaceButton;
     using Workspace = Usercontrol.Workspace;
     using Workspacebase = Usercontrol.WorkspaceBase;
+    using BankAccount = Model.BankAccount;
+    using ProgramSetting = Repositories.ProgramSetting;
 
     public class MainWindow : ViewModelBase
     {

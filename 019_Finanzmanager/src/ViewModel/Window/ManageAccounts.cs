@@ -14,7 +14,7 @@ using System.Linq;
 using System.Windows;
 using System.Windows.Controls;
 using static Finanzmanager.Classes.Functions.Common;
-using static Finanzmanager.Main;
+using Microsoft.Practices.Unity;
 
 namespace Finanzmanager.ViewModel.Window
 {
@@ -223,16 +223,16 @@ namespace Finanzmanager.ViewModel.Window
 
             Commands.Add("BtnSave", new Command
             (
-                Param: "BtnSave",
-                Content: lng.GetValue("Global", "BtnSave", "Speichern"),
-                Command: new RelayCommand(CommandFired, o => SelectedAccount != null && SelectedAccount.IsChanged)
+                "BtnSave",
+                lng.GetValue("Global", "BtnSave", "Speichern"),
+                new RelayCommand(CommandFired, o => SelectedAccount != null && SelectedAccount.IsChanged)
             ));
 
             Commands.Add("BtnCancel", new Command
             (
-                Param: "BtnCancel",
-                Content: lng.GetValue("Global", "BtnCancel", "Abbrechen"),
-                Command: new RelayCommand(CommandFired, o => CanSave)
+                "BtnCancel",
+                lng.GetValue("Global", "BtnCancel", "Abbrechen"),
+                new RelayCommand(CommandFired, o => CanSave)
             ));
 
             AttachedCommands.Add("TreeListViewMouseRightDown", new AttachedCommandBehavior.SimpleCommand
@@ -320,7 +320,7 @@ namespace Finanzmanager.ViewModel.Window
                             // only once, under its current category.
                             InsertTreeItem(TreeAccount, SelectedAccount.Category, this.AccountTreeView);
 
-                            this.AccountTreeView[0].Sort(Recursively: true, DeepSort: true);
+                            this.AccountTreeView[0].Sort();
                             FocusedRow = TreeAccount;
                         }
                         catch (System.Exception ex)
@@ -401,7 +401,7 @@ namespace Finanzmanager.ViewModel.Window
                 // Initialize is run again on the whole tree after a node is added. This gives the
                 // new node the same setup as nodes built at load time.
                 this.AccountTreeView[0].Initialize(this.AccountTreeView[0]);
-                this.AccountTreeView[0].Sort(Recursively: true, DeepSort: true);
+                this.AccountTreeView[0].Sort();
             }
         }
 
@@ -453,7 +453,7 @@ namespace Finanzmanager.ViewModel.Window
                     }
                 }
 
-                this.AccountTreeView[0].Sort(Recursively: true, DeepSort: true);
+                this.AccountTreeView[0].Sort();
             }
         }
 
@@ -603,7 +603,7 @@ namespace Finanzmanager.ViewModel.Window
                 }
 
                 RootNode.Initialize(RootNode);
-                RootNode.Sort(Recursively: true, DeepSort: true);
+                RootNode.Sort();
 
                 // The root node is always the single item at index 0. Other methods rely on
                 // AccountTreeView[0] when they sort and insert.
@@ -708,7 +708,7 @@ namespace Finanzmanager.ViewModel.Window
         {
             DeleteTreeItem(NewTreeItem.Tag, TreeNodes);
 
-            TreeItem ParentNode = TreeItem.FindByProperty(property: "Tag", value: Category.UniqueKey, Nodes: TreeNodes);
+            TreeItem ParentNode = TreeItem.FindByProperty("Tag", Category.UniqueKey, TreeNodes);
 
             if (ParentNode != null)
             {

@@ -6,6 +6,7 @@ using Finanzmanager.Classes.Functions;
 using Finanzmanager.Controller;
 using Finanzmanager.DataAccess;
 using Finanzmanager.Model;
+using BankAccount = Finanzmanager.Model.BankAccount;
 using Finanzmanager.Utilities.CustomTypes;
 using Microsoft.Practices.Unity;
 

@@ -1,5 +1,4 @@
 using Finanzmanager.Classes.Helper.View;
-using Finanzmanager.Classes.Helper.View.Interface;
 using Finanzmanager.Model;
 using Finanzmanager.Model.Base;
 using Finanzmanager.Utilities;

@@ -1,7 +1,6 @@
 using Finanzmanager.Classes.Functions;
 using Finanzmanager.Classes.Helper;
 using Finanzmanager.Classes.Helper.View;
-using Finanzmanager.Classes.Helper.View.Interface;
 using Finanzmanager.DataAccess;
 using Finanzmanager.Model;
 using Finanzmanager.Model.Base;

@@ -160,13 +160,13 @@ namespace Finanzmanager.ViewModel.Window
             Commands.Clear();
             AttachedCommands.Clear();
 
-            Commands.Add("BtnNew", new Utilities.CustomTypes.Command("BtnNew", lng.GetValue("ManageVirtualFolders", "Create"), new RelayCommand(CommandFired)));
+            Commands.Add("BtnNew", new Utilities.CustomTypes.Command("BtnNew", lng.GetValue("ManageVirtualFolders", "Create", "Neu"), new RelayCommand(CommandFired)));
 
-            Commands.Add("BtnSave", new Utilities.CustomTypes.Command("BtnSave", lng.GetValue("Global", "BtnSave"), new RelayCommand(CommandFired, o => CanSave)));
+            Commands.Add("BtnSave", new Utilities.CustomTypes.Command("BtnSave", lng.GetValue("Global", "BtnSave", "Speichern"), new RelayCommand(CommandFired, o => CanSave)));
 
-            Commands.Add("BtnCancel", new Utilities.CustomTypes.Command("BtnCancel", lng.GetValue("Global", "BtnCancel"), new RelayCommand(CommandFired, o => CanCancel)));
+            Commands.Add("BtnCancel", new Utilities.CustomTypes.Command("BtnCancel", lng.GetValue("Global", "BtnCancel", "Abbrechen"), new RelayCommand(CommandFired, o => CanCancel)));
 
-            Commands.Add("BtnDelete", new Utilities.CustomTypes.Command("BtnDelete", lng.GetValue("ManageVirtualFolders", "Delete"), new RelayCommand(CommandFired, o => SelectedVirtualFolder != null)));
+            Commands.Add("BtnDelete", new Utilities.CustomTypes.Command("BtnDelete", lng.GetValue("ManageVirtualFolders", "Delete", "Löschen"), new RelayCommand(CommandFired, o => SelectedVirtualFolder != null)));
 
             AttachedCommands.Add("TreeListViewMouseRightDown", new SimpleCommand { ExecuteDelegate = TreeListViewMouseRightDown, CanExecuteDelegate = o => VirtualFolderTreeView != null });
 
@@ -186,7 +186,7 @@ namespace Finanzmanager.ViewModel.Window
 
                     // Answering No aborts creating a new folder and keeps the unsaved edits. Yes
                     // discards them without saving.
-                    if (SelectedVirtualFolder != null && SelectedVirtualFolder.IsChanged && App.ShowMsgBox(lng.GetValue("ManageVirtualFolders", "SaveChangesBeforehand"), MessageBoxButton.YesNo, MessageBoxImage.Question) == MessageBoxResult.No) return;
+                    if (SelectedVirtualFolder != null && SelectedVirtualFolder.IsChanged && App.ShowMsgBox(lng.GetValue("ManageVirtualFolders", "SaveChangesBeforehand", "Die Änderungen wurden noch nicht gespeichert. Möchten Sie sie verwerfen?"), MessageBoxButton.YesNo, MessageBoxImage.Question) == MessageBoxResult.No) return;
 
                     SelectedVirtualFolder = new VirtualFolder();
                     break;
@@ -205,12 +205,12 @@ namespace Finanzmanager.ViewModel.Window
                                 // For a new folder, this runs before Insert, so the mapping is
                                 // written under the ID the folder has before it is saved.
                                 if (!IUContainer.Resolve<MetaDatabase>().UpdateLocalVirtualFolderMapping(SelectedVirtualFolder.ID, SelectedVirtualFolder.LocalMapping))
-                                    App.ShowMsgBox(lng.GetValue("ManageVirtualFolders", "ErrorWritingLocalMapping"), MessageBoxButton.OK, MessageBoxImage.Warning);
+                                    App.ShowMsgBox(lng.GetValue("ManageVirtualFolders", "ErrorWritingLocalMapping", "Die lokale Zuordnung konnte nicht gespeichert werden."), MessageBoxButton.OK, MessageBoxImage.Warning);
                             }
                             else
                             {
                                 if (!IUContainer.Resolve<MetaDatabase>().DeleteLocalVirtualFolderMapping(SelectedVirtualFolder.ID))
-                                    App.ShowMsgBox(lng.GetValue("ManageVirtualFolders", "ErrorDeletingLocalMapping"), MessageBoxButton.OK, MessageBoxImage.Warning);
+                                    App.ShowMsgBox(lng.GetValue("ManageVirtualFolders", "ErrorDeletingLocalMapping", "Die lokale Zuordnung konnte nicht gelöscht werden."), MessageBoxButton.OK, MessageBoxImage.Warning);
                             }
                         }
 
@@ -264,7 +264,7 @@ namespace Finanzmanager.ViewModel.Window
                     break;
 
                 case "BtnDelete":
-                    if (App.ShowMsgBox(lng.GetValue("ManageVirtualFolders", "DeleteVirtualFolder"), MessageBoxButton.YesNo, MessageBoxImage.Question) != MessageBoxResult.Yes) break;
+                    if (App.ShowMsgBox(lng.GetValue("ManageVirtualFolders", "DeleteVirtualFolder", "Möchten Sie den virtuellen Ordner wirklich löschen?"), MessageBoxButton.YesNo, MessageBoxImage.Question) != MessageBoxResult.Yes) break;
 
                     using (var main = IUContainer.Resolve<Main>())
                     {
@@ -285,7 +285,7 @@ namespace Finanzmanager.ViewModel.Window
                                 // "D:\Docs\a.pdf".
                                 byte[] FileByte = IUContainer.Resolve<Main>().Document.GetFileContent(doc.ID);
                                 string FileReal = Encoding.Unicode.GetString(FileByte);
-                                FileReal = Path.Combine(SelectedVirtualFolder.Path, FileReal.RemoveLeadingSlash());
+                                FileReal = Path.Combine(SelectedVirtualFolder.Path, Utilities.Common.RemoveLeadingSlash(FileReal));
 
                                 // Throwing here stops the loop part-way, so documents handled
                                 // earlier stay rewritten while the folder itself is not deleted.
@@ -331,7 +331,7 @@ namespace Finanzmanager.ViewModel.Window
                                 sfok = true;
                             }
                             else
-                                App.ShowMsgBox(lng.GetValue("ManageVirtualFolders", "SelectedFolderExists"), MessageBoxButton.OK, MessageBoxImage.Warning);
+                                App.ShowMsgBox(lng.GetValue("ManageVirtualFolders", "SelectedFolderExists", "Dieser Ordner ist bereits als virtueller Ordner angelegt."), MessageBoxButton.OK, MessageBoxImage.Warning);
                         }
                         else
                             sfok = true;

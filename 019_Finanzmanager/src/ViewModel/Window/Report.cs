@@ -22,6 +22,9 @@ using System.Xml.Linq;
 
 namespace Finanzmanager.ViewModel.Window
 {
+    using System;
+    using System.Collections.Generic;
+
     public class Report : ViewModelBase
     {
         private BackgroundWorker BGW = new BackgroundWorker();
@@ -1340,7 +1343,7 @@ namespace Finanzmanager.ViewModel.Window
 
                 // The children order is fixed: [0] booking overview, [1] annual report, [2]
                 // category charts. Other code indexes them by position.
-                var lSettings = new List<Finanzmanager.ViewModel.Control.TreeItem> { new Finanzmanager.ViewModel.Control.TreeItem(lng.GetValue("Report", "TrvSettings", "Einstellungen"), RootNode: false) { IsExpanded = true, IsChecked = false } };
+                var lSettings = new List<Finanzmanager.ViewModel.Control.TreeItem> { new Finanzmanager.ViewModel.Control.TreeItem(lng.GetValue("Report", "TrvSettings", "Einstellungen"), false) { IsExpanded = true, IsChecked = false } };
                 lTreeItem = lSettings[0];
 
                 lTreeItem.Children.Add(new Finanzmanager.ViewModel.Control.TreeItem(lng.GetValue("Report", "TrvEntriesOfMonth", ""), false) { Tag = "BookingOverview", IsChecked = false, IsExpanded = true, SelectedPriority = 1, PriorityVisible = Visibility.Visible, AvailablePriorities = new List<int>() { 1, 2, 3 } });
@@ -1379,7 +1382,7 @@ namespace Finanzmanager.ViewModel.Window
                 // GetSelectedColumns returns.
                 for (int i = 0; i < AvailableColumns.Count; i++)
                 {
-                    lTreeItem.Children.Last().Children.Add(new Finanzmanager.ViewModel.Control.TreeItem(AvailableColumns.Values.ElementAt(i), RootNode: false) { Tag = AvailableColumns.Keys.ElementAt(i), IsChecked = true });
+                    lTreeItem.Children.Last().Children.Add(new Finanzmanager.ViewModel.Control.TreeItem(AvailableColumns.Values.ElementAt(i), false) { Tag = AvailableColumns.Keys.ElementAt(i), IsChecked = true });
                 }
 
                 lTreeItem = lSettings[0].Children[1];
@@ -1439,7 +1442,7 @@ namespace Finanzmanager.ViewModel.Window
 
             if (ProgramSetting.HasValidLicense)
             {
-                lRootTreeItem = new Finanzmanager.ViewModel.Control.TreeItem(lng.GetValue("Global", "ColumnTags", "Tags"), RootNode: false)
+                lRootTreeItem = new Finanzmanager.ViewModel.Control.TreeItem(lng.GetValue("Global", "ColumnTags", "Tags"), false)
                 {
                     Tag = "Tags",
                     IsExpanded = false
@@ -1447,7 +1450,7 @@ namespace Finanzmanager.ViewModel.Window
 
                 foreach (var Tag in ProgramInfo.Tags.OrderBy(tag => tag.Name.ToLower()))
                 {
-                    var lTreeItem = new Finanzmanager.ViewModel.Control.TreeItem(Tag.Name, RootNode: false)
+                    var lTreeItem = new Finanzmanager.ViewModel.Control.TreeItem(Tag.Name, false)
                     {
                         IsChecked = false,
                         DataContext = Tag
@@ -1481,7 +1484,7 @@ namespace Finanzmanager.ViewModel.Window
         {
             TrvBankAccounts.Clear();
 
-            var lBankAccountFinanzmanager = new Finanzmanager.ViewModel.Control.TreeItem(lng.GetValue("Global", "Account", "Konto"), RootNode: false)
+            var lBankAccountFinanzmanager = new Finanzmanager.ViewModel.Control.TreeItem(lng.GetValue("Global", "Account", "Konto"), false)
             {
                 Tag = "0",
                 IsExpanded = true,
@@ -1499,14 +1502,14 @@ namespace Finanzmanager.ViewModel.Window
                 // The user tag "Name#ID" lets a rebuild find the previous tree and keep its
                 // checked accounts.
                 var lUserTag = $"{AllowedUser.Name}#{AllowedUser.ID}";
-                var lBankAccountGroupPerUser = new Finanzmanager.ViewModel.Control.TreeItem(AllowedUser.Name, RootNode: false) { Tag = lUserTag, IsExpanded = true, IsChecked = false, DataContext = AllowedUser };
+                var lBankAccountGroupPerUser = new Finanzmanager.ViewModel.Control.TreeItem(AllowedUser.Name, false) { Tag = lUserTag, IsExpanded = true, IsChecked = false, DataContext = AllowedUser };
 
                 Finanzmanager.ViewModel.Control.TreeItem lUserTreeItem = Finanzmanager.ViewModel.Control.TreeItem.FindByProperty("Tag", lUserTag, TrvBankAccounts, false);
                 var SelectedTreeItemTags = lUserTreeItem == null ? new List<int>() : GetSelectedTreeItemsTagValue<int>(lUserTreeItem.Children, true);
 
                 foreach (var lBankAccountGroup in lBankAccounts.Where(lBankAccount => lBankAccount.User.Equals(AllowedUser)).GroupBy(lBankAccount => lBankAccount.User))
                 {
-                    var lBankAccountGroupInactive = new Finanzmanager.ViewModel.Control.TreeItem(lng.GetValue("Global", "DeactivatedBankAccounts", "inaktive"), RootNode: false) { Tag = "0", IsExpanded = false, IsChecked = false };
+                    var lBankAccountGroupInactive = new Finanzmanager.ViewModel.Control.TreeItem(lng.GetValue("Global", "DeactivatedBankAccounts", "inaktive"), false) { Tag = "0", IsExpanded = false, IsChecked = false };
 
                     foreach (var lItem in lBankAccountGroup)
                     {
@@ -1514,7 +1517,7 @@ namespace Finanzmanager.ViewModel.Window
                         // they were checked before the rebuild.
                         bool IsChecked = lItem.IsActive || SelectedTreeItemTags.Contains(lItem.ID);
 
-                        var lTreeItem = new Finanzmanager.ViewModel.Control.TreeItem(lItem.Name, RootNode: false) { Tag = lItem.ID.ToString(), IsChecked = IsChecked, DataContext = lItem };
+                        var lTreeItem = new Finanzmanager.ViewModel.Control.TreeItem(lItem.Name, false) { Tag = lItem.ID.ToString(), IsChecked = IsChecked, DataContext = lItem };
 
                         if (lItem.IsActive)
                         {
@@ -1600,7 +1603,7 @@ namespace Finanzmanager.ViewModel.Window
 
                     // Only nodes with a non-empty tag that are not categories count. A duplicate
                     // tag makes Dictionary.Add throw and shows the warning.
-                    foreach (var Node in Finanzmanager.ViewModel.Control.TreeItem.GetSelectedNodes(true, lRootNode, RecursivCall: true))
+                    foreach (var Node in Finanzmanager.ViewModel.Control.TreeItem.GetSelectedNodes(true, lRootNode))
                     {
                         if (Node.Parent != null && !string.IsNullOrEmpty(Node.Tag) && !Node.IsCategory && !Node.IsRootNode)
                         {
@@ -1646,7 +1649,7 @@ namespace Finanzmanager.ViewModel.Window
                 {
                     List<string> ColumnNames = new List<string>();
 
-                    foreach (var Node in Finanzmanager.ViewModel.Control.TreeItem.GetSelectedNodes(true, lRootNode, RecursivCall: false))
+                    foreach (var Node in Finanzmanager.ViewModel.Control.TreeItem.GetSelectedNodes(true, lRootNode))
                     {
                         // Only direct children of the column group count as columns.
                         if (Node.Parent != null && !Node.IsCategory && !Node.IsRootNode && Node.Parent.Tag == "TreeItemColumnsBookingOverview" && Node.Tag != null)
@@ -1685,7 +1688,7 @@ namespace Finanzmanager.ViewModel.Window
                     // searched recursively.
                     if (TreeItemChild.IsChecked == true && !TreeItemChild.IsCategory)
                     {
-                        var lCategory = ProgramInfo.Categories.Find(lCategory => lCategory.UniqueKey == TreeItemChild.DataContext.UniqueKey);
+                        var lCategory = ProgramInfo.Categories.Find(lCategory => lCategory.UniqueKey == (TreeItemChild.DataContext as Category)?.UniqueKey);
                         if (lCategory != null) { SelectedCategories.Add(lCategory); }
                     }
 

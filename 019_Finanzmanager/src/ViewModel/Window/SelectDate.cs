@@ -1,4 +1,3 @@
-using Finanzmanager.UIServices.LNG;
 using System;
 using Finanzmanager.Utilities.CustomTypes;
 using Finanzmanager.Enums;

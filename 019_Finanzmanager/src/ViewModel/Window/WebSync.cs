@@ -12,10 +12,14 @@ using System.Collections.Generic;
 using System.Collections.ObjectModel;
 using System.Linq;
 using System.Windows;
+using Microsoft.Practices.Unity;
 using BankAccount = Finanzmanager.Model.BankAccount;
 
 namespace Finanzmanager.ViewModel.Window
 {
+	using System.Collections.Generic;
+	using System.Collections.ObjectModel;
+
 	/// <summary>
 	/// View model of the web sync window. Bookings are loaded from the web app into ImportBookings,
 	/// the user reviews them, and ImportAndSync writes the marked ones to the local database before
@@ -717,7 +721,7 @@ namespace Finanzmanager.ViewModel.Window
 
 				using (var Database = IUContainer.Resolve<Main>())
 				{
-					if (UserWebAppSettings.ContainsKey("last sync of all bookings") && UserWebAppSettings["last sync of all bookings"].IsDate() && UserWebAppSettings["last sync of all bookings"].ToString() != "01.01.0001")
+					if (UserWebAppSettings.ContainsKey("last sync of all bookings") && Utilities.Common.IsDate(UserWebAppSettings["last sync of all bookings"]) && UserWebAppSettings["last sync of all bookings"].ToString() != "01.01.0001")
 					{
 						BookingJournal = IUContainer.Resolve<Controller.MetaDatabase>().GetBookingJournal(DateTime.Parse(UserWebAppSettings["last sync of all bookings"].ToString()));
 						// When no journal entries exist since the last sync, there is nothing to

@@ -8,7 +8,6 @@ using System.Data;
 using System.IO;
 using Microsoft.Practices.Unity;
 using Finanzmanager.Contracts.Repository;
-using Finanzmanager.Contracts.Helper;
 using System.Windows;
 using Finanzmanager.Classes.Functions;
 

@@ -127,7 +127,7 @@ namespace Finanzmanager.Controller.Database.Tables
                 var ctble = IUContainer.Resolve<ITable>();
                 var xTable = IUContainer.Resolve<IXmlTableReader>();
                 Contracts.Publictypes.Xml.XmlTable Xmltable = null;
-                var SettingRep = IUContainer.Resolve<ProgramSetting>();
+                var SettingRep = IUContainer.Resolve<Repositories.ProgramSetting>();
 
                 Xmltable = xTable.GetTableSchema(SettingRep.XmlTableSchemaStream, SchemaKey);
 
@@ -259,7 +259,7 @@ namespace Finanzmanager.Controller.Database.Tables
                 var Connection = string.IsNullOrEmpty(Database) ? DatabaseInfo.GetConnectionString() : DatabaseInfo.GetConnectionString(Database, Password);
                 var tble = IUContainer.Resolve<ITable>();
                 var xTable = IUContainer.Resolve<IXmlTableReader>();
-                var settingrespo = IUContainer.Resolve<ProgramSetting>();
+                var settingrespo = IUContainer.Resolve<Repositories.ProgramSetting>();
 
                 var XmlTable = new List<Contracts.Publictypes.Xml.XmlTable>();
 

@@ -3,12 +3,8 @@ using System.Security.Cryptography;
 using System.Windows.Controls;
 using System.Windows.Controls.Primitives;
 
-using FM.AES;
 using System.Windows;
-using FM.Contracts.UI.Services;
-using FM.Contracts.Helper;
 using Microsoft.Practices.Unity;
-using FM.Contracts.ControllerContracts;
 
 namespace Finanzmanager.View.Usercontrol.Backstage
 {

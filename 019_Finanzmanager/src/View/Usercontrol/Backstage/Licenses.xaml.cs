@@ -1,4 +1,3 @@
-using Finanzmanager.Resources;
 using System.IO;
 using System.Reflection;
 using System.Text;

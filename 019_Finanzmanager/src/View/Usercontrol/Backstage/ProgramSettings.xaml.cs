@@ -2,7 +2,6 @@ namespace Finanzmanager.View.Usercontrol.Backstage
 {
     using Classes;
     using Classes.Functions;
-    using Classes.Helper.String;
     using Classes.Helper.View;
     using Controller;
     using DevExpress.Xpf.Bars;

@@ -4,7 +4,6 @@ using System.Windows;
 using Modul = Finanzmanager.Properties.Settings;
 using DevExpress.Xpf.Docking;
 using DevExpress.Xpf.Docking.Base;
-using Finanzmanager.Classes.Helper.ExtensionMethods;
 using Finanzmanager.ViewModel;
 
 namespace Finanzmanager.View.Usercontrol.Workspace

@@ -1,10 +1,5 @@
-using Caliburn.Micro;
 using DevExpress.Xpf.Ribbon;
-using FM.Contracts.Helper;
-using FM.Model;
-using Finanzmanager.View.Windows;
 using Finanzmanager.ViewModel;
-using Finanzmanager.ViewModel.CustomEventArgs;
 using System.Windows;
 using System.Windows.Controls;
 using System.Windows.Controls.Primitives;

@@ -18,6 +18,8 @@ using Finanzmanager.Utilities;
 using Finanzmanager.Utilities.CustomTypes;
 using Finanzmanager.View.Window;
 using Finanzmanager.ViewModel.Window;
+using Common = Finanzmanager.Classes.Functions.Common;
+using PasswordBox = Finanzmanager.ViewModel.Window.PasswordBox;
 
 namespace Finanzmanager.ViewModel.Usercontrol.Backstage
 {
@@ -172,7 +174,7 @@ namespace Finanzmanager.ViewModel.Usercontrol.Backstage
 
         public string DatabaseVersion => (DatabaseInfo != null) ? DatabaseInfo.Database.Version.ToString() : "";
 
-        public string DatabaseSize => Common.GetFileSize(DatabaseInfo.File);
+        public string DatabaseSize => Utilities.Common.GetFileSize(DatabaseInfo.File);
 
         public string ProtectedMessage => (IsProtected) ? lng.GetValue("Database", "DatabaseProteced", "Datenbank ist passwortgeschützt!") : lng.GetValue("Database", "DatabaseNotProtected", "Datenbank nicht passwortgeschützt!");
 

@@ -8,6 +8,7 @@ using Microsoft.Practices.Unity;
 using System;
 using System.Diagnostics;
 using System.IO;
+using Common = Finanzmanager.Classes.Functions.Common;
 
 namespace Finanzmanager.ViewModel.Usercontrol.Backstage
 {
@@ -149,7 +150,7 @@ namespace Finanzmanager.ViewModel.Usercontrol.Backstage
                         }
                         if (Activated)
                         {
-                            using (var ProgramSettings1 = Resolve<Model.ProgramSettings>(new ParameterOverride("name", "ProgramSettings"), new ParameterOverride("preRender", false), new ParameterOverride("unityContainer", IUContainer)))
+                            using (var ProgramSettings1 = Resolve<ProgramSettings>(new ParameterOverride("name", "ProgramSettings"), new ParameterOverride("preRender", false), new ParameterOverride("unityContainer", IUContainer)))
                             {
                                 // The licence flag is set on the shared settings, and the
                                 // dashboard is enabled through a separately resolved settings

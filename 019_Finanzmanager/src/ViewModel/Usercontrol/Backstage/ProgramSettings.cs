@@ -13,6 +13,8 @@ using System.ComponentModel;
 using System.Threading.Tasks;
 using System.Windows;
 using System.Windows.Media;
+using ProgramSetting = Finanzmanager.Repositories.ProgramSetting;
+using RegularBooking = Finanzmanager.Controller.RegularBooking;
 
 namespace Finanzmanager.ViewModel.Usercontrol.Backstage
 {

@@ -1,14 +1,16 @@
+using Finanzmanager.CustomTypes;
+
 namespace Finanzmanager.ViewModel.Usercontrol.Workspace
 {
     using Controller;
     using Finanzmanager.Classes.Functions;
     using Finanzmanager.Classes.Helper.View;
-    using Finanzmanager.CustomTypes;
     using Finanzmanager.DataAccess;
     using Finanzmanager.Enums;
     using Finanzmanager.Model;
     using Finanzmanager.Model.Base;
     using Finanzmanager.Utilities.CustomTypes;
+    using Microsoft.Practices.Unity;
     using System;
     using System.Collections.Generic;
     using System.Collections.ObjectModel;
@@ -22,6 +24,9 @@ namespace Finanzmanager.ViewModel.Usercontrol.Workspace
     using System.Windows.Input;
     using System.Windows.Media;
     using EventArgs = System.EventArgs;
+    using BankAccount = Finanzmanager.Model.BankAccount;
+    using RegularBooking = Finanzmanager.Controller.RegularBooking;
+    using GridSummaryItem = Finanzmanager.ViewModel.Control.GridSummaryItem;
 
     public class Bookings : WorkspaceBase
     {
@@ -664,7 +669,7 @@ namespace Finanzmanager.ViewModel.Usercontrol.Workspace
 
                 UIController.ShowDialog(VM);
 
-                if (VM.DialogResult == WindowResults.OK)
+                if (VM.DialogResult == WindowResults.Ok)
                 {
                     // The reload here runs on the calling thread, unlike the background reloads
                     // elsewhere.
@@ -1135,7 +1140,7 @@ namespace Finanzmanager.ViewModel.Usercontrol.Workspace
                     Output.Label = lng.GetValue("Global", "Carryover", "Übertrag Vormonat");
                     // Zero or a non-numeric value gets the expenditure colour. Only a strictly
                     // positive value gets the revenue colour.
-                    Output.Color = Finanzmanager.Utilities.Common.IsNumeric(Output.Value) && Convert.ToDecimal(Output.Value) > 0 ? ProgramSetting.RevenueColor : ProgramSetting.ExpenditureColor;
+                    Output.Color = (Color)(Finanzmanager.Utilities.Common.IsNumeric(Output.Value) && Convert.ToDecimal(Output.Value) > 0 ? ProgramSetting.RevenueColor : ProgramSetting.ExpenditureColor);
                 }
                 else
                 {
@@ -1152,7 +1157,7 @@ namespace Finanzmanager.ViewModel.Usercontrol.Workspace
 
                     Output.Value = Amount;
                     Output.Label = lng.GetValue("Global", "Total", "Gesamtwert");
-                    Output.Color = Finanzmanager.Utilities.Common.IsNumeric(Output.Value) && Convert.ToDecimal(Output.Value) > 0 ? ProgramSetting.RevenueColor : ProgramSetting.ExpenditureColor;
+                    Output.Color = (Color)(Finanzmanager.Utilities.Common.IsNumeric(Output.Value) && Convert.ToDecimal(Output.Value) > 0 ? ProgramSetting.RevenueColor : ProgramSetting.ExpenditureColor);
                 }
             }
             catch (Exception e)

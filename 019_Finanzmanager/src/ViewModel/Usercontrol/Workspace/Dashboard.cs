@@ -1,8 +1,8 @@
+using Finanzmanager.CustomTypes;
+
 namespace Finanzmanager.ViewModel.Usercontrol.Workspace
 {
     using Finanzmanager.Classes.Functions.Converter;
-    using Finanzmanager.Classes.Functions.IcoBitmapFrame;
-    using Finanzmanager.CustomTypes;
     using Finanzmanager.Model;
     using Finanzmanager.Utilities;
     using Finanzmanager.ViewModel.Control;

@@ -9,18 +9,12 @@ using Finanzmanager.Classes.Functions;
 using DevExpress.Xpf.Core;
 using System.Data;
 using System.IO;
-using FM.Model;
-using FM.Contracts;
-using FM.DataAccess;
-using FM.Utilities;
-using FM.ACB.Model;
-using FM.ACB.Service;
 using System.Windows.Data;
 using System.Windows.Controls;
 using System.Windows.Media;
 using System.Windows.Threading;
 using Visifire.Charts;
-using Finanzmanager.ViewModel.Usercontrol.Bs;
+using Converter = Finanzmanager.Classes.Functions.Converter;
 
 namespace Finanzmanager.ViewModel.Usercontrol.Workspace
 {

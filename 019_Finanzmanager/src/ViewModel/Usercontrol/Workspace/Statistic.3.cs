@@ -1,12 +1,7 @@
-using Caliburn.Micro;
 using DevExpress.Xpf.Charts;
 using Finanzmanager.Classes.Functions.Converter;
-using Finanzmanager.Classes.Functions.Overall.Financial;
-using Finanzmanager.Events;
-using Finanzmanager.Messages;
 using Finanzmanager.Model;
 using Finanzmanager.ViewModel.Control;
-using Finanzmanager.ViewMOdel.Overall;
 using Microsoft.Practices.Unity;
 using System;
 using System.Collections.Generic;
@@ -15,7 +10,6 @@ using System.Windows;
 using System.Windows.Data;
 using System.Windows.Media;
 using Visifire.Charts;
-using AcbControl = ACB.Control;
 
 namespace Finanzmanager.ViewModel.Usercontrol.Workspace
 {

@@ -1,5 +1,4 @@
 using System;
-using System.Collections.Generic;
 using System.Linq;
 using System.Windows;
 using System.Windows.Data;
@@ -23,6 +22,7 @@ using DataPoint = Visifire.Charts.DataPoint;
 
 namespace Finanzmanager.ViewModel.Usercontrol.Workspace
 {
+	using System.Collections.Generic;
 	////////
 	///<summary>Display the statistic control of the program in the Workspace.</summary>
 	public partial class Statistic : WorkspaceBase

@@ -31,13 +31,13 @@ namespace Finanzmanager.ViewModel.Usercontrol.Workspace
                 // checked before the rebuild.
                 var IsChecked = InitialSelectTreeItems || CategoriesWithID.Contains(Category.ID);
                 var P         = new Control.TreeItem(Category.Name) { IsChecked = IsChecked, Tag = Category.ID.ToString(), IsExpanded = false, DataContext = Category };
-                P.BindEvent(this, "CheckedChanged", TreeItemCheckChanged);
+                P.BindEvent(this, "CheckedChanged", TreeItemCheckChanged, false);
 
                 foreach (Model.Category C in Category.Children)
                 {
                     IsChecked = InitialSelectTreeItems || CategoriesWithID.Contains(C.ID);
                     P.Children.Add(new Control.TreeItem(C.Name) { IsChecked = IsChecked, Tag = C.ID.ToString(), DataContext = C });
-                    P.Children.Last().BindEvent(this, "CheckedChanged", TreeItemCheckChanged);
+                    P.Children.Last().BindEvent(this, "CheckedChanged", TreeItemCheckChanged, false);
                 }
                 TreeItem.Children.Add(P);
             }
@@ -76,7 +76,7 @@ namespace Finanzmanager.ViewModel.Usercontrol.Workspace
             TreeItem.VerifyCheckStateAccordingToChilds();
             // Here the handler is bound on the root only, unlike the category tree, where each
             // item gets it.
-            TreeItem.BindEvent(this, "CheckedChanged", TreeItemCheckChanged);
+            TreeItem.BindEvent(this, "CheckedChanged", TreeItemCheckChanged, false);
             TrvUsers.Add(TreeItem);
 
             _PreventEventCheckedChanged = false;
@@ -99,7 +99,7 @@ namespace Finanzmanager.ViewModel.Usercontrol.Workspace
             }
 
             TreeItem.VerifyCheckStateAccordingToChilds();
-            TreeItem.BindEvent(this, "CheckedChanged", TreeItemCheckChanged);
+            TreeItem.BindEvent(this, "CheckedChanged", TreeItemCheckChanged, false);
             TrvTags.Add(TreeItem);
 
             _PreventEventCheckedChanged = false;

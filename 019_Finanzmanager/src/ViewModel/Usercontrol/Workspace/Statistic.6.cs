@@ -1,5 +1,4 @@
 using Finanzmanager.DataAccess;
-using Finanzmanager.DataAccess.Contract.Table.Filters;
 using Finanzmanager.Model;
 using Finanzmanager.Utilities;
 using Finanzmanager.ViewModel.Control;
@@ -230,7 +229,7 @@ namespace Finanzmanager.ViewModel.Usercontrol.Workspace
                 List<ChartValue> lChartValues = new List<ChartValue>();
                 // Only categories whose parent is selected in the tree and which carry values are
                 // evaluated; a selected node itself is not.
-                foreach (var cat in ProgramInfo.Categories.FindAll(C => !C.IsNodeWithoutValue && SelectedCategoryIDs.Contains(C.ParentKeyID)))
+                foreach (var cat in ProgramInfo.Categories.FindAll(C => C.isChild && SelectedCategoryIDs.Contains(C.ParentID)))
                 {
                     List<ChartValue> ChartValuesOfCategory = new List<ChartValue>();
                     for (int year = CalculateFrom.Year; year <= CalculateUntil.Year; year++)
@@ -260,7 +259,7 @@ namespace Finanzmanager.ViewModel.Usercontrol.Workspace
                                 // February 2024. A booking with a time later than midnight on that
                                 // day would fall outside the check.
                                 DateTime eDate = new DateTime(year, month, DateTime.DaysInMonth(xValue.Year, month));
-                                foreach (var booking in Basis4Calculation.FindAll(B => B.CategoryID == cat.ID && B.Date >= sDate && B.Date <= eDate))
+                                foreach (var booking in Basis4Calculation.FindAll(B => B.Category?.ID == cat.ID && B.Date >= sDate && B.Date <= eDate))
                                 {
                                     if (ProgramSetting.ConsiderOffsetBookings || !booking.IsOffsetBooking)
                                     {

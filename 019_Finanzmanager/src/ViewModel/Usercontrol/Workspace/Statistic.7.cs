@@ -1,12 +1,9 @@
 using DevExpress.Xpf.Charts;
 using Finanzmanager.Classes.Functions;
 using Finanzmanager.DataAccess;
-using Finanzmanager.DataAccess.Global.ORM;
 using Finanzmanager.Model;
 using Finanzmanager.Model.Base;
-using Finanzmanager.ResX;
 using Finanzmanager.Utilities;
-using Finanzmanager.Utilities.DevExpressHelper;
 using Finanzmanager.ViewModel.Control;
 using Microsoft.Practices.Unity;
 using Newtonsoft.Json;
@@ -232,7 +229,7 @@ namespace Finanzmanager.ViewModel.Usercontrol.Workspace
                                     // The filled months before CalculateFrom were needed only to
                                     // carry the balance forward.
                                     var Quarter = new List<ChartValue>(BankAccountChartValue.ToList().FindAll(ChartValue => Convert.ToDateTime(ChartValue.XValue) >= BalancesStart && Convert.ToDateTime(ChartValue.XValue) <= BalancesEnd));
-                                    int maxValueTimeline = (CalculateUntil.Year - Convert.ToInt32(BankAccountChartValue.Key)) * 4;
+                                    int maxValueTimeline = (CalculateUntil.Year - Convert.ToDateTime(BankAccountChartValue.Key).Year) * 4;
                                     if (SelectedValueInterval == EValueInterval.Quarter)
                                     {
                                         // These are the slots for Q1 to Q4 in order. Slots left
@@ -244,22 +241,22 @@ namespace Finanzmanager.ViewModel.Usercontrol.Workspace
                                             switch (Finanzmanager.Utilities.Common.GetQuarter(Convert.ToDateTime(chartvalue.XValue)))
                                             {
                                                 case 1:
-                                                    chartvalue.AxisXLabel = "Q1 " + chartvalue.XValue.Year;
+                                                    chartvalue.AxisXLabel = "Q1 " + Convert.ToDateTime(chartvalue.XValue).Year;
                                                     chartvalue.XValue = TimelineMaxValue - maxValueTimeline + 1;
                                                     ChartValuesInQuarter[0] = chartvalue;
                                                     continue;
                                                 case 2:
-                                                    chartvalue.AxisXLabel = "Q2 " + chartvalue.XValue.Year;
+                                                    chartvalue.AxisXLabel = "Q2 " + Convert.ToDateTime(chartvalue.XValue).Year;
                                                     chartvalue.XValue = TimelineMaxValue - maxValueTimeline + 2;
                                                     ChartValuesInQuarter[1] = chartvalue;
                                                     continue;
                                                 case 3:
-                                                    chartvalue.AxisXLabel = "Q3 " + chartvalue.XValue.Year;
+                                                    chartvalue.AxisXLabel = "Q3 " + Convert.ToDateTime(chartvalue.XValue).Year;
                                                     chartvalue.XValue = TimelineMaxValue - maxValueTimeline + 3;
                                                     ChartValuesInQuarter[2] = chartvalue;
                                                     continue;
                                                 case 4:
-                                                    chartvalue.AxisXLabel = "Q4 " + chartvalue.XValue.Year;
+                                                    chartvalue.AxisXLabel = "Q4 " + Convert.ToDateTime(chartvalue.XValue).Year;
                                                     chartvalue.XValue = TimelineMaxValue - maxValueTimeline + 4;
                                                     ChartValuesInQuarter[3] = chartvalue;
                                                     continue;

@@ -67,7 +67,7 @@ namespace Finanzmanager.ViewModel.Usercontrol.Workspace
                         }
                         else
                         {
-                            lXValue = string.Format("Q{0} {1}", lQuarter, lChartValue.XValue.Year);
+                            lXValue = string.Format("Q{0} {1}", lQuarter, Convert.ToDateTime(lChartValue.XValue).Year);
                         }
 
                         // Entries are matched by their x value, so every value of the same quarter

@@ -10,7 +10,11 @@ namespace Finanzmanager.ViewModel.Usercontrol.Workspace
          /// their numbers.
          /// </summary>
          Quarter,
-         Year
+         Year,
+         /// <summary>
+         /// CalculateBankAccounts names the monthly interval None.
+         /// </summary>
+         None = Month
       };
 
       private enum EWorkerJob

@@ -1,19 +1,13 @@
-using ACB.Core.Logging;
 using DevExpress.Data;
 using DevExpress.Xpf.Grid;
 using Finanzmanager.Classes;
 using Finanzmanager.Classes.Functions;
 using Finanzmanager.CustomTypes;
-using Finanzmanager.Enumerations;
 using Finanzmanager.Model;
-using Finanzmanager.View.Ucl.Workspace;
 using Finanzmanager.ViewModel.CategoryStatistic;
-using Finanzmanager.ViewModel.Command;
 using Finanzmanager.ViewModel.Control;
-using FM.Utilities;
 using Microsoft.Practices.Unity;
 using System;
-using System.Collections.Generic;
 using System.Linq;
 using System.Threading.Tasks;
 using System.Windows;
@@ -21,6 +15,7 @@ using System.Windows.Media;
 using Visifire.Charts;
 namespace Finanzmanager.ViewModel.Usercontrol.Workspace
 {
+    using System.Collections.Generic;
     /// <summary>
     /// Statistik-Workspace Viewmodel
     /// </summary>
@@ -117,6 +112,10 @@ namespace Finanzmanager.ViewModel.Usercontrol.Workspace
         /// Attribut für die Eigenschaft ShowChartLegend
         /// </summary>
         private bool _ShowChartLegend = true;
+        /// <summary>
+        /// Attribut für die Eigenschaft ShowCategoryDetailsView
+        /// </summary>
+        private bool _ShowCategoryDetailsView = false;
         /// <summary>
         /// Attribut für die Eigenschaft ShowChartValueLabels
         /// </summary>
@@ -241,6 +240,8 @@ namespace Finanzmanager.ViewModel.Usercontrol.Workspace
             {
                 _CategoryStatisticSummary = value;
                 OnPropertyChanged("CategoryStatisticSummary");
+                // A clicked category opens its details, a discarded summary closes them.
+                ShowCategoryDetailsView = value != null;
             }
         }
         /// <summary>
@@ -488,6 +489,20 @@ namespace Finanzmanager.ViewModel.Usercontrol.Workspace
                 if (_ShowChartLegend == value) { return; }
                 _ShowChartLegend = value;
                 OnPropertyChanged("ShowChartLegend");
+            }
+        }
+        /// <summary>
+        /// Property für Eigenschaft ShowCategoryDetailsView: the view shows the details of
+        /// CategoryStatisticSummary while this is true.
+        /// </summary>
+        public bool ShowCategoryDetailsView
+        {
+            get { return _ShowCategoryDetailsView; }
+            set
+            {
+                if (_ShowCategoryDetailsView == value) { return; }
+                _ShowCategoryDetailsView = value;
+                OnPropertyChanged("ShowCategoryDetailsView");
             }
         }
         #endregion Properties

@@ -1,23 +1,17 @@
-using DevExpress.Data.Linq;
 using DevExpress.Mvvm;
 using DevExpress.Xpf.Charts;
 using DevExpress.Xpf.Grid;
 using DevExpress.Xpf.Printing;
 using Finanzmanager.Contracts;
-using Finanzmanager.Contracts.Exceptions;
-using Finanzmanager.Contracts.Models;
 using Finanzmanager.Controller;
-using Finanzmanager.Controller.Base;
 using Finanzmanager.CustomTypes;
 using Finanzmanager.DataAccess;
-using Finanzmanager.Enumerations;
 using Finanzmanager.Model;
 using Finanzmanager.Model.Base;
 using Finanzmanager.ViewModel.CategoryStatistic;
 using Finanzmanager.ViewModel.Control;
 using Microsoft.Practices.Unity;
 using System;
-using System.Collections.Generic;
 using System.ComponentModel;
 using System.Linq;
 using System.Windows;
@@ -28,6 +22,8 @@ using Window = DevExpress.Xpf.Core.ThemedWindow;
 
 namespace Finanzmanager.ViewModel.Usercontrol.Workspace
 {
+    using System.Collections.Generic;
+    using EventArgs = System.EventArgs;
     public partial class Statistic : WorkspaceBase
     {
         #region METHODS

@@ -1,10 +1,9 @@
 using Finanzmanager.Classes.Functions;
-using Finanzmanager.CustomTypes;
+using MonthTotal = Finanzmanager.CustomTypes.MonthTotal;
 using Finanzmanager.DataAccess;
 using Finanzmanager.Model;
 using Finanzmanager.Repositories;
 using Finanzmanager.Utilities;
-using Finanzmanager.ViewModel.Base;
 using Finanzmanager.ViewModel.Control;
 using Finanzmanager.ViewModel.Window;
 using Microsoft.Practices.Unity;
@@ -19,7 +18,6 @@ using System.Windows;
 using System.Windows.Data;
 using System.Windows.Input;
 using Visifire.Charts;
-using XmlOperations;
 
 namespace Finanzmanager.ViewModel.Usercontrol.Workspace
 {

@@ -24,6 +24,7 @@ using System.Windows;
 using System.Windows.Controls;
 using System.Windows.Input;
 using System.Xml.Linq;
+using Math = System.Math;
 
 namespace Finanzmanager.Import.CSV.View
 {

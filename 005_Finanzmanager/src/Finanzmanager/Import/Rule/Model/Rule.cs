@@ -1,5 +1,4 @@
 using Finanzmanager.Model;
-using FM.Utilities;
 using System;
 using System.Linq;
 using System.Collections.Generic;

@@ -860,9 +860,9 @@ namespace Finanzmanager.Import.Rule.ViewModel {
 				if (typeof(Delegate).IsAssignableFrom(type))
 					return false;
 				string tAssembly = type.Assembly.GetName().Name;
-				// Types from assemblies whose name begins with "FM." skip the framework checks;
-				// only their generic arguments are checked below.
-				if (!tAssembly.StartsWith("FM.")) {
+				// Types from assemblies whose name begins with "Finanzmanager." skip the framework
+				// checks; only their generic arguments are checked below.
+				if (!tAssembly.StartsWith("Finanzmanager.")) {
 					if (Array.IndexOf(AllowedAssemblies, tAssembly) < 0)
 						return false;
 					Type tDefinition = type.IsGenericType ? type.GetGenericTypeDefinition() : type;
