@@ -52,7 +52,7 @@ namespace Finanzmanager.Tests
 
         private static string SchemaFile()
         {
-            var lDir = new DirectoryInfo(AppDomain.CurrentDomain.BaseDirectory);
+            var lDir = new FileInfo(typeof(DataAccessTests).Assembly.Location).Directory;
             while (!Directory.Exists(Path.Combine(lDir.FullName, "019_Finanzmanager")))
                 lDir = lDir.Parent;
             return Path.Combine(lDir.FullName, "019_Finanzmanager", "src", "Resources", "Schemata", "Tables.xml");

@@ -38,7 +38,7 @@ namespace Finanzmanager.DataAccess.Contract.Table
         /// The list is passed by ref so the inserted bookings can be handed back to the caller.
         /// </summary>
         bool Insert(byte Month, ref List<Finanzmanager.Model.Booking> Bookings);
-        bool Insert(byte Month, Finanzmanager.Model.Booking Booking);
+        bool Insert(byte Month, Finanzmanager.Model.Booking Booking, bool RaiseJournalInfoEvent = true);
         bool Update(Finanzmanager.Model.Booking Booking, string Where);
         bool Delete(string Where);
 

@@ -930,7 +930,7 @@ namespace Finanzmanager.DataAccess.Controller.Table
         /// Unlike the list insert, UniqueID is kept when set and generated only when empty, and the
         /// new ID comes from the identity value returned by the insert.
         /// </summary>
-        public bool Insert(Byte Month, Model.Booking Booking)
+        public bool Insert(Byte Month, Model.Booking Booking, bool RaiseJournalInfoEvent = true)
         {
             try
             {
@@ -966,7 +966,7 @@ namespace Finanzmanager.DataAccess.Controller.Table
                     this.SaveTagRelations(Booking.ID, Model.TagRelation.EAssociatedItemType.Booking, Booking.Tags);
                 }
 
-                this.RaiseJournalInfoEventBooking(Booking, "");
+                if (RaiseJournalInfoEvent) this.RaiseJournalInfoEventBooking(Booking, "");
                 return true;
             }
             catch { throw; }
