@@ -1,4 +1,4 @@
-Imports Finanzmanager.DSU.Database
+Imports DSU.Database
 
 Namespace Finanzmanager.DSU.Version
     ''' <summary>
@@ -68,10 +68,10 @@ Namespace Finanzmanager.DSU.Version
                 Dim ValueUpdateOwn As New List(Of Contracts.Database.ITable.UpdateValues)
                 ' This condition matches every row with an ID, so existing KontoID values are
                 ' overwritten with "0" as well, also when this step runs again.
-                ValueUpdateOwn.Add(New Contracts.Database.ITable.UpdateValues With {.Where = "Where ID is not null",
+                ValueUpdateOwn.Add(New Contracts.Database.ITable.UpdateValues With {.Where = "ID is not null",
                                                                                    .Content = UpdateContentOwn})
 
-                Dim tblN As Contracts.Database.ITable = New Finanzmanager.Database.Table
+                Dim tblN As Contracts.Database.ITable = New Global.Database.Table
 
                 'Update Jahrestabellen
                 For Each tbl In DBI.GetYearTables(ConnectionString)
@@ -96,7 +96,7 @@ Namespace Finanzmanager.DSU.Version
         ''' </summary>
         Private Function SpaltenUpdate(ByVal ConnectionString As String, ByVal Tabelle As Contracts.Database.ITable.Table) As Boolean
             Try
-                Dim T As Contracts.Database.ITable = New Finanzmanager.Database.Table
+                Dim T As Contracts.Database.ITable = New Global.Database.Table
 
                 Dim DBI As New DatabaseInformation
                 If Not DBI.TableExists(ConnectionString, Tabelle.Name) Then Throw New Exception("Tabelle " & Tabelle.Name & " nicht vorhanden! Function[CheckDatabase]")
@@ -120,7 +120,7 @@ Namespace Finanzmanager.DSU.Version
             Try
                 'Alle Jahrestabellen durchgehen. Prüfen, ob der Monat stimmt / ggf. korrigieren!
                 Dim DBI As New DatabaseInformation
-                Dim DB As Contracts.Database.ITable = New Finanzmanager.Database.Table
+                Dim DB As Contracts.Database.ITable = New Global.Database.Table
 
                 Dim ds As DataSet
 

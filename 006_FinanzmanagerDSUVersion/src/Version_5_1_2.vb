@@ -1,5 +1,5 @@
 Imports Finanzmanager.Contracts.Database
-Imports Finanzmanager.DSU.Database
+Imports DSU.Database
 
 Namespace Finanzmanager.DSU.Version
     ''' <summary>
@@ -41,10 +41,10 @@ Namespace Finanzmanager.DSU.Version
                                                        .NewValue = False})
 
                 Dim ValueUpdateOwn As New List(Of Contracts.Database.ITable.UpdateValues)
-                ValueUpdateOwn.Add(New Contracts.Database.ITable.UpdateValues With {.Where = "Where ID is not null", _
+                ValueUpdateOwn.Add(New Contracts.Database.ITable.UpdateValues With {.Where = "ID is not null", _
                                                                                    .Content = UpdateContentOwn})
 
-                Dim tblN As Contracts.Database.ITable = New Finanzmanager.Database.Table
+                Dim tblN As Contracts.Database.ITable = New Global.Database.Table
 
                 'Update Laufende Einnahmen / Ausgaben
                 If Not tblN.UpdateLine(ConnectionString, New Contracts.Database.ITable.Table With {.Name = "laufende_Einnahmen"}, ValueUpdateOwn) Then Return False
@@ -62,7 +62,7 @@ Namespace Finanzmanager.DSU.Version
         ''' </summary>
         Private Function SpaltenUpdate(ByVal ConnectionString As String, ByVal Tabelle As Contracts.Database.ITable.Table) As Boolean
             Try
-                Dim T As Contracts.Database.ITable = New Finanzmanager.Database.Table
+                Dim T As Contracts.Database.ITable = New Global.Database.Table
 
                 Dim DBI As New DatabaseInformation
                 If Not DBI.TableExists(ConnectionString, Tabelle.Name) Then Throw New Exception("Tabelle " & Tabelle.Name & " nicht vorhanden! Function[CheckDatabase]")
