@@ -91,9 +91,49 @@ namespace DevExpress.Xpf.Bars
 
     public class BarButtonItem : BarItem { }
 
-    public class BarSubItem : BarItem { }
+    /// <summary>A sub menu; the stand-in shows the items made from ItemLinksSource in place of it, as a link container does.</summary>
+    public class BarSubItem : BarLinkContainerItem { }
 
-    public class BarLinkContainerItem : BarItem { }
+    /// <summary>A group of items shown in place of the container: the items made from ItemLinksSource by ItemTemplate.</summary>
+    public class BarLinkContainerItem : BarItem
+    {
+        public static readonly DependencyProperty ItemLinksSourceProperty = DependencyProperty.Register("ItemLinksSource", typeof(IEnumerable), typeof(BarLinkContainerItem));
+        public static readonly DependencyProperty ItemTemplateProperty = DependencyProperty.Register("ItemTemplate", typeof(DataTemplate), typeof(BarLinkContainerItem));
+
+        private readonly List<object> _Generated = new List<object>();
+
+        public IEnumerable ItemLinksSource { get => (IEnumerable)GetValue(ItemLinksSourceProperty); set => SetValue(ItemLinksSourceProperty, value); }
+        public DataTemplate ItemTemplate { get => (DataTemplate)GetValue(ItemTemplateProperty); set => SetValue(ItemTemplateProperty, value); }
+
+        /// <summary>
+        /// The items for the present source, made anew on each call. Each template root becomes a logical child of the
+        /// container, so bindings in the template can reach the elements around it.
+        /// </summary>
+        public IList<BarItem> CreateItems()
+        {
+            foreach (var lOld in _Generated) RemoveLogicalChild(lOld);
+            _Generated.Clear();
+            var lItems = new List<BarItem>();
+            if (ItemLinksSource == null || ItemTemplate == null) return lItems;
+            foreach (var lData in ItemLinksSource)
+            {
+                var lRoot = ItemTemplate.LoadContent();
+                if (lRoot is FrameworkElement lElement) lElement.DataContext = lData;
+                AddLogicalChild(lRoot);
+                _Generated.Add(lRoot);
+                var lItem = lRoot as BarItem ?? (lRoot as ContentControl)?.Content as BarItem;
+                if (lItem != null) lItems.Add(lItem);
+            }
+            return lItems;
+        }
+
+        public override FrameworkElement CreateVisual()
+        {
+            var lPanel = new StackPanel();
+            foreach (var lItem in CreateItems()) lPanel.Children.Add(lItem.CreateVisual());
+            return lPanel;
+        }
+    }
 
     public class BarStaticItem : BarItem
     {
@@ -167,6 +207,8 @@ namespace DevExpress.Xpf.Bars
     public class BarEditItemLink : BarItemLink { }
     public class BarStaticItemLink : BarItemLink { }
     public class BarSplitButtonItemLink : BarItemLink { }
+    public class BarLinkContainerItemLink : BarItemLink { }
+    public class BarSubItemLink : BarItemLink { }
 
     public class BarItemLinkCollection : ObservableCollection<BarItemLink> { }
 
@@ -381,7 +423,7 @@ namespace DevExpress.Xpf.Ribbon
                 lHeader.Children.Add(lButton);
             }
             var lGroupBox = new GroupBox { Header = lHeader, Margin = new Thickness(2), Content = BarManager.CreateLinkPanel(Owner, ItemLinks, Orientation.Horizontal) };
-            lGroupBox.SetBinding(UIElement.IsEnabledProperty, new Binding("IsEnabled"));
+            lGroupBox.SetBinding(UIElement.IsEnabledProperty, new Binding("IsEnabled") { Source = this });
             return lGroupBox;
         }
     }
@@ -399,6 +441,9 @@ namespace DevExpress.Xpf.Ribbon
     [ContentProperty("Pages")]
     public class RibbonPageCategory : FrameworkContentElement
     {
+        // The pages are logical children, so that their bindings work in the ribbon's data context.
+        public RibbonPageCategory() { Pages.CollectionChanged += (o, e) => { if (e.NewItems != null) foreach (RibbonPage lPage in e.NewItems) AddLogicalChild(lPage); }; }
+
         public string Caption { get; set; }
         public ObservableCollection<RibbonPage> Pages { get; } = new ObservableCollection<RibbonPage>();
     }
@@ -415,6 +460,7 @@ namespace DevExpress.Xpf.Ribbon
         {
             Template = Decorate(_Tabs);
             Loaded += (o, e) => Build();
+            Categories.CollectionChanged += (o, e) => { if (e.NewItems != null) foreach (RibbonPageCategory lCategory in e.NewItems) AddLogicalChild(lCategory); };
         }
 
         public ObservableCollection<RibbonPageCategory> Categories { get; } = new ObservableCollection<RibbonPageCategory>();

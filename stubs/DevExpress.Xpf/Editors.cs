@@ -71,12 +71,24 @@ namespace DevExpress.Xpf.Editors
 
     public abstract class ButtonInfoBase : FrameworkContentElement { }
 
-    /// <summary>A button beside an editor's text; its click raises Click.</summary>
+    /// <summary>A button beside an editor's text; its click raises Click and runs Command.</summary>
     public class ButtonInfo : ButtonInfoBase
     {
-        public ButtonInfo() { ClickCommand = new RelayCommand(() => Click?.Invoke(this, new RoutedEventArgs(ButtonBase.ClickEvent, this))); }
+        public static readonly DependencyProperty CommandProperty = DependencyProperty.Register("Command", typeof(ICommand), typeof(ButtonInfo));
+        public static readonly DependencyProperty CommandParameterProperty = DependencyProperty.Register("CommandParameter", typeof(object), typeof(ButtonInfo));
+
+        public ButtonInfo()
+        {
+            ClickCommand = new RelayCommand(() =>
+            {
+                Click?.Invoke(this, new RoutedEventArgs(ButtonBase.ClickEvent, this));
+                if (Command != null && Command.CanExecute(CommandParameter)) Command.Execute(CommandParameter);
+            });
+        }
 
         public GlyphKind GlyphKind { get; set; }
+        public ICommand Command { get => (ICommand)GetValue(CommandProperty); set => SetValue(CommandProperty, value); }
+        public object CommandParameter { get => GetValue(CommandParameterProperty); set => SetValue(CommandParameterProperty, value); }
         public ICommand ClickCommand { get; }
         public string GlyphText
         {
@@ -101,7 +113,11 @@ namespace DevExpress.Xpf.Editors
         public SpinStyle SpinStyle { get; set; }
     }
 
-    public class ButtonInfoCollection : ObservableCollection<ButtonInfoBase> { }
+    /// <summary>The buttons of an editor; each button is a logical child of the editor, so its bindings see the editor's data context.</summary>
+    public class ButtonInfoCollection : ObservableCollection<ButtonInfoBase>
+    {
+        internal ButtonInfoCollection(Action<object> AddLogicalChild) { CollectionChanged += (o, e) => { if (e.NewItems != null) foreach (var lButton in e.NewItems) AddLogicalChild(lButton); }; }
+    }
 
     internal class RelayCommand : ICommand
     {
@@ -126,10 +142,12 @@ namespace DevExpress.Xpf.Editors
 
         private bool _Syncing;
 
+        public TextEditBase() { Buttons = new ButtonInfoCollection(AddLogicalChild); }
+
         public object EditValue { get => GetValue(BaseEdit.EditValueProperty); set => SetValue(BaseEdit.EditValueProperty, value); }
         public bool IsTextEditable { get => (bool)GetValue(BaseEdit.IsTextEditableProperty); set => SetValue(BaseEdit.IsTextEditableProperty, value); }
         public string NullText { get => (string)GetValue(NullTextProperty); set => SetValue(NullTextProperty, value); }
-        public ButtonInfoCollection Buttons { get; } = new ButtonInfoCollection();
+        public ButtonInfoCollection Buttons { get; }
         public string DisplayText => Text;
 
         public event EditValueChangedEventHandler EditValueChanged { add => AddHandler(BaseEdit.EditValueChangedEvent, value); remove => RemoveHandler(BaseEdit.EditValueChangedEvent, value); }
@@ -217,7 +235,15 @@ namespace DevExpress.Xpf.Editors
         public object EditValue { get => GetValue(BaseEdit.EditValueProperty); set => SetValue(BaseEdit.EditValueProperty, value); }
     }
 
-    public class ProgressBarEdit : ProgressBar { }
+    /// <summary>A progress bar whose EditValue is its value.</summary>
+    public class ProgressBarEdit : ProgressBar
+    {
+        static ProgressBarEdit() { BaseEdit.AddEditValueOwner(typeof(ProgressBarEdit), (d, e) => ((ProgressBar)d).Value = Convert.ToDouble(e.NewValue)); }
+
+        public object EditValue { get => GetValue(BaseEdit.EditValueProperty); set => SetValue(BaseEdit.EditValueProperty, value); }
+
+        public event EditValueChangedEventHandler EditValueChanged { add => AddHandler(BaseEdit.EditValueChangedEvent, value); remove => RemoveHandler(BaseEdit.EditValueChangedEvent, value); }
+    }
 
     /// <summary>A combo box whose EditValue is the selected value (or item), with optional buttons on the right.</summary>
     public class LookUpEditBase : ComboBox
@@ -237,6 +263,8 @@ namespace DevExpress.Xpf.Editors
 
         private bool _Syncing;
 
+        public LookUpEditBase() { Buttons = new ButtonInfoCollection(AddLogicalChild); }
+
         public object EditValue { get => GetValue(BaseEdit.EditValueProperty); set => SetValue(BaseEdit.EditValueProperty, value); }
         public bool IsTextEditable { get => (bool)GetValue(BaseEdit.IsTextEditableProperty); set => SetValue(BaseEdit.IsTextEditableProperty, value); }
         public CriteriaOperator FilterCriteria { get => (CriteriaOperator)GetValue(FilterCriteriaProperty); set => SetValue(FilterCriteriaProperty, value); }
@@ -245,13 +273,16 @@ namespace DevExpress.Xpf.Editors
         public string ValueMember { get => SelectedValuePath; set => SelectedValuePath = value; }
         public bool IsPopupOpen { get => IsDropDownOpen; set => IsDropDownOpen = value; }
         public string DisplayText => Text;
-        public ButtonInfoCollection Buttons { get; } = new ButtonInfoCollection();
+        public ButtonInfoCollection Buttons { get; }
 
         public event RoutedEventHandler SelectedIndexChanged { add => AddHandler(SelectedIndexChangedEvent, value); remove => RemoveHandler(SelectedIndexChangedEvent, value); }
         public event EditValueChangedEventHandler EditValueChanged { add => AddHandler(BaseEdit.EditValueChangedEvent, value); remove => RemoveHandler(BaseEdit.EditValueChangedEvent, value); }
         public event RoutedEventHandler PopupOpened { add => AddHandler(BaseEdit.PopupOpenedEvent, value); remove => RemoveHandler(BaseEdit.PopupOpenedEvent, value); }
         public event ClosePopupEventHandler PopupClosed { add => AddHandler(BaseEdit.PopupClosedEvent, value); remove => RemoveHandler(BaseEdit.PopupClosedEvent, value); }
         public event ProcessNewValueEventHandler ProcessNewValue { add => AddHandler(ProcessNewValueEvent, value); remove => RemoveHandler(ProcessNewValueEvent, value); }
+
+        /// <summary>The editor the popup shows its items in, if it has one of its own.</summary>
+        internal virtual FrameworkElement PopupContent => null;
 
         public void ShowPopup() => IsDropDownOpen = true;
         public void CancelPopup() => IsDropDownOpen = false;
@@ -418,10 +449,11 @@ namespace DevExpress.Xpf.Editors.Settings
 
         public IEnumerable ItemsSource { get => (IEnumerable)GetValue(ItemsSourceProperty); set => SetValue(ItemsSourceProperty, value); }
         public bool IsTextEditable { get => (bool)GetValue(IsTextEditableProperty); set => SetValue(IsTextEditableProperty, value); }
+        public string DisplayMember { get; set; }
 
         internal override FrameworkElement CreateEditor(DependencyObject Owner)
         {
-            var lBox = new ComboBox { IsEditable = IsTextEditable };
+            var lBox = new ComboBox { IsEditable = IsTextEditable, DisplayMemberPath = DisplayMember };
             CopyBinding(lBox, ItemsControl.ItemsSourceProperty, ItemsSourceProperty);
             lBox.SetBinding(Selector.SelectedItemProperty, new Binding("EditValue") { Source = Owner, Mode = BindingMode.TwoWay });
             return lBox;
@@ -449,7 +481,7 @@ namespace DevExpress.Xpf.Editors.Popups
 
 namespace DevExpress.Xpf.Editors.Native
 {
-    /// <summary>What a look-up editor shows in its popup; the stand-in's combo boxes show a plain list, so no inner editor.</summary>
+    /// <summary>What a look-up editor shows in its popup: the grid of a LookUpEdit; a plain combo box has no inner editor.</summary>
     public class LookUpEditVisualClient
     {
         public FrameworkElement InnerEditor { get; internal set; }
@@ -457,7 +489,7 @@ namespace DevExpress.Xpf.Editors.Native
 
     public static class LookUpEditHelper
     {
-        public static LookUpEditVisualClient GetVisualClient(LookUpEditBase Editor) => new LookUpEditVisualClient();
+        public static LookUpEditVisualClient GetVisualClient(LookUpEditBase Editor) => new LookUpEditVisualClient { InnerEditor = Editor.PopupContent };
     }
 }
 

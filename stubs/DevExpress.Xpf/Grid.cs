@@ -220,6 +220,8 @@ namespace DevExpress.Xpf.Grid
         public static readonly DependencyProperty SelectionModeProperty = DependencyProperty.Register("SelectionMode", typeof(MultiSelectMode), typeof(DataControlBase),
             new PropertyMetadata(MultiSelectMode.None, (d, e) => ((DataControlBase)d).View?.RebuildColumns()));
         public static readonly DependencyProperty AutoGenerateColumnsProperty = DependencyProperty.Register("AutoGenerateColumns", typeof(AutoGenerateColumnsMode), typeof(DataControlBase));
+        /// <summary>A list bound here is kept equal to the selected rows.</summary>
+        public static readonly DependencyProperty SelectedItemsProperty = DependencyProperty.Register("SelectedItems", typeof(IList), typeof(DataControlBase));
         public static readonly RoutedEvent FilterChangedEvent = EventManager.RegisterRoutedEvent("FilterChanged", RoutingStrategy.Bubble, typeof(RoutedEventHandler), typeof(DataControlBase));
 
         private readonly ContentPresenter _Presenter = new ContentPresenter();
@@ -227,6 +229,10 @@ namespace DevExpress.Xpf.Grid
         private List<object> _VisibleRows = new List<object>();
         private readonly List<ColumnBase> _GroupColumns = new List<ColumnBase>();
         private bool _Generating;
+
+        /// <summary>A right click selects the row under the mouse before anything else handles it, so that what acts on the selected row means that row.</summary>
+        static DataControlBase() => EventManager.RegisterClassHandler(typeof(DataControlBase), PreviewMouseRightButtonDownEvent,
+            new MouseButtonEventHandler((o, e) => ((DataControlBase)o).View?.SelectRowAt(e.OriginalSource as DependencyObject)));
 
         protected DataControlBase()
         {
@@ -247,7 +253,7 @@ namespace DevExpress.Xpf.Grid
         public GridSortInfoCollection SortInfo { get; } = new GridSortInfoCollection();
 
         public int VisibleRowCount => _VisibleRows.Count;
-        public IList SelectedItems => View?.SelectedRows ?? new ArrayList();
+        public IList SelectedItems { get => View?.SelectedRows ?? new ArrayList(); set => SetValue(SelectedItemsProperty, value); }
         internal IList<object> VisibleRows => _VisibleRows;
         internal abstract IList<ColumnBase> ColumnList { get; }
 
@@ -308,7 +314,13 @@ namespace DevExpress.Xpf.Grid
             ItemsSourceChanged?.Invoke(this, new ItemsSourceChangedEventArgs(OldValue, NewValue));
         }
 
-        private void Source_CollectionChanged(object sender, NotifyCollectionChangedEventArgs e) { ReadSourceRows(); UpdateVisibleRows(); }
+        /// <summary>Shows the rows anew; a change made on another thread is shown on the grid's thread.</summary>
+        internal void Source_CollectionChanged(object sender, NotifyCollectionChangedEventArgs e)
+        {
+            if (!Dispatcher.CheckAccess()) { Dispatcher.BeginInvoke(new Action(() => Source_CollectionChanged(sender, e))); return; }
+            ReadSourceRows();
+            UpdateVisibleRows();
+        }
         private void Source_ListChanged(object sender, ListChangedEventArgs e) { ReadSourceRows(); UpdateVisibleRows(); }
 
         private void ReadSourceRows()
@@ -487,6 +499,11 @@ namespace DevExpress.Xpf.Grid
         internal void OnSelectionChanged(object Item)
         {
             if (!Equals(SelectedItem, Item)) SelectedItem = Item;
+            if (GetValue(SelectedItemsProperty) is IList lBound)
+            {
+                lBound.Clear();
+                foreach (var lRow in SelectedItems) lBound.Add(lRow);
+            }
             SelectionChanged?.Invoke(this, new GridSelectionChangedEventArgs());
         }
 
@@ -603,7 +620,7 @@ namespace DevExpress.Xpf.Grid
             _Grid.ContextMenuOpening += Grid_ContextMenuOpening;
             _Grid.MouseDoubleClick += Grid_MouseDoubleClick;
             // The row menu items take the view's data context, so their bindings work before a menu is opened.
-            RowCellMenuCustomizations.CollectionChanged += (o, e) => { if (e.NewItems != null) foreach (BarItem lItem in e.NewItems) AddLogicalChild(lItem); };
+            RowCellMenuCustomizations.CollectionChanged += (o, e) => { if (e.NewItems != null) foreach (FrameworkContentElement lItem in e.NewItems) AddLogicalChild(lItem); };
         }
 
         public DataControlBase DataControl { get; internal set; }
@@ -613,7 +630,8 @@ namespace DevExpress.Xpf.Grid
         public bool AllowEditing { get; set; } = true;
         public int FocusedRowHandle { get => (int)GetValue(FocusedRowHandleProperty); set => SetValue(FocusedRowHandleProperty, value); }
         public GridViewNavigationStyle NavigationStyle { get; set; }
-        public ObservableCollection<BarItem> RowCellMenuCustomizations { get; } = new ObservableCollection<BarItem>();
+        /// <summary>The row menu: items, and links that name items of the bar manager (a link container stands for the items it makes).</summary>
+        public ObservableCollection<FrameworkContentElement> RowCellMenuCustomizations { get; } = new ObservableCollection<FrameworkContentElement>();
         public ObservableCollection<BarItem> ColumnMenuCustomizations { get; } = new ObservableCollection<BarItem>();
         public DataTemplate FilterEditorTemplate { get; set; }
 
@@ -848,7 +866,7 @@ namespace DevExpress.Xpf.Grid
                 if (lRow == null) { e.Handled = true; return; }
                 if (!SelectedRows.Contains(lRow)) SelectRow(lRow);
                 lArgs.MenuType = GridMenuType.RowCell;
-                lArgs.Items = RowCellMenuCustomizations.ToList();
+                lArgs.Items = MenuItems(RowCellMenuCustomizations);
                 lArgs.TargetElement = new CellEditorBase { CellData = new GridCellData { Row = lRow, Column = lInfo.Column } };
             }
             ShowGridMenu?.Invoke(this, lArgs);
@@ -867,6 +885,25 @@ namespace DevExpress.Xpf.Grid
                 lMenu.Items.Add(lFilter);
             }
             if (lMenu.Items.Count == 0) e.Handled = true;
+        }
+
+        private List<BarItem> MenuItems(IEnumerable<FrameworkContentElement> Customizations)
+        {
+            var lItems = new List<BarItem>();
+            foreach (var lEntry in Customizations)
+            {
+                var lItem = lEntry as BarItem ?? (lEntry is BarItemLink lLink ? BarManager.FindItem(this, lLink.BarItemName) : null);
+                if (lItem is BarLinkContainerItem lContainer) lItems.AddRange(lContainer.CreateItems());
+                else if (lItem != null) lItems.Add(lItem);
+            }
+            return lItems;
+        }
+
+        /// <summary>Selects the row at the element, unless it is selected already.</summary>
+        internal void SelectRowAt(DependencyObject Element)
+        {
+            var lRow = DataControl?.GetRow(CalcHitInfo(Element).RowHandle);
+            if (lRow != null && !SelectedRows.Contains(lRow)) SelectRow(lRow);
         }
 
         private static ContextMenu FindMenu(DependencyObject Element)
@@ -958,16 +995,34 @@ namespace DevExpress.Xpf.Grid
         /// <summary>The property of a row that holds its child rows.</summary>
         public string ChildNodesPath { get; set; }
 
+        private readonly List<INotifyCollectionChanged> _WatchedChildren = new List<INotifyCollectionChanged>();
+
+        /// <summary>The rows, each followed by its child rows; a change of any child list shows the rows anew.</summary>
         internal List<object> WithChildNodes(IEnumerable<object> Rows)
+        {
+            foreach (var lList in _WatchedChildren) lList.CollectionChanged -= Children_CollectionChanged;
+            _WatchedChildren.Clear();
+            return AddChildNodes(Rows);
+        }
+
+        private List<object> AddChildNodes(IEnumerable<object> Rows)
         {
             var lRows = new List<object>();
             foreach (var lRow in Rows)
             {
                 lRows.Add(lRow);
-                if (DataControlBase.GetFieldValue(lRow, ChildNodesPath) is IEnumerable lChildren) lRows.AddRange(WithChildNodes(lChildren.Cast<object>()));
+                if (!(DataControlBase.GetFieldValue(lRow, ChildNodesPath) is IEnumerable lChildren)) continue;
+                if (lChildren is INotifyCollectionChanged lWatched)
+                {
+                    lWatched.CollectionChanged += Children_CollectionChanged;
+                    _WatchedChildren.Add(lWatched);
+                }
+                lRows.AddRange(AddChildNodes(lChildren.Cast<object>()));
             }
             return lRows;
         }
+
+        private void Children_CollectionChanged(object sender, NotifyCollectionChangedEventArgs e) => DataControl?.Source_CollectionChanged(sender, e);
 
         public void ExpandAllNodes()
         {
@@ -1015,6 +1070,26 @@ namespace DevExpress.Xpf.Grid.TreeList
 
 namespace DevExpress.Xpf.Grid.LookUp
 {
-    /// <summary>A look-up editor; the stand-in shows its items in a plain drop-down list.</summary>
-    public class LookUpEdit : Editors.LookUpEditBase { }
+    /// <summary>
+    /// A look-up editor; the stand-in shows its items in a plain drop-down list and keeps a grid of the same rows
+    /// whose selected row is the chosen item, as the popup grid of the editor.
+    /// </summary>
+    public class LookUpEdit : Editors.LookUpEditBase
+    {
+        private readonly GridControl _Grid = new GridControl();
+
+        internal override FrameworkElement PopupContent => _Grid;
+
+        protected override void OnItemsSourceChanged(IEnumerable oldValue, IEnumerable newValue)
+        {
+            base.OnItemsSourceChanged(oldValue, newValue);
+            _Grid.ItemsSource = newValue;
+        }
+
+        protected override void OnSelectionChanged(SelectionChangedEventArgs e)
+        {
+            _Grid.SelectedItem = SelectedItem;
+            base.OnSelectionChanged(e);
+        }
+    }
 }

@@ -1,11 +1,12 @@
 // Stand-in for the DevExpress WPF docking, navigation bar, chart, printing, property grid and document viewer
 // libraries (DevExpress.Xpf.Docking, .Docking.Base, .NavBar, .Charts, .Printing, .PropertyGrid,
 // .DocumentViewer.Reports.Native; DevExpress is not served here): layout items as plain WPF panels, the
-// navigation bar as expanders, empty chart, preview and property grid controls. Only the members the
-// application uses.
+// navigation bar as expanders, empty chart and preview controls, a property grid listing the selected object's
+// properties. Only the members the application uses.
 using System;
 using System.Collections.Generic;
 using System.Collections.ObjectModel;
+using System.Linq;
 using System.Drawing.Printing;
 using System.Windows;
 using System.Windows.Controls;
@@ -159,9 +160,19 @@ namespace DevExpress.Xpf.PropertyGrid
         public bool IsExpanded { get; set; }
     }
 
-    /// <summary>The stand-in shows no properties.</summary>
+    /// <summary>Shows the readable properties of SelectedObject, one "name: value" line each.</summary>
     public class PropertyGridControl : Control
     {
+        public static readonly DependencyProperty SelectedObjectProperty = DependencyProperty.Register("SelectedObject", typeof(object), typeof(PropertyGridControl),
+            new PropertyMetadata(null, (d, e) => ((PropertyGridControl)d)._Lines.ItemsSource = e.NewValue == null ? null
+                : System.ComponentModel.TypeDescriptor.GetProperties(e.NewValue).Cast<System.ComponentModel.PropertyDescriptor>().Select(p => p.DisplayName + ": " + p.GetValue(e.NewValue)).ToList()));
+
+        private readonly ItemsControl _Lines = new ItemsControl();
+
+        public PropertyGridControl() { Template = DevExpress.Xpf.Ribbon.RibbonControl.Decorate(_Lines); }
+
+        public object SelectedObject { get => GetValue(SelectedObjectProperty); set => SetValue(SelectedObjectProperty, value); }
+
         public event CustomExpandEventHandler CustomExpand;
     }
 }

@@ -22,7 +22,7 @@ Partial Public Class About
     ''' </summary>
     Public ReadOnly Property lngDict() As Dictionary(Of String, Dictionary(Of String, String))
         Get
-            Dim lngRepository = IUContainer.Resolve(Of Contracts.Repository.ILngRepository)()
+            Dim lngRepository = IUContainer.Resolve(Of Global.Contracts.Repository.ILngRepository)()
             Return lngRepository.Container
         End Get
     End Property

@@ -33,8 +33,8 @@ namespace Finanzmanager.View.Window
             if (e.Key == Key.Return && BtnApply.Command.CanExecute(null))
             {
                 e.Handled = true;
-                // The bound CommandParameter is passed so the command receives the current text of
-                // the box.
+                // The bound CommandParameter is passed so the command receives the key it is
+                // registered under; the text reaches the view model through the box's binding.
                 BtnApply.Command.Execute(BtnApply.CommandParameter);
             }
         }

@@ -4,6 +4,7 @@ namespace Finanzmanager.View.Window
     using DevExpress.Xpf.Core;
     using DevExpress.Xpf.Grid;
     using Finanzmanager.ViewModel.Control;
+    using System.Collections.Generic;
     using System.Text.RegularExpressions;
     using Finanzmanager.Model;
 
@@ -34,11 +35,14 @@ namespace Finanzmanager.View.Window
                                 // Exclude stays visible when the tag text is empty or has no
                                 // "action=exclude", so exactly one of the two entries is shown.
                                 menuItem.IsVisible = string.IsNullOrEmpty(cache.Tag.ToString()) || !Regex.IsMatch(cache.Tag.ToString(), @".*(action=exclude)+.*");
+                                // ChangeHashtagAction takes the action and the tag row.
+                                menuItem.CommandParameter = new List<object> { "exclude", cache };
                                 break;
                             case "BiChangeActionInclude":
                                 // The empty check keeps this the exact opposite of the exclude
                                 // condition above.
                                 menuItem.IsVisible = !string.IsNullOrEmpty(cache.Tag.ToString()) && Regex.IsMatch(cache.Tag.ToString(), @".*(action=exclude)+.*");
+                                menuItem.CommandParameter = new List<object> { "include", cache };
                                 break;
                             // Other menu entries keep their own visibility.
                             default: continue;

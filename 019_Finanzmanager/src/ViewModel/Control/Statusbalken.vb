@@ -31,7 +31,7 @@ Namespace Finanzmanager.ViewModel.Control
                 ' A non-blank message set through the setter takes precedence over the
                 ' repository's last backup. Before the container is injected this returns an empty
                 ' string.
-                Return If(Not (IsNothing(IUContainer)), IUContainer.Resolve(Of Repositories.Repository).Datenbank.LastBackup, "")
+                Return If(Not (IsNothing(IUContainer)), IUContainer.Resolve(Of Data.Repositories.Repository).Datenbank.LastBackup, "")
             End Get
             Set(ByVal value As String)
                 _BackupMessage = value
@@ -42,17 +42,17 @@ Namespace Finanzmanager.ViewModel.Control
             Get
                 ' Until the container is injected, this shows a fixed zero size instead of
                 ' resolving the repository.
-                Return If(Not (IsNothing(IUContainer)), IUContainer.Resolve(Of Repositories.Repository).Datenbank.Größe, "0.0Kb")
+                Return If(Not (IsNothing(IUContainer)), IUContainer.Resolve(Of Data.Repositories.Repository).Datenbank.Größe, "0.0Kb")
             End Get
         End Property
         Public ReadOnly Property DatabasePath() As String
             Get
-                Return If(Not (IsNothing(IUContainer)), IUContainer.Resolve(Of Repositories.Repository).Datenbank.Pfad, "")
+                Return If(Not (IsNothing(IUContainer)), IUContainer.Resolve(Of Data.Repositories.Repository).Datenbank.Pfad, "")
             End Get
         End Property
         Public ReadOnly Property DatabaseName() As String
             Get
-                Return If(Not (IsNothing(IUContainer)), IUContainer.Resolve(Of Repositories.Repository).Datenbank.Name, "")
+                Return If(Not (IsNothing(IUContainer)), IUContainer.Resolve(Of Data.Repositories.Repository).Datenbank.Name, "")
             End Get
         End Property
 #End Region

@@ -180,11 +180,11 @@ Public Class ManageDatabaseGeneral
                     Me.Datenbank.Passwort = WorkViewModel.Passwort
                     ' The new password is stored in encrypted form in the XML settings so it can
                     ' be read again later.
-                    Me.Datenbank.AESPasswortString = Me.IUContainer.Resolve(Of Contracts.AES.IAES)().ConvertStringToAES(WorkViewModel.Passwort, Me.Datenbank.MasterPW)
-                    Me.IUContainer.Resolve(Of Contracts.Xml.IXml)().XML_Wert_Speichern(My.Settings.XMLPath, "Finanzmanager/Einstellungen/Datenbank", "Key", Repository.Datenbank.AESPasswortString)
+                    Me.Datenbank.AESPasswortString = Me.IUContainer.Resolve(Of Global.Contracts.AES.IAES)().ConvertStringToAES(WorkViewModel.Passwort, Me.Datenbank.MasterPW)
+                    Me.IUContainer.Resolve(Of Global.Contracts.Xml.IXml)().XML_Wert_Speichern(My.Settings.XMLPath, "Finanzmanager/Einstellungen/Datenbank", "Key", Repository.Datenbank.AESPasswortString)
                 Catch ex As Exception
                     MsgBox(lng.GetValue("ManageDatabaseGeneral", "ChangePWError", "Beim Ändern des Datenbankpasswortes ist ein Fehler aufgetreten.") & vbCrLf & ex.Message, MsgBoxStyle.Exclamation)
-                    Application.GlobalExceptionHandler(Funktionen.CreateNewException("Class[ViewModelManageDatabaseGeneral] Function[ChangePassword]", ex))
+                    Application.GlobalExceptionHandler(Funktionen.Allgemeines.CreateNewException("Class[ViewModelManageDatabaseGeneral] Function[ChangePassword]", ex))
                 Finally
                     ' Re-reads the protection state whether or not the change worked.
                     SetPSM()
@@ -192,7 +192,7 @@ Public Class ManageDatabaseGeneral
             End If
         Catch ex As Exception
             MsgBox(ex.Message, MsgBoxStyle.Exclamation)
-            Application.GlobalExceptionHandler(Funktionen.CreateNewException("Class[ViewModelManageDatabaseGeneral] Function[ChangePassword]", ex))
+            Application.GlobalExceptionHandler(Funktionen.Allgemeines.CreateNewException("Class[ViewModelManageDatabaseGeneral] Function[ChangePassword]", ex))
         Finally
             ' Runs on every exit, including the early Exit Sub returns, so the command is enabled
             ' again.

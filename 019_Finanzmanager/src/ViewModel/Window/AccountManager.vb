@@ -5,7 +5,7 @@ Imports System.Collections.ObjectModel
 Imports System.Runtime.InteropServices
 Imports Microsoft.Practices.Unity
 Imports Contracts.Database.Content
-Imports Contracts.Database.ITable
+Imports Table = Contracts.Database.ITable.Table, ContextMenuItem = Finanzmanager.PrivateTypes.Class.ContextMenuItem
 Imports Finanzmanager.Datenbank
 Imports Finanzmanager.Datenbank.Content
 Imports Finanzmanager.Datenbank.Tabellen
@@ -19,7 +19,7 @@ Imports Finanzmanager.ViewModel.Control
 Imports Contracts
 
 Namespace Finanzmanager.ViewModel.Window
-    Public Class AccountManager : Inherits ViewModelBase
+    Public Class AccountManager : Inherits Base.ViewModelBase
 
 #Region "PublicClassmembers"
 #Region "Variables"
@@ -268,66 +268,66 @@ Namespace Finanzmanager.ViewModel.Window
             Dim Filepath As String = "/Finanzmanager;component/Resources/Icons/AccountManager/ComboBox/"
 
             With ComboBoxIconList
-                ' IconNumber must equal the position in the list, because CreateTreeview looks
+                ' Id must equal the position in the list, because CreateTreeview looks
                 ' icons up by index. The numbers are also saved with each entry, so inserting or
                 ' reordering here changes the icon of stored records.
-                .Add(New ComboBoxIcon With {.IconNumber = 0, .IconPath = Filepath & "application-wave.png"})
-                .Add(New ComboBoxIcon With {.IconNumber = 1, .IconPath = Filepath & "applicaton-home.png"})
-                .Add(New ComboBoxIcon With {.IconNumber = 2, .IconPath = Filepath & "applicaton-network.png"})
-                .Add(New ComboBoxIcon With {.IconNumber = 3, .IconPath = Filepath & "balloon.png"})
-                .Add(New ComboBoxIcon With {.IconNumber = 4, .IconPath = Filepath & "balloon-facebook.png"})
-                .Add(New ComboBoxIcon With {.IconNumber = 5, .IconPath = Filepath & "balloon-twitter.png"})
-                .Add(New ComboBoxIcon With {.IconNumber = 6, .IconPath = Filepath & "bank.png"})
-                .Add(New ComboBoxIcon With {.IconNumber = 7, .IconPath = Filepath & "block.png"})
-                .Add(New ComboBoxIcon With {.IconNumber = 8, .IconPath = Filepath & "book.png"})
-                .Add(New ComboBoxIcon With {.IconNumber = 9, .IconPath = Filepath & "book-open.png"})
-                .Add(New ComboBoxIcon With {.IconNumber = 10, .IconPath = Filepath & "book-open-bookmark.png"})
-                .Add(New ComboBoxIcon With {.IconNumber = 11, .IconPath = Filepath & "book-question.png"})
-                .Add(New ComboBoxIcon With {.IconNumber = 12, .IconPath = Filepath & "box.png"})
-                .Add(New ComboBoxIcon With {.IconNumber = 13, .IconPath = Filepath & "briefcase.png"})
-                .Add(New ComboBoxIcon With {.IconNumber = 14, .IconPath = Filepath & "bug.png"})
-                .Add(New ComboBoxIcon With {.IconNumber = 15, .IconPath = Filepath & "cake-plain.png"})
-                .Add(New ComboBoxIcon With {.IconNumber = 16, .IconPath = Filepath & "calendar.png"})
-                .Add(New ComboBoxIcon With {.IconNumber = 17, .IconPath = Filepath & "card-address.png"})
-                .Add(New ComboBoxIcon With {.IconNumber = 18, .IconPath = Filepath & "category.png"})
-                .Add(New ComboBoxIcon With {.IconNumber = 19, .IconPath = Filepath & "chart.png"})
-                .Add(New ComboBoxIcon With {.IconNumber = 20, .IconPath = Filepath & "clipboard.png"})
-                .Add(New ComboBoxIcon With {.IconNumber = 21, .IconPath = Filepath & "color.png"})
-                .Add(New ComboBoxIcon With {.IconNumber = 22, .IconPath = Filepath & "document.png"})
-                .Add(New ComboBoxIcon With {.IconNumber = 23, .IconPath = Filepath & "color-swatch.png"})
-                .Add(New ComboBoxIcon With {.IconNumber = 24, .IconPath = Filepath & "cross-shield.png"})
-                .Add(New ComboBoxIcon With {.IconNumber = 25, .IconPath = Filepath & "currency.png"})
-                .Add(New ComboBoxIcon With {.IconNumber = 26, .IconPath = Filepath & "currency-euro.png"})
-                .Add(New ComboBoxIcon With {.IconNumber = 27, .IconPath = Filepath & "cutlery.png"})
-                .Add(New ComboBoxIcon With {.IconNumber = 28, .IconPath = Filepath & "database.png"})
-                .Add(New ComboBoxIcon With {.IconNumber = 29, .IconPath = Filepath & "folder.png"})
-                .Add(New ComboBoxIcon With {.IconNumber = 30, .IconPath = Filepath & "folder-open.png"})
-                .Add(New ComboBoxIcon With {.IconNumber = 31, .IconPath = Filepath & "document-access.png"})
-                .Add(New ComboBoxIcon With {.IconNumber = 32, .IconPath = Filepath & "document-excel.png"})
-                .Add(New ComboBoxIcon With {.IconNumber = 33, .IconPath = Filepath & "document-office-text.png"})
-                .Add(New ComboBoxIcon With {.IconNumber = 34, .IconPath = Filepath & "document-pdf.png"})
-                .Add(New ComboBoxIcon With {.IconNumber = 35, .IconPath = Filepath & "document-powerpoint.png"})
-                .Add(New ComboBoxIcon With {.IconNumber = 36, .IconPath = Filepath & "envelope.png"})
-                .Add(New ComboBoxIcon With {.IconNumber = 37, .IconPath = Filepath & "feed.png"})
-                .Add(New ComboBoxIcon With {.IconNumber = 38, .IconPath = Filepath & "film.png"})
-                .Add(New ComboBoxIcon With {.IconNumber = 39, .IconPath = Filepath & "globe.png"})
-                .Add(New ComboBoxIcon With {.IconNumber = 40, .IconPath = Filepath & "home.png"})
-                .Add(New ComboBoxIcon With {.IconNumber = 41, .IconPath = Filepath & "image.png"})
-                .Add(New ComboBoxIcon With {.IconNumber = 42, .IconPath = Filepath & "information-button.png"})
-                .Add(New ComboBoxIcon With {.IconNumber = 43, .IconPath = Filepath & "key.png"})
-                .Add(New ComboBoxIcon With {.IconNumber = 44, .IconPath = Filepath & "license-key.png"})
-                .Add(New ComboBoxIcon With {.IconNumber = 45, .IconPath = Filepath & "lifebuoy.png"})
-                .Add(New ComboBoxIcon With {.IconNumber = 46, .IconPath = Filepath & "mail.png"})
-                .Add(New ComboBoxIcon With {.IconNumber = 47, .IconPath = Filepath & "monitor-window-3d.png"})
-                .Add(New ComboBoxIcon With {.IconNumber = 48, .IconPath = Filepath & "music-beam.png"})
-                .Add(New ComboBoxIcon With {.IconNumber = 49, .IconPath = Filepath & "paper-clip.png"})
-                .Add(New ComboBoxIcon With {.IconNumber = 50, .IconPath = Filepath & "present.png"})
-                .Add(New ComboBoxIcon With {.IconNumber = 51, .IconPath = Filepath & "puzzle.png"})
-                .Add(New ComboBoxIcon With {.IconNumber = 52, .IconPath = Filepath & "server-network.png"})
-                .Add(New ComboBoxIcon With {.IconNumber = 53, .IconPath = Filepath & "store-label.png"})
-                .Add(New ComboBoxIcon With {.IconNumber = 54, .IconPath = Filepath & "task-select-first.png"})
-                .Add(New ComboBoxIcon With {.IconNumber = 55, .IconPath = Filepath & "user.png"})
-                .Add(New ComboBoxIcon With {.IconNumber = 56, .IconPath = Filepath & "wrench-screwdriver.png"})
+                .Add(New ComboBoxIcon With {.Id = 0, .Icon = Filepath & "application-wave.png"})
+                .Add(New ComboBoxIcon With {.Id = 1, .Icon = Filepath & "applicaton-home.png"})
+                .Add(New ComboBoxIcon With {.Id = 2, .Icon = Filepath & "applicaton-network.png"})
+                .Add(New ComboBoxIcon With {.Id = 3, .Icon = Filepath & "balloon.png"})
+                .Add(New ComboBoxIcon With {.Id = 4, .Icon = Filepath & "balloon-facebook.png"})
+                .Add(New ComboBoxIcon With {.Id = 5, .Icon = Filepath & "balloon-twitter.png"})
+                .Add(New ComboBoxIcon With {.Id = 6, .Icon = Filepath & "bank.png"})
+                .Add(New ComboBoxIcon With {.Id = 7, .Icon = Filepath & "block.png"})
+                .Add(New ComboBoxIcon With {.Id = 8, .Icon = Filepath & "book.png"})
+                .Add(New ComboBoxIcon With {.Id = 9, .Icon = Filepath & "book-open.png"})
+                .Add(New ComboBoxIcon With {.Id = 10, .Icon = Filepath & "book-open-bookmark.png"})
+                .Add(New ComboBoxIcon With {.Id = 11, .Icon = Filepath & "book-question.png"})
+                .Add(New ComboBoxIcon With {.Id = 12, .Icon = Filepath & "box.png"})
+                .Add(New ComboBoxIcon With {.Id = 13, .Icon = Filepath & "briefcase.png"})
+                .Add(New ComboBoxIcon With {.Id = 14, .Icon = Filepath & "bug.png"})
+                .Add(New ComboBoxIcon With {.Id = 15, .Icon = Filepath & "cake-plain.png"})
+                .Add(New ComboBoxIcon With {.Id = 16, .Icon = Filepath & "calendar.png"})
+                .Add(New ComboBoxIcon With {.Id = 17, .Icon = Filepath & "card-address.png"})
+                .Add(New ComboBoxIcon With {.Id = 18, .Icon = Filepath & "category.png"})
+                .Add(New ComboBoxIcon With {.Id = 19, .Icon = Filepath & "chart.png"})
+                .Add(New ComboBoxIcon With {.Id = 20, .Icon = Filepath & "clipboard.png"})
+                .Add(New ComboBoxIcon With {.Id = 21, .Icon = Filepath & "color.png"})
+                .Add(New ComboBoxIcon With {.Id = 22, .Icon = Filepath & "document.png"})
+                .Add(New ComboBoxIcon With {.Id = 23, .Icon = Filepath & "color-swatch.png"})
+                .Add(New ComboBoxIcon With {.Id = 24, .Icon = Filepath & "cross-shield.png"})
+                .Add(New ComboBoxIcon With {.Id = 25, .Icon = Filepath & "currency.png"})
+                .Add(New ComboBoxIcon With {.Id = 26, .Icon = Filepath & "currency-euro.png"})
+                .Add(New ComboBoxIcon With {.Id = 27, .Icon = Filepath & "cutlery.png"})
+                .Add(New ComboBoxIcon With {.Id = 28, .Icon = Filepath & "database.png"})
+                .Add(New ComboBoxIcon With {.Id = 29, .Icon = Filepath & "folder.png"})
+                .Add(New ComboBoxIcon With {.Id = 30, .Icon = Filepath & "folder-open.png"})
+                .Add(New ComboBoxIcon With {.Id = 31, .Icon = Filepath & "document-access.png"})
+                .Add(New ComboBoxIcon With {.Id = 32, .Icon = Filepath & "document-excel.png"})
+                .Add(New ComboBoxIcon With {.Id = 33, .Icon = Filepath & "document-office-text.png"})
+                .Add(New ComboBoxIcon With {.Id = 34, .Icon = Filepath & "document-pdf.png"})
+                .Add(New ComboBoxIcon With {.Id = 35, .Icon = Filepath & "document-powerpoint.png"})
+                .Add(New ComboBoxIcon With {.Id = 36, .Icon = Filepath & "envelope.png"})
+                .Add(New ComboBoxIcon With {.Id = 37, .Icon = Filepath & "feed.png"})
+                .Add(New ComboBoxIcon With {.Id = 38, .Icon = Filepath & "film.png"})
+                .Add(New ComboBoxIcon With {.Id = 39, .Icon = Filepath & "globe.png"})
+                .Add(New ComboBoxIcon With {.Id = 40, .Icon = Filepath & "home.png"})
+                .Add(New ComboBoxIcon With {.Id = 41, .Icon = Filepath & "image.png"})
+                .Add(New ComboBoxIcon With {.Id = 42, .Icon = Filepath & "information-button.png"})
+                .Add(New ComboBoxIcon With {.Id = 43, .Icon = Filepath & "key.png"})
+                .Add(New ComboBoxIcon With {.Id = 44, .Icon = Filepath & "license-key.png"})
+                .Add(New ComboBoxIcon With {.Id = 45, .Icon = Filepath & "lifebuoy.png"})
+                .Add(New ComboBoxIcon With {.Id = 46, .Icon = Filepath & "mail.png"})
+                .Add(New ComboBoxIcon With {.Id = 47, .Icon = Filepath & "monitor-window-3d.png"})
+                .Add(New ComboBoxIcon With {.Id = 48, .Icon = Filepath & "music-beam.png"})
+                .Add(New ComboBoxIcon With {.Id = 49, .Icon = Filepath & "paper-clip.png"})
+                .Add(New ComboBoxIcon With {.Id = 50, .Icon = Filepath & "present.png"})
+                .Add(New ComboBoxIcon With {.Id = 51, .Icon = Filepath & "puzzle.png"})
+                .Add(New ComboBoxIcon With {.Id = 52, .Icon = Filepath & "server-network.png"})
+                .Add(New ComboBoxIcon With {.Id = 53, .Icon = Filepath & "store-label.png"})
+                .Add(New ComboBoxIcon With {.Id = 54, .Icon = Filepath & "task-select-first.png"})
+                .Add(New ComboBoxIcon With {.Id = 55, .Icon = Filepath & "user.png"})
+                .Add(New ComboBoxIcon With {.Id = 56, .Icon = Filepath & "wrench-screwdriver.png"})
             End With
 
             'Sicherstellen, dass das Binding aktualisiert wird, das Binding funktioniert nicht mit "NotifyPropertyChanged" bei einer ObservableCollection
@@ -392,11 +392,11 @@ Namespace Finanzmanager.ViewModel.Window
                             ' Only these five fields are encrypted, each resolving IAES and using
                             ' MasterPasswort as key. Name, category and icon stay in plain text
                             ' because CreateTreeview builds the tree from them without decrypting.
-                            .Add("Benutzer", IUContainer.Resolve(Of Contracts.AES.IAES).ConvertStringToAES(Benutzer, MasterPasswort))
-                            .Add("EMail", IUContainer.Resolve(Of Contracts.AES.IAES).ConvertStringToAES(EMail, MasterPasswort))
-                            .Add("Website", IUContainer.Resolve(Of Contracts.AES.IAES).ConvertStringToAES(Webseite, MasterPasswort))
-                            .Add("Notiz", IUContainer.Resolve(Of Contracts.AES.IAES).ConvertStringToAES(Notiz, MasterPasswort))
-                            .Add("Passwort", IUContainer.Resolve(Of Contracts.AES.IAES).ConvertStringToAES(Passwort, MasterPasswort))
+                            .Add("Benutzer", IUContainer.Resolve(Of Global.Contracts.AES.IAES).ConvertStringToAES(Benutzer, MasterPasswort))
+                            .Add("EMail", IUContainer.Resolve(Of Global.Contracts.AES.IAES).ConvertStringToAES(EMail, MasterPasswort))
+                            .Add("Website", IUContainer.Resolve(Of Global.Contracts.AES.IAES).ConvertStringToAES(Webseite, MasterPasswort))
+                            .Add("Notiz", IUContainer.Resolve(Of Global.Contracts.AES.IAES).ConvertStringToAES(Notiz, MasterPasswort))
+                            .Add("Passwort", IUContainer.Resolve(Of Global.Contracts.AES.IAES).ConvertStringToAES(Passwort, MasterPasswort))
                             .Add("ChildNode", Bezeichnung)
                             .Add("ParentNode", Kategorie)
                             .Add("Icon", Icon)
@@ -412,7 +412,7 @@ Namespace Finanzmanager.ViewModel.Window
                         End If
 
                         CreateTreeview()
-                        If SelectedID > 0 Then GetItemFromDB(New TreeItem(String.Empty) With {.Tag = CStr(SelectedID), .IsKategorie = False, .IsRootNode = False}) Else ResetSelectedItem()
+                        If SelectedID > 0 Then GetItemFromDB(New TreeItem(String.Empty) With {.Tag = CStr(SelectedID), .IsCategory = False, .IsRootNode = False}) Else ResetSelectedItem()
                     Catch ex As Exception
                         MsgBox(lng.GetValue("Global", "SaveValuesError", "Leider ist beim Speichern ein Fehler aufgetreten."), MsgBoxStyle.Exclamation)
                         Application.GlobalExceptionHandler(Funktionen.Allgemeines.CreateNewException("Class [ViewModelAccountManager] Function[CommandFired - CmdSave]", ex))
@@ -635,13 +635,13 @@ Namespace Finanzmanager.ViewModel.Window
                 ' Indexes 28 and 29 are the positions of database.png and folder.png in
                 ' ComboBoxIconList. The icon list must be filled, and kept in this order, before
                 ' any tree is built.
-                Dim TvList As New ObservableCollection(Of TreeItem) From {New TreeItem(lng.GetValue("Global", "DatabaseRootNode", "Datenbank")) With {.IsRootNode = True, .IsExpanded = True, .Icon = ComboBoxIconList(28).IconPath} _
+                Dim TvList As New ObservableCollection(Of TreeItem) From {New TreeItem(lng.GetValue("Global", "DatabaseRootNode", "Datenbank")) With {.IsRootNode = True, .IsExpanded = True, .Icon = ComboBoxIconList(28).Icon} _
                                                                                   }
 
                 'Kategorien hinzufügen
                 For Each Category As String In CategoryList
                     Dim Expand As Boolean = ExpandedItems.Contains(Category, New StringListIgnoreCase)
-                    TvList(0).Children.Add(New TreeItem(Category) With {.IsKategorie = True, .Icon = ComboBoxIconList(29).IconPath, .IsExpanded = Expand})
+                    TvList(0).Children.Add(New TreeItem(Category) With {.IsCategory = True, .Icon = ComboBoxIconList(29).Icon, .IsExpanded = Expand})
                 Next
 
                 Dim Table As List(Of Hashtable) = IUContainer.Resolve(Of Datenbank.Content.Account).GetRecords(Datenbank.Connection, CategoryList.ToList)
@@ -655,7 +655,7 @@ Namespace Finanzmanager.ViewModel.Window
                     ' The stored icon number is used directly as an index into ComboBoxIconList.
                     ' An unknown number throws and aborts the whole tree. Tag carries the record
                     ' ID as text, which the delete and load paths convert back with CInt.
-                    TvList(0).Children(CategoryNr).Children.Add(New TreeItem(CStr(Record("ChildNode"))) With {.IsKategorie = False, .Icon = ComboBoxIconList(CInt(Record("Icon"))).IconPath, .Tag = CStr(Record("ID"))})
+                    TvList(0).Children(CategoryNr).Children.Add(New TreeItem(CStr(Record("ChildNode"))) With {.IsCategory = False, .Icon = ComboBoxIconList(CInt(Record("Icon"))).Icon, .Tag = CStr(Record("ID"))})
                 Next
 
                 TvList(0).Initialize(TvList(0))
@@ -695,7 +695,7 @@ Namespace Finanzmanager.ViewModel.Window
                 ' write into a previously selected record.
                 ResetSelectedItem()
                 Return
-            ElseIf grdSender.IsKategorie Then
+            ElseIf grdSender.IsCategory Then
                 ActiveContextMenu = _ContextMenuCategory
                 'sicherstellen, dass das Binding aktualisiert wird, das Binding funktioniert nicht mit "NotifyPropertyChanged" bei einer ObservableCollection
                 OnPropertyChanged("ActiveContextMenu")
@@ -721,7 +721,7 @@ Namespace Finanzmanager.ViewModel.Window
             Dim grdSender As TreeItem = TryCast(ClickedItem, TreeItem)
             If IsNothing(ClickedItem) Then Return
 
-            If Not grdSender.IsKategorie AndAlso Not grdSender.IsRootNode Then
+            If Not grdSender.IsCategory AndAlso Not grdSender.IsRootNode Then
                 ' Clearing first removes the previous entry's values and locks editing. A clicked
                 ' record is therefore shown read-only until Edit is chosen.
                 ResetSelectedItem()
@@ -753,7 +753,7 @@ Namespace Finanzmanager.ViewModel.Window
                 ' logging path as a failed decrypt.
                 If IsNothing(Record) Then Throw New Exception(lng.GetValue("AccountManager", "GetRecordError", "Eintrag konnte nicht aus der Datenbank gelesen werden."))
 
-                Dim tmpAES As Contracts.AES.IAES = IUContainer.Resolve(Of Contracts.AES.IAES)
+                Dim tmpAES As Global.Contracts.AES.IAES = IUContainer.Resolve(Of Global.Contracts.AES.IAES)
                 With Record
                     ' ID is read first so SelectedID points at this record. A missing key throws,
                     ' and fields already set before that key keep their new values.
@@ -857,7 +857,7 @@ Namespace Finanzmanager.ViewModel.Window
                             ' The "Default" row keeps the master password encrypted with itself as
                             ' key. The later start in the other branch depends on this: it
                             ' decrypts the stored value with whatever the user types.
-                            NewUserAdd.Add("Passwort", IUContainer.Resolve(Of Contracts.AES.IAES).ConvertStringToAES(Rst.Passwort, Rst.Passwort))
+                            NewUserAdd.Add("Passwort", IUContainer.Resolve(Of Global.Contracts.AES.IAES).ConvertStringToAES(Rst.Passwort, Rst.Passwort))
 
                             If Not IUContainer.Resolve(Of Datenbank.Content.Account).InsertInto(Datenbank.Connection, NewUserAdd) Then
                                 ' Dropping the table on a failed insert means the next start finds
@@ -890,7 +890,7 @@ Namespace Finanzmanager.ViewModel.Window
                                 ' the master password only when the typed one is right. From here
                                 ' on MasterPasswort holds the plain master password, and every
                                 ' field is encrypted and decrypted with it.
-                                MasterPasswort = IUContainer.Resolve(Of Contracts.AES.IAES).ConvertAESToString(MasterPasswort, NewRst.Passwort)
+                                MasterPasswort = IUContainer.Resolve(Of Global.Contracts.AES.IAES).ConvertAESToString(MasterPasswort, NewRst.Passwort)
                                 ' An empty result is treated as a wrong password. This is also why
                                 ' an empty master password is refused when the store is created.
                                 If String.IsNullOrEmpty(MasterPasswort) Then

@@ -10,7 +10,7 @@ Imports Finanzmanager.ViewModel.Base
 
 Namespace Finanzmanager.ViewModel.Window
     Public Class BezeichnerEingabe
-        Inherits ViewModelBase
+        Inherits Base.ViewModelBase
 
         ''' <summary>
         ''' Stays Close if the view closes without either command.

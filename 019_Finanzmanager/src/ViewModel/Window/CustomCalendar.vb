@@ -2,7 +2,7 @@ Imports Finanzmanager.ViewModel.Base
 
 Namespace Finanzmanager.ViewModel.Window
 Public Class CustomCalendar
-    Inherits ViewModelBase
+    Inherits Base.ViewModelBase
 
     Public Sub New(Name As String)
         MyBase.New(Name)

@@ -330,6 +330,19 @@ namespace Finanzmanager.ViewModel.Window
             Commands.Add("BtnManageTags", new Command("BtnManageTags", lng.GetValue("MainWindow", "WindowTitleManageTags", "Tags verwalten"), new RelayCommand(CommandFired)));
             Commands.Add("BtnLinkDocument", new Command("BtnLinkDocument", string.Empty, new RelayCommand(CommandFired)));
             Commands.Add("BtnDeleteLinkDocument", new Command("BtnDeleteLinkDocument", string.Empty, new RelayCommand(CommandFired, o => Booking.DocumentID > 0)));
+
+            // The purpose field of the view: a chosen suggestion (an earlier booking) fills the
+            // booking like a template; a purpose that is no suggestion is taken as typed.
+            AttachedCommands.Add("AutoCompleteSelectedIndexChanged", new AttachedCommandBehavior.SimpleCommand { ExecuteDelegate = o => { if (o is Booking lSuggestion) TakeOver(lSuggestion); } });
+            AttachedCommands.Add("AutoCompleteProcessNewValue", new AttachedCommandBehavior.SimpleCommand
+            {
+                ExecuteDelegate = o =>
+                {
+                    Booking.Purpose = o as string;
+                    OnPropertyChanged(nameof(Booking));
+                },
+                CanExecuteDelegate = o => !string.IsNullOrWhiteSpace(o as string)
+            });
         }
 
         /// <summary>

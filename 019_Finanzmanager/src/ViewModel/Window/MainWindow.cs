@@ -508,6 +508,15 @@ namespace Finanzmanager.ViewModel.Window
                 );
 
             Commands.Add(
+                "BtnTags",
+                new Command(
+                    "BtnTags",
+                    lng.GetValue("MainWindow", "BtnTags", "Tags"),
+                    new RelayCommand(CommandFired)
+                    )
+                );
+
+            Commands.Add(
                 "BtnTemplates",
                 new Command(
                     "BtnTemplates",
@@ -640,6 +649,10 @@ namespace Finanzmanager.ViewModel.Window
                     // non-modally are left alive.
                     using (var lManageCategories = IUContainer.Resolve<ManageCategories>(new ParameterOverride("name", lng.GetValue("MainWindow", "WindowTitleManageCategories", "Kategorien verwalten"))))
                         IUContainer.Resolve<WindowController>().ShowDialog(lManageCategories);
+                    break;
+                case "BtnTags":
+                    using (var lManageTags = IUContainer.Resolve<ManageTags>(new ParameterOverride("name", lng.GetValue("MainWindow", "WindowTitleManageTags", "Tags verwalten"))))
+                        IUContainer.Resolve<WindowController>().ShowDialog(lManageTags);
                     break;
                 case "BtnTemplates":
                     var lManageTemplates = IUContainer.Resolve<ManageTemplates>(new ParameterOverride("name", lng.GetValue("MainWindow", "WindowTitleManageTemplates", "Vorlagen verwalten")));

@@ -21,9 +21,8 @@ namespace Finanzmanager.ViewModel.Window
 
             ProgramInfo.RepositoryUpdated += delegate (object o, EventArgs e)
             {
-                // The view binds to DataRows, but this raises "RegularBookings". The rows
-                // therefore do not rebuild from this notification alone.
-                this.OnPropertyChanged("RegularBookings");
+                // The view binds to DataRows, which is rebuilt from the reloaded bookings.
+                this.OnPropertyChanged("DataRows");
             };
         }
 

@@ -13,7 +13,7 @@ Namespace Finanzmanager.ViewModel.Window
 ''' persists the value to the XML settings file at once, so there is no separate save step.
 ''' </summary>
 Public Class Options
-    Inherits ViewModelBase
+    Inherits Base.ViewModelBase
 
 #Region "Constructors"
 
@@ -297,7 +297,7 @@ Public Class Options
     End Function
 
     Private Function WriteXMLValue(ByVal XmlPath As String, ByVal XmlKey As String, ByVal XmlValue As String) As Boolean
-        Dim ixml = IUContainer.Resolve(Of Contracts.Xml.IXml)()
+        Dim ixml = IUContainer.Resolve(Of Global.Contracts.Xml.IXml)()
         Return ixml.XML_Wert_Speichern(My.Settings.XMLPath, XmlPath, XmlKey, XmlValue)
     End Function
 

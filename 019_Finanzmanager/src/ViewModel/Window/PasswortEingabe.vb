@@ -12,7 +12,7 @@ Namespace Finanzmanager.ViewModel.Window
 ''' reads GetDialogResult and Passwort.
 ''' </summary>
 Public Class PasswortEingabe
-    Inherits ViewModelBase
+    Inherits Base.ViewModelBase
 
 
 #Region "Constructors"

@@ -6,7 +6,7 @@ Namespace Finanzmanager.ViewModel.Window
 ''' Viewmodel für den Update-Dialog
 ''' </summary>
 Public Class UpdateDialog
-    Inherits ViewModelBase
+    Inherits Base.ViewModelBase
 
 #Region "Variablendeklaration"
     Private _Meldung As String = String.Empty
@@ -18,8 +18,8 @@ Public Class UpdateDialog
     Private _Progress As Integer = 0
     Private _TmpFile As String = String.Empty
     Private _ProgressText As String = String.Empty
-    Private WithEvents UPD As New WebUpdater.Updater(My.Application.Info.Version)
-    Private WithEvents UPC As New WebUpdater.UpdateCaller(UPD, False)
+    Private WithEvents UPD As New Global.WebUpdater.Updater(My.Application.Info.Version)
+    Private WithEvents UPC As New Global.WebUpdater.UpdateCaller(UPD, False)
     Private UPClass As PrivateTypes.Class.UpdateInfos = IUContainer.Resolve(Of PrivateTypes.Class.UpdateInfos)()
 
     ''' <summary>

@@ -975,7 +975,7 @@ namespace Finanzmanager.View.Usercontrol.Workspace {
                 mValueToSet = this.MultiChangeCmbSelectBankAccount.SelectedItem;
             }
             if (this.MultiChangeTxtPurpose.Visibility == Visibility.Visible) {
-                mValueToSet = new { Key = "Purpose", Value = this.MultiChangeTxtPurpose.Text };
+                mValueToSet = new { Identifier = "Purpose", Value = this.MultiChangeTxtPurpose.Text };
             }
 
             List<Object> mObjects = new List<Object>();

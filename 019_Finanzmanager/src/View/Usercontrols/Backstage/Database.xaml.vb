@@ -5,7 +5,7 @@ Namespace Finanzmanager.View.Usercontrols.Backstage
     ''' <summary>
     ''' Interaktionslogik für Database.xaml
     ''' </summary>
-    Partial Public Class Database : Inherits UserControl
+    Partial Public Class Database : Inherits System.Windows.Controls.UserControl
 
         Private Sub Database_Loaded(ByVal sender As Object, ByVal e As RoutedEventArgs) Handles Me.Loaded
             ' TryFindResource returns Nothing when UserControlFlyIn is not in scope. In that case

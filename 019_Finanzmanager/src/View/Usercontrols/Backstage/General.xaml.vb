@@ -7,7 +7,7 @@ Namespace Finanzmanager.View.Usercontrols.Backstage
     ''' <summary>
     ''' Interaktionslogik für General.xaml
     ''' </summary>
-    Partial Public Class General : Inherits UserControl
+    Partial Public Class General : Inherits System.Windows.Controls.UserControl
 
         Private Sub General_Loaded(ByVal sender As Object, ByVal e As RoutedEventArgs) Handles Me.Loaded
             Dim Story As Animation.Storyboard = CType(TryFindResource("UserControlFlyIn"), Animation.Storyboard)

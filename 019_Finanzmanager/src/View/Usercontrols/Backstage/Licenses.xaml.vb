@@ -7,7 +7,7 @@ Namespace Finanzmanager.View.Usercontrols.Backstage
     ''' <summary>
     ''' Interaktionslogik für Licenses.xaml
     ''' </summary>
-    Partial Public Class Licenses : Inherits UserControl
+    Partial Public Class Licenses : Inherits System.Windows.Controls.UserControl
 
         Public Sub New()
             ' Dieser Aufruf ist erforderlich.

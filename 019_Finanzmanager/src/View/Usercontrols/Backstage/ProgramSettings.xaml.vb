@@ -4,7 +4,7 @@ Namespace Finanzmanager.View.Usercontrols.Backstage
     ''' <summary>
     ''' Interaktionslogik für ProgramSettings.xaml
     ''' </summary>
-    Partial Public Class ProgramSettings : Inherits UserControl
+    Partial Public Class ProgramSettings : Inherits System.Windows.Controls.UserControl
 
         Private Sub ProgramSettings_Loaded(ByVal sender As Object, ByVal e As RoutedEventArgs) Handles Me.Loaded
             ' The fly-in runs only if the UserControlFlyIn storyboard is found. Otherwise the
