@@ -835,7 +835,43 @@ namespace Finanzmanager.ViewModel.Window
 
         private bool CreateMobileApp()
         {
-            return false;
+            // The mobile version is a copy of the program folder with the settings as pInstall.xml
+            // (marked as mobile device) and the database in its "db" folder, as App and
+            // DatabaseFile read them.
+            using (var lDialog = new System.Windows.Forms.FolderBrowserDialog())
+            {
+                if (lDialog.ShowDialog() != System.Windows.Forms.DialogResult.OK)
+                    return false;
+
+                try
+                {
+                    string lStartupPath = App.ApplicationStartupPath.TrimEnd('\\', '/');
+                    foreach (string lFile in Directory.GetFiles(lStartupPath, "*", SearchOption.AllDirectories))
+                    {
+                        string lTarget = Path.Combine(lDialog.SelectedPath, lFile.Substring(lStartupPath.Length + 1));
+                        Directory.CreateDirectory(Path.GetDirectoryName(lTarget));
+                        File.Copy(lFile, lTarget, true);
+                    }
+
+                    string lDatabaseName = Path.GetFileName(DatabaseInfo.File);
+                    Directory.CreateDirectory(Path.Combine(lDialog.SelectedPath, "db"));
+                    File.Copy(DatabaseInfo.File, Path.Combine(lDialog.SelectedPath, "db", lDatabaseName), true);
+
+                    string lSettingsFile = Path.Combine(lDialog.SelectedPath, "pInstall.xml");
+                    File.Copy(IUContainer.Resolve<Controller.ProgramSetting>().XmlSettingsFile, lSettingsFile, true);
+                    var lXml = IUContainer.Resolve<Contracts.Xml.IXml>();
+                    lXml.WriteValue(lSettingsFile, "Finanzmanager/Settings/MobileDevice", "Value", "True");
+                    lXml.WriteValue(lSettingsFile, "Finanzmanager/Settings/Database", "Path", string.Format("#mobileDevice#\\{0}", lDatabaseName));
+
+                    App.ShowMsgBox(lng.GetValue("MainWindow", "MobileVersionCreated", "Die mobile Version wurde erstellt."), MessageBoxButton.OK, MessageBoxImage.Information);
+                    return true;
+                }
+                catch (Exception ex)
+                {
+                    App.ShowMsgBox(ex.Message, MessageBoxButton.OK, MessageBoxImage.Exclamation);
+                    return false;
+                }
+            }
         }
 
         #endregion
