@@ -52,10 +52,10 @@ Public Class Application
             ' Makes WPF format bindings with the user's current culture instead of its en-US
             ' default. It must run before any window is created, which is why it comes before the
             ' splash screen is resolved.
-            Windows.FrameworkElement.LanguageProperty.OverrideMetadata(
+            System.Windows.FrameworkElement.LanguageProperty.OverrideMetadata(
                 GetType(Windows.FrameworkElement),
                 New Windows.FrameworkPropertyMetadata(
-                    Windows.Markup.XmlLanguage.GetLanguage(System.Globalization.CultureInfo.CurrentCulture.IetfLanguageTag)))
+                    System.Windows.Markup.XmlLanguage.GetLanguage(System.Globalization.CultureInfo.CurrentCulture.IetfLanguageTag)))
 
             IUContainer = InitializeContainer()
             If IsNothing(IUContainer) Then Throw New Exception("Container is empty!")
@@ -97,7 +97,7 @@ Public Class Application
             MainWindow = MainWindow
             MainWindow.Show()
             ' Keeps the splash screen in front of the main window that was just shown.
-            _SplashScreen.BringToTop()
+            _SplashScreen.Activate()
 
             ' The load steps run off the UI thread so the splash screen keeps painting. The
             ' completed handler runs back on the UI thread because the worker was started there.
@@ -151,7 +151,7 @@ Public Class Application
 
     Private Function LoadLanguage() As Boolean
         Dim Language As Controller.ReadLanguageFile = IUContainer.Resolve(Of Controller.ReadLanguageFile)()
-        If Not Language.LoadLanguage(GetLanguageFile, GetLanguage(IUContainer)) Then
+        If Not Language.Read(Language.File, IUContainer.Resolve(Of Controller.ProgramSetting)().GetLanguage()) Then
             MsgBox("Fehler beim Laden der Sprachdatei." + vbNewLine + "Error while loading language file.", MsgBoxStyle.Exclamation)
             Return False
         End If
@@ -170,7 +170,7 @@ Public Class Application
                 IUContainer.Resolve(Of ProgramSetting).ApplicationExitCode = 1002
                 Return False
             End If
-            If Not ApplicationSetting.Load_Application_Settings() Then
+            If Not ApplicationSetting.ReadCommonSettings() Then
                 IUContainer.Resolve(Of ProgramSetting).ApplicationExitCode = 1001
                 Return False
             End If
@@ -204,7 +204,7 @@ Public Class Application
                 ' With no users at all, a default user with an empty password is created, named
                 ' from the language file or "Standard".
                 If ProgramInfos.ProgramUser.Count <= 0 Then
-                    If Not MultiUser.CreateNewUser(New Model.User With {.isDefault = True, .Name = _lng.GetValue("Global", "DefaultUserName", "Standard"), .Passwort = String.Empty}) Then
+                    If Not MultiUser.CreateNewUser(New Model.User With {.isDefault = True, .Name = _lng.GetValue("Global", "DefaultUserName", "Standard"), .Password = String.Empty}) Then
                         IUContainer.Resolve(Of ProgramSetting).ApplicationExitCode = 120
                         Return False
                     End If
@@ -218,7 +218,7 @@ Public Class Application
                 MultiUser.GetAllUser().ForEach(Sub(lUser) ProgramInfos.ProgramUser.Add(lUser))
                 ' A default user without a password is logged in directly. Otherwise a login with
                 ' an empty password is tried, and if it fails the block button is disabled.
-                If String.IsNullOrWhiteSpace(lDefaultUser.Passwort) Then
+                If String.IsNullOrWhiteSpace(lDefaultUser.Password) Then
                     ProgramInfos.CurrentUser = lDefaultUser
                 ElseIf Not MultiUser.LoadUser(lDefaultUser, "") Then
                     ProgramInfos.IsBlockButtonEnabled = False
@@ -237,7 +237,7 @@ Public Class Application
         Dim DBChecker As Contracts.Database.IDatabase = IUContainer.Resolve(Of Contracts.Database.IDatabase)()
         Using dbInfo As DatabaseInfo = IUContainer.Resolve(Of DatabaseInfo)()
 
-            dbInfo.DatabaseInfos = DBChecker.GetDBInfos(dbInfo.Password, dbInfo.FullPath)
+            dbInfo.DatabaseInfos = DBChecker.GetDatabaseInfos(dbInfo.Password, dbInfo.FullPath)
             'Wenn die Version der Datenbank neuer ist als das Programm -> Error
             If dbInfo.DatabaseInfos.Version > dbInfo.RequiredDatabaseVersion Then
                 MsgBox(_lng.GetValue("Application", "HigherVersionError",
@@ -252,7 +252,7 @@ Public Class Application
                 ' the copy is removed in the Finally whatever the outcome.
                 Dim TmpDBPath As String = String.Empty
                 Try
-                    TmpDBPath = CreateTmpDB(dbInfo.FullPath)
+                    TmpDBPath = Funktionen.Allgemeines.CreateTmpDB(dbInfo.FullPath)
                     With dbInfo
                         Return DBUpdater.CheckDatabase(.RequiredDatabaseVersion, .FullPath, .Password, .Connection)
                     End With
@@ -260,7 +260,7 @@ Public Class Application
                     MsgBox(ex.Message)
                     GlobalExceptionHandler(ex)
                     IUContainer.Resolve(Of ProgramSetting).ApplicationExitCode = 130
-                    RestoreTmpDB(TmpDBPath, dbInfo.FullPath)
+                    Funktionen.Allgemeines.RestoreTmpDB(TmpDBPath, dbInfo.FullPath)
                     Return False
                 Finally
                     If IO.File.Exists(TmpDBPath) Then
@@ -273,7 +273,7 @@ Public Class Application
                     ' Runs in the Finally, so the cached database info is reread from the file
                     ' after both a successful and a failed upgrade. The Finally also runs before
                     ' the Return inside the Try takes effect.
-                    dbInfo.DatabaseInfos = DBChecker.GetDBInfos(dbInfo.Password, dbInfo.FullPath)
+                    dbInfo.DatabaseInfos = DBChecker.GetDatabaseInfos(dbInfo.Password, dbInfo.FullPath)
                 End Try
             End If
             Return True
@@ -336,7 +336,7 @@ Public Class Application
             If IO.File.Exists(InstallXml) Then
                 Try
                     If IO.File.Exists(InstallXml) AndAlso CBool(IUContainer.Resolve(Of Contracts.Xml.IXml)() _
-                           .XML_Wert_lesen(InstallXml, "Finanzmanager/Settings/MobileDevice", "Value")) Then
+                           .ReadValue(InstallXml, "Finanzmanager/Settings/MobileDevice", "Value")) Then
                         My.Settings.XMLPath = InstallXml
                         IsMobileVersion = True
                     End If

@@ -1,3 +1,4 @@
+Namespace Finanzmanager
 ''' <summary>
 ''' Help to access the app information
 ''' </summary>
@@ -14,3 +15,4 @@ Partial Public Class Application
 #End Region
 
 End Class
+End Namespace

@@ -2,20 +2,11 @@ Option Strict On
 Option Explicit On
 
 
-Namespace Finanzmanager
+Namespace My
     
-    <Global.System.CodeDom.Compiler.GeneratedCodeAttribute("Microsoft.VisualStudio.Editors.SettingsDesigner.SettingsSingleFileGenerator", "11.0.0.0"),  _
-     Global.System.ComponentModel.EditorBrowsableAttribute(Global.System.ComponentModel.EditorBrowsableState.Advanced)>  _
+    ' The settings of My.MySettings (My/Settings.Designer.vb declares the class, its instance and Default).
     Partial Friend NotInheritable Class MySettings
         Inherits Global.System.Configuration.ApplicationSettingsBase
-        
-        Private Shared defaultInstance As MySettings = CType(Global.System.Configuration.ApplicationSettingsBase.Synchronized(New MySettings()),MySettings)
-        
-        Public Shared ReadOnly Property [Default]() As MySettings
-            Get
-                Return defaultInstance
-            End Get
-        End Property
         
         <Global.System.Configuration.UserScopedSettingAttribute(),  _
          Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
@@ -26,6 +17,18 @@ Namespace Finanzmanager
             End Get
             Set
                 Me("XMLPath") = value
+            End Set
+        End Property
+        
+        <Global.System.Configuration.UserScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("")>  _
+        Public Property LogFile() As String
+            Get
+                Return CType(Me("LogFile"),String)
+            End Get
+            Set
+                Me("LogFile") = value
             End Set
         End Property
     End Class

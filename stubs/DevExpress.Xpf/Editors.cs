@@ -4,7 +4,9 @@
 // beside the text (Themes/Generic.xaml), with only the members the application uses.
 using System;
 using System.Collections;
+using System.Collections.Generic;
 using System.Collections.ObjectModel;
+using System.Linq;
 using System.Windows;
 using System.Windows.Controls;
 using System.Windows.Controls.Primitives;
@@ -71,7 +73,7 @@ namespace DevExpress.Xpf.Editors
 
     public abstract class ButtonInfoBase : FrameworkContentElement { }
 
-    /// <summary>A button beside an editor's text; its click raises Click and runs Command.</summary>
+    /// <summary>A button beside an editor's text; its click raises Click (the sender is the button drawn in the editor) and runs Command.</summary>
     public class ButtonInfo : ButtonInfoBase
     {
         public static readonly DependencyProperty CommandProperty = DependencyProperty.Register("Command", typeof(ICommand), typeof(ButtonInfo));
@@ -79,9 +81,9 @@ namespace DevExpress.Xpf.Editors
 
         public ButtonInfo()
         {
-            ClickCommand = new RelayCommand(() =>
+            ClickCommand = new RelayCommand(lVisual =>
             {
-                Click?.Invoke(this, new RoutedEventArgs(ButtonBase.ClickEvent, this));
+                Click?.Invoke(lVisual ?? this, new RoutedEventArgs(ButtonBase.ClickEvent, this));
                 if (Command != null && Command.CanExecute(CommandParameter)) Command.Execute(CommandParameter);
             });
         }
@@ -121,11 +123,11 @@ namespace DevExpress.Xpf.Editors
 
     internal class RelayCommand : ICommand
     {
-        private readonly Action _Execute;
-        public RelayCommand(Action Execute) { _Execute = Execute; }
+        private readonly Action<object> _Execute;
+        public RelayCommand(Action<object> Execute) { _Execute = Execute; }
         public event EventHandler CanExecuteChanged { add { } remove { } }
         public bool CanExecute(object parameter) => true;
-        public void Execute(object parameter) => _Execute();
+        public void Execute(object parameter) => _Execute(parameter);
     }
 
     /// <summary>A text box whose EditValue is its text, with optional buttons on the right.</summary>
@@ -253,6 +255,8 @@ namespace DevExpress.Xpf.Editors
         public static readonly DependencyProperty FilterCriteriaProperty = DependencyProperty.Register("FilterCriteria", typeof(CriteriaOperator), typeof(LookUpEditBase),
             new PropertyMetadata(null, (d, e) => ((LookUpEditBase)d).ApplyFilter()));
         public static readonly DependencyProperty ImmediatePopupProperty = DependencyProperty.Register("ImmediatePopup", typeof(bool?), typeof(LookUpEditBase), new PropertyMetadata(false));
+        public static readonly DependencyProperty StyleSettingsProperty = DependencyProperty.Register("StyleSettings", typeof(BaseEditStyleSettings), typeof(LookUpEditBase),
+            new PropertyMetadata(null, (d, e) => ((LookUpEditBase)d).OnStyleSettingsChanged()));
 
         static LookUpEditBase()
         {
@@ -269,6 +273,7 @@ namespace DevExpress.Xpf.Editors
         public bool IsTextEditable { get => (bool)GetValue(BaseEdit.IsTextEditableProperty); set => SetValue(BaseEdit.IsTextEditableProperty, value); }
         public CriteriaOperator FilterCriteria { get => (CriteriaOperator)GetValue(FilterCriteriaProperty); set => SetValue(FilterCriteriaProperty, value); }
         public bool? ImmediatePopup { get => (bool?)GetValue(ImmediatePopupProperty); set => SetValue(ImmediatePopupProperty, value); }
+        public BaseEditStyleSettings StyleSettings { get => (BaseEditStyleSettings)GetValue(StyleSettingsProperty); set => SetValue(StyleSettingsProperty, value); }
         public string DisplayMember { get => DisplayMemberPath; set => DisplayMemberPath = value; }
         public string ValueMember { get => SelectedValuePath; set => SelectedValuePath = value; }
         public bool IsPopupOpen { get => IsDropDownOpen; set => IsDropDownOpen = value; }
@@ -301,20 +306,73 @@ namespace DevExpress.Xpf.Editors
             if (EditValue != null && SelectedItem == null) OnEditValueChanged(EditValue);
         }
 
+        #region Tokens
+
+        /// <summary>With TokenComboBoxStyleSettings EditValue is the list of tokens: the text holds them separated by ';'.</summary>
+        private bool IsTokenEditor => StyleSettings is TokenComboBoxStyleSettings;
+
+        private void OnStyleSettingsChanged()
+        {
+            if (!IsTokenEditor) return;
+            IsEditable = true;
+            IsTextSearchEnabled = false;
+        }
+
+        private static List<object> TokenList(object Value) => Value is IEnumerable lTokens && !(Value is string) ? lTokens.Cast<object>().ToList() : new List<object>();
+
+        /// <summary>The typed tokens become EditValue; a token that names an item is that item.</summary>
+        private void CommitTokens()
+        {
+            var lTokens = new List<object>();
+            foreach (var lText in Text.Split(';').Select(t => t.Trim()).Where(t => t.Length > 0))
+            {
+                var lToken = Items.Cast<object>().FirstOrDefault(i => Convert.ToString(i) == lText) ?? lText;
+                if (!lTokens.Contains(lToken)) lTokens.Add(lToken);
+            }
+            _Syncing = true;
+            EditValue = lTokens;
+            _Syncing = false;
+        }
+
+        private void ShowTokens(List<object> Tokens)
+        {
+            SelectedIndex = -1;
+            Text = string.Join("; ", Tokens);
+        }
+
+        protected override void OnKeyDown(KeyEventArgs e)
+        {
+            base.OnKeyDown(e);
+            if (IsTokenEditor && e.Key == Key.Enter) CommitTokens();
+        }
+
+        #endregion Tokens
+
         private void OnEditValueChanged(object NewValue)
         {
             if (_Syncing) return;
             _Syncing = true;
-            if (string.IsNullOrEmpty(SelectedValuePath)) SelectedItem = NewValue;
+            if (IsTokenEditor) ShowTokens(TokenList(NewValue));
+            else if (string.IsNullOrEmpty(SelectedValuePath)) SelectedItem = NewValue;
             else SelectedValue = NewValue;
-            if (SelectedIndex < 0 && IsEditable) Text = NewValue == null ? string.Empty : Convert.ToString(NewValue);
+            if (SelectedIndex < 0 && IsEditable && !IsTokenEditor) Text = NewValue == null ? string.Empty : Convert.ToString(NewValue);
             _Syncing = false;
         }
 
         protected override void OnSelectionChanged(SelectionChangedEventArgs e)
         {
             base.OnSelectionChanged(e);
-            if (!_Syncing)
+            if (!_Syncing && IsTokenEditor && SelectedItem != null)
+            {
+                // A picked item is added to the tokens.
+                var lTokens = TokenList(EditValue);
+                if (!lTokens.Contains(SelectedItem)) lTokens.Add(SelectedItem);
+                _Syncing = true;
+                EditValue = lTokens;
+                ShowTokens(lTokens);
+                _Syncing = false;
+            }
+            else if (!_Syncing && !IsTokenEditor)
             {
                 _Syncing = true;
                 EditValue = string.IsNullOrEmpty(SelectedValuePath) ? SelectedItem : SelectedValue;
@@ -339,12 +397,19 @@ namespace DevExpress.Xpf.Editors
         protected override void OnLostKeyboardFocus(KeyboardFocusChangedEventArgs e)
         {
             base.OnLostKeyboardFocus(e);
-            if (IsEditable && SelectedIndex < 0 && !string.IsNullOrEmpty(Text) && !IsKeyboardFocusWithin)
+            if (IsTokenEditor && !IsKeyboardFocusWithin) CommitTokens();
+            else if (IsEditable && SelectedIndex < 0 && !string.IsNullOrEmpty(Text) && !IsKeyboardFocusWithin)
                 RaiseEvent(new ProcessNewValueEventArgs(Text) { RoutedEvent = ProcessNewValueEvent });
         }
     }
 
     public class ComboBoxEdit : LookUpEditBase { }
+
+    /// <summary>Describes how an editor shows and takes its value.</summary>
+    public abstract class BaseEditStyleSettings : DependencyObject { }
+
+    /// <summary>The combo box takes several values (tokens), picked from its items or typed.</summary>
+    public class TokenComboBoxStyleSettings : BaseEditStyleSettings { }
 
     /// <summary>A date picker whose EditValue is the selected date.</summary>
     public class DateEdit : DatePicker

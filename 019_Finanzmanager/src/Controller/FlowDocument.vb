@@ -36,10 +36,10 @@ Public Class FlowDocument
         Seitenüberschrift = Styles
 
         Styles = DefaultFont
-        Styles.Color = ProgramSetting.RevenueColor
+        Styles.Color = IUContainer.Resolve(Of Repositories.ProgramSetting)().RevenueColor
         TabellenEinnahmenZeile = Styles
         Styles = DefaultFont
-        Styles.Color = ProgramSetting.ExpenditureColor
+        Styles.Color = IUContainer.Resolve(Of Repositories.ProgramSetting)().ExpenditureColor
         TabellenAusgabenZeile = Styles
     End Sub
 
@@ -290,7 +290,7 @@ Public Class FlowDocument
                         ' on the current culture.
                         PropertyValue = CDate(PropertyValue).ToShortDateString
                     Case "Amount"
-                        PropertyValue = Classes.Functions.Common.FormatCurrency(PropertyValue)
+                        PropertyValue = Utilities.Common.FormatCurrency(PropertyValue)
                 End Select
                 '//Neues Untersten Knoten erstellen
                 Dim TableInline As New Run(PropertyValue)

@@ -71,7 +71,7 @@ Public Class BackgroundWorker
         End AddHandler
         RemoveHandler(value As EventHandler)
         End RemoveHandler
-        RaiseEvent(sender As Object, e As EventArgs)
+        RaiseEvent(sender As Object, e As System.EventArgs)
             RaiseEvent RunWorkerCompletedWithWaitPoints(Me, _RunWorkerCompletedEventArgs)
         End RaiseEvent
     End Event
@@ -119,7 +119,7 @@ Public Class BackgroundWorker
     ''' The timeout drops all wait points, completes the worker, then cancels and stops its
     ''' dispatcher.
     ''' </summary>
-    Private Sub _TimeOutTimer_Tick(sender As Object, e As EventArgs)
+    Private Sub _TimeOutTimer_Tick(sender As Object, e As System.EventArgs)
         _TimeOutTimer.Stop()
         _WaitPoints.Clear()
         If IsNothing(_STADispatcher) = False Then _STADispatcher.Invoke(Sub() BackgroundWorker_Completed())

@@ -39,7 +39,7 @@ Public Class RelayCommand
         End If
     End Sub
 
-    Private Sub Dispatcher_Tick(sender As Object, e As EventArgs)
+    Private Sub Dispatcher_Tick(sender As Object, e As System.EventArgs)
         CommandManager.InvalidateRequerySuggested()
     End Sub
 

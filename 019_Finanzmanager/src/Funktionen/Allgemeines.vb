@@ -138,7 +138,7 @@ Public Class Allgemeines
         Try
 
 
-            Dim myXml = IUContainter.Resolve(Of Contracts.Xml.IXml)(New ParameterOverrides From {{"Path", My.Settings("XMLPath").ToString()}})
+            Dim myXml = IUContainter.Resolve(Of Global.Contracts.Xml.IXml)(New ParameterOverrides From {{"Path", My.Settings("XMLPath").ToString()}})
 
             Dim Repository = IUContainter.Resolve(Of Data.Repositories.Repository)
 
@@ -156,7 +156,7 @@ Public Class Allgemeines
                 ' installed UI culture, and saved so later starts read it directly.
                 If String.IsNullOrWhiteSpace(tmpSprache) Then
                     tmpSprache = Allgemeines.GetSystemLanguageLongFormat(System.Globalization.CultureInfo.InstalledUICulture.Name)
-                    IUContainter.Resolve(Of Contracts.Xml.IXml)().XML_Wert_Speichern(My.Settings.XMLPath, "Finanzmanager/Einstellungen/Sprache", "Value", tmpSprache)
+                    IUContainter.Resolve(Of Global.Contracts.Xml.IXml)().XML_Wert_Speichern(My.Settings.XMLPath, "Finanzmanager/Einstellungen/Sprache", "Value", tmpSprache)
                 End If
 
                 Repository.Settings.Sprache = tmpSprache

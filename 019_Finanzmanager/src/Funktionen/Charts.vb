@@ -63,7 +63,7 @@ Public Class Charts
                 .LegendText = lng.GetValue("Global", "LableRevenue", "Einnahmen")
                 ' Visifire replaces #AxisXLabel and #YValue for each point. The trimmed currency
                 ' sign follows the value directly.
-                .ToolTipText = "#AxisXLabel, #YValue" & Währungszeichen.Trim
+                .ToolTipText = "#AxisXLabel, #YValue" & Allgemeines.Währungszeichen.Trim
                 .Color = New SolidColorBrush(Media.Colors.LimeGreen)
 
                 ' Both series bind to the same collection and differ only in the value and
@@ -82,7 +82,7 @@ Public Class Charts
                 .RenderAs = Visifire.Charts.RenderAs.StackedColumn
                 .AxisYType = Visifire.Charts.AxisTypes.Primary
                 .LegendText = lng.GetValue("Global", "LabelExpenditure", "Ausgaben")
-                .ToolTipText = "#AxisXLabel, #YValue" & Währungszeichen.Trim
+                .ToolTipText = "#AxisXLabel, #YValue" & Allgemeines.Währungszeichen.Trim
                 .Color = New SolidColorBrush(Media.Colors.IndianRed)
 
                 .DataSource = Values

@@ -149,9 +149,9 @@ Public Class Converter
     ''' Every update set gets the same Where string. By default this is the empty string for all
     ''' records.
     ''' </summary>
-    Public Shared Function RecordToUpdateValue(ByVal Values As List(Of [Class].Record), ByVal PropertiesToAdd As List(Of String), Optional ByVal Where As String = "") As List(Of Contracts.Database.ITable.UpdateValues)
+    Public Shared Function RecordToUpdateValue(ByVal Values As List(Of [Class].Record), ByVal PropertiesToAdd As List(Of String), Optional ByVal Where As String = "") As List(Of Global.Contracts.Database.ITable.UpdateValues)
         Try
-            Dim tListe As New List(Of Contracts.Database.ITable.UpdateValues)
+            Dim tListe As New List(Of Global.Contracts.Database.ITable.UpdateValues)
 
             For Each tupel As [Class].Record In Values
                 Dim trow As New ITable.UpdateValues
@@ -178,7 +178,7 @@ Public Class Converter
     ''' <summary>
     ''' Single-record form of the overload above, with the same matching and ordering rules.
     ''' </summary>
-    Public Shared Function RecordToUpdateValue(ByVal Values As [Class].Record, ByVal PropertiesToAdd As List(Of String), Optional ByVal Where As String = "") As Contracts.Database.ITable.UpdateValues
+    Public Shared Function RecordToUpdateValue(ByVal Values As [Class].Record, ByVal PropertiesToAdd As List(Of String), Optional ByVal Where As String = "") As Global.Contracts.Database.ITable.UpdateValues
         Try
             Dim trow As New ITable.UpdateValues
             trow.Where = Where
@@ -362,8 +362,8 @@ Public Class ConvertRdbIsCheckedEnum : Implements IValueConverter
             If IsNothing(parameter) Then Return DependencyProperty.UnsetValue
             ' A value that is not a defined member of its enum leaves the target unset instead of
             ' unchecking the button.
-            If Not [Enum].IsDefined(value.[GetType](), value) Then Return DependencyProperty.UnsetValue
-            Dim checkValue As Object = [Enum].Parse(value.[GetType](), parameter.ToString())
+            If Not System.Enum.IsDefined(value.[GetType](), value) Then Return DependencyProperty.UnsetValue
+            Dim checkValue As Object = System.Enum.Parse(value.[GetType](), parameter.ToString())
             If checkValue.Equals(value) Then Return True
             Return False
         Catch ex As Exception
@@ -376,7 +376,7 @@ Public Class ConvertRdbIsCheckedEnum : Implements IValueConverter
             If IsNothing(parameter) Then Return DependencyProperty.UnsetValue
             ' Writes back the member named by the button's parameter. The checked state in value
             ' is not read.
-            Return [Enum].Parse(targetType, parameter.ToString())
+            Return System.Enum.Parse(targetType, parameter.ToString())
         Catch ex As Exception
             Return False
         End Try

@@ -23,9 +23,9 @@ Public Class Einstellungen
     ''' Every access calls Resolve on the container. Whether the same instance comes back depends on
     ''' how the type is registered.
     ''' </summary>
-    Private ReadOnly Property XMLClass As Contracts.Xml.IXml
+    Private ReadOnly Property XMLClass As Global.Contracts.Xml.IXml
         Get
-            Return IUContainer.Resolve(Of Contracts.Xml.IXml)()
+            Return IUContainer.Resolve(Of Global.Contracts.Xml.IXml)()
         End Get
     End Property
     Private ReadOnly Property Repository As Data.Repositories.Repository
@@ -33,9 +33,9 @@ Public Class Einstellungen
             Return IUContainer.Resolve(Of Data.Repositories.Repository)()
         End Get
     End Property
-    Private ReadOnly Property lng As Contracts.Repository.ILngRepository
+    Private ReadOnly Property lng As Global.Contracts.Repository.ILngRepository
         Get
-            Return IUContainer.Resolve(Of Contracts.Repository.ILngRepository)()
+            Return IUContainer.Resolve(Of Global.Contracts.Repository.ILngRepository)()
         End Get
     End Property
     Private ReadOnly Property Statusbalken As ViewModel.Control.Statusbalken
@@ -209,7 +209,7 @@ Public Class Einstellungen
         If Not XMLClass.Attribut_vorhanden(XMLDok, "Finanzmanager/Einstellungen/Sprache", "Value") Then
             ' The language defaults to the system language at the time the settings file is first
             ' filled.
-            XMLClass.XML_Wert_Speichern(XMLDok, "Finanzmanager/Einstellungen/Sprache", "Value", GetSystemLanguageLongFormat(""))
+            XMLClass.XML_Wert_Speichern(XMLDok, "Finanzmanager/Einstellungen/Sprache", "Value", Allgemeines.GetSystemLanguageLongFormat(""))
         End If
     End Sub
     Private Sub Report_Knotencheck()
@@ -289,7 +289,7 @@ Public Class Einstellungen
                         If DBClass.Datenbank_erstellen = False Then
                             Return False
                         End If
-                    Case WindowResults.UserError
+                    Case WindowResults.Error
                         Return False
                 End Select
                 ' Key, Path and Name are written right after the choice so that the next start

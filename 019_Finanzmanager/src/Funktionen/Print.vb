@@ -9,9 +9,9 @@ Namespace Finanzmanager.Funktionen
 		End Sub
 
 		Private Property IUContainer As Microsoft.Practices.Unity.IUnityContainer
-		Private ReadOnly Property lng As Contracts.Repository.ILngRepository
+		Private ReadOnly Property lng As Global.Contracts.Repository.ILngRepository
 			Get
-				Return IUContainer.Resolve(Of Contracts.Repository.ILngRepository)()
+				Return IUContainer.Resolve(Of Global.Contracts.Repository.ILngRepository)()
 			End Get
 		End Property
         Private ReadOnly Property Datenbank As PrivateTypes.Class.DatenbankInfo

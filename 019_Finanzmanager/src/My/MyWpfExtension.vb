@@ -17,11 +17,11 @@ Namespace My
         ''' Represents the current running WPF application.
         ''' </summary>
         <Global.System.Diagnostics.CodeAnalysis.SuppressMessageAttribute("Microsoft.Performance", "CA1811:AvoidUncalledPrivateCode")> _
-        Friend ReadOnly Property Application() As Application
+        Friend ReadOnly Property Application() As Global.Finanzmanager.Application
             Get
                 ' Returns Nothing before a WPF application exists. Throws if the running
                 ' application is not of this project's Application type.
-                Return CType(Global.System.Windows.Application.Current, Application)
+                Return CType(Global.System.Windows.Application.Current, Global.Finanzmanager.Application)
             End Get
         End Property
         ''' <summary>

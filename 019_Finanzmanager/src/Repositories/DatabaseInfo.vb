@@ -146,13 +146,13 @@ Namespace Finanzmanager.Repositories
                 _ProviderPassword = value
             End Set
         End Property
-        Private _DatabaseInfos As Contracts.Publictypes.DatabaseInfo
+        Private _DatabaseInfos As Contracts.Publictypes.Database.DatabaseInfo
 
-        Public Property DatabaseInfos() As Contracts.Publictypes.DatabaseInfo
+        Public Property DatabaseInfos() As Contracts.Publictypes.Database.DatabaseInfo
             Get
                 Return _DatabaseInfos
             End Get
-            Set(ByVal value As Contracts.Publictypes.DatabaseInfo)
+            Set(ByVal value As Contracts.Publictypes.Database.DatabaseInfo)
                 _DatabaseInfos = value
                 OnPropertyChanged("DatabaseInfos")
             End Set

@@ -164,8 +164,8 @@ Namespace Finanzmanager.Datenbank.Content
                 If String.IsNullOrEmpty(OldValue) Then Throw New Exception("[OldValue] is Empty!")
                 If String.IsNullOrEmpty(NewValue) Then Throw New Exception("[NewValue] is Empty!")
 
-                Dim Values As New List(Of Contracts.Database.ITable.UpdateValues.Values)
-                Values.Add(New Contracts.Database.ITable.UpdateValues.Values With {.Column = "ParentNode", .NewValue = NewValue})
+                Dim Values As New List(Of Global.Contracts.Database.ITable.UpdateValues.Values)
+                Values.Add(New Global.Contracts.Database.ITable.UpdateValues.Values With {.Column = "ParentNode", .NewValue = NewValue})
 
                 Dim Table As New List(Of ITable.UpdateValues)
                 Table.Add(New ITable.UpdateValues With {.Where = "ParentNode='" & Replace(OldValue, "'", "''") & "'", .Content = Values})
@@ -182,7 +182,7 @@ Namespace Finanzmanager.Datenbank.Content
             Try
                 If IsNothing(NewValue) Then Throw New Exception("[NewValue] is Null!")
 
-                Dim Values As New List(Of Contracts.Database.ITable.UpdateValues.Values)
+                Dim Values As New List(Of Global.Contracts.Database.ITable.UpdateValues.Values)
                 ' Every key becomes a column name, so the keys must match AccountTable columns.
                 For Each Keys As String In NewValue.Keys
                     Values.Add(New ITable.UpdateValues.Values With {.Column = Keys, .NewValue = NewValue(Keys)})

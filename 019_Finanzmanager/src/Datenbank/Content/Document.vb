@@ -6,7 +6,7 @@ Namespace Finanzmanager.Datenbank.Content
 Public Class Document
 
 #Region "Private Variable"
-    Private Property TableManager As Contracts.Database.ITable
+    Private Property TableManager As Global.Contracts.Database.ITable
 #End Region
 
 #Region "Public Methoden"
@@ -115,7 +115,7 @@ Public Class Document
             If IsNothing(Value) Then Return True
             Dim lDatatable As DataTable = Funktionen.Converter.HashTableToDataTable(Value)
             If lDatatable.Rows.Count <= 0 Then Return True
-            TableManager.InsertLine(ConnectionString, New Contracts.Database.ITable.Table With {.Name = "Dateien"}, lDatatable)
+            TableManager.InsertLine(ConnectionString, New Global.Contracts.Database.ITable.Table With {.Name = "Dateien"}, lDatatable)
             Return True
         Catch ex As Exception
             ' Errors are shown and reported here, and the caller gets False instead of an
@@ -132,14 +132,14 @@ Public Class Document
             If String.IsNullOrEmpty(OldValue) Then Throw New Exception("[OldValue] is Empty!")
             If String.IsNullOrEmpty(NewValue) Then Throw New Exception("[NewValue] is Empty!")
 
-            Dim lListValues As New List(Of Contracts.Database.ITable.UpdateValues.Values)
-            lListValues.Add(New Contracts.Database.ITable.UpdateValues.Values With {.Column = "ParentNode", .NewValue = NewValue})
+            Dim lListValues As New List(Of Global.Contracts.Database.ITable.UpdateValues.Values)
+            lListValues.Add(New Global.Contracts.Database.ITable.UpdateValues.Values With {.Column = "ParentNode", .NewValue = NewValue})
 
-            Dim lListUpdate As New List(Of Contracts.Database.ITable.UpdateValues)
+            Dim lListUpdate As New List(Of Global.Contracts.Database.ITable.UpdateValues)
             ' This renames the category on every file that has the old ParentNode.
-            lListUpdate.Add(New Contracts.Database.ITable.UpdateValues With {.Where = "ParentNode='" & Replace(OldValue, "'", "''") & "'", .Content = lListValues})
+            lListUpdate.Add(New Global.Contracts.Database.ITable.UpdateValues With {.Where = "ParentNode='" & Replace(OldValue, "'", "''") & "'", .Content = lListValues})
 
-            Return TableManager.UpdateLine(ConnectionString, New Contracts.Database.ITable.Table With {.Name = "Dateien"}, lListUpdate)
+            Return TableManager.UpdateLine(ConnectionString, New Global.Contracts.Database.ITable.Table With {.Name = "Dateien"}, lListUpdate)
         Catch ex As Exception
             MsgBox(ex.Message)
             Application.GlobalExceptionHandler(ex)
@@ -150,23 +150,23 @@ Public Class Document
         Try
             If IsNothing(NewValue) Then Throw New Exception("[NewValue] is Null!")
 
-            Dim lListValues As New List(Of Contracts.Database.ITable.UpdateValues.Values)
+            Dim lListValues As New List(Of Global.Contracts.Database.ITable.UpdateValues.Values)
             ' Every key is used as a column name, so the keys must match the columns of Dateien. A
             ' key whose value is Nothing fails in GetType, and the method returns False.
             For Each lKey As String In NewValue.Keys
                 ' DateTime values are passed on as their CStr text, and all other values are
                 ' passed unchanged.
                 If NewValue(lKey).GetType Is GetType(DateTime) Then
-                    lListValues.Add(New Contracts.Database.ITable.UpdateValues.Values With {.Column = lKey, .NewValue = CStr(NewValue(lKey))})
+                    lListValues.Add(New Global.Contracts.Database.ITable.UpdateValues.Values With {.Column = lKey, .NewValue = CStr(NewValue(lKey))})
                 Else
-                    lListValues.Add(New Contracts.Database.ITable.UpdateValues.Values With {.Column = lKey, .NewValue = NewValue(lKey)})
+                    lListValues.Add(New Global.Contracts.Database.ITable.UpdateValues.Values With {.Column = lKey, .NewValue = NewValue(lKey)})
                 End If
             Next
 
-            Dim lListUpdate As New List(Of Contracts.Database.ITable.UpdateValues)
-            lListUpdate.Add(New Contracts.Database.ITable.UpdateValues With {.Where = "ID=" & ID, .Content = lListValues})
+            Dim lListUpdate As New List(Of Global.Contracts.Database.ITable.UpdateValues)
+            lListUpdate.Add(New Global.Contracts.Database.ITable.UpdateValues With {.Where = "ID=" & ID, .Content = lListValues})
 
-            Return TableManager.UpdateLine(ConnectionString, New Contracts.Database.ITable.Table With {.Name = "Dateien"}, lListUpdate)
+            Return TableManager.UpdateLine(ConnectionString, New Global.Contracts.Database.ITable.Table With {.Name = "Dateien"}, lListUpdate)
         Catch ex As Exception
             MsgBox(ex.Message)
             Application.GlobalExceptionHandler(ex)
@@ -177,7 +177,7 @@ Public Class Document
         Try
             ' IDs of 0 or below are rejected before anything is deleted.
             If ID <= 0 Then Throw New Exception("ID lower or equal 0!")
-            Return TableManager.DeleteLine(ConnectionString, New Contracts.Database.ITable.Table With {.Name = "Dateien"}, "ID=" & ID)
+            Return TableManager.DeleteLine(ConnectionString, New Global.Contracts.Database.ITable.Table With {.Name = "Dateien"}, "ID=" & ID)
         Catch ex As Exception
             MsgBox(ex.Message)
             Application.GlobalExceptionHandler(ex)
@@ -188,7 +188,7 @@ Public Class Document
         Try
             If String.IsNullOrEmpty(Category) Then Throw New Exception("No Category pass")
             ' This removes every file in the category, not just one record.
-            Return TableManager.DeleteLine(ConnectionString, New Contracts.Database.ITable.Table With {.Name = "Dateien"}, "ParentNode='" & Replace(Category, "'", "''") & "'")
+            Return TableManager.DeleteLine(ConnectionString, New Global.Contracts.Database.ITable.Table With {.Name = "Dateien"}, "ParentNode='" & Replace(Category, "'", "''") & "'")
         Catch ex As Exception
             MsgBox(ex.Message)
             Application.GlobalExceptionHandler(ex)
@@ -198,7 +198,7 @@ Public Class Document
 #End Region
 
 #Region "New"
-    Public Sub New(ByVal TableManagement As Contracts.Database.ITable)
+    Public Sub New(ByVal TableManagement As Global.Contracts.Database.ITable)
         TableManager = TableManagement
     End Sub
 #End Region

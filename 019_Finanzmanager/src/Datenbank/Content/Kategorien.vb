@@ -6,7 +6,7 @@ Namespace Finanzmanager.Datenbank.Content
 Public Class Kategorien
 
 #Region "Private Properties"
-    Private Property TableManager As Contracts.Database.ITable
+    Private Property TableManager As Global.Contracts.Database.ITable
 #End Region
 
 #Region "Public Function"
@@ -66,14 +66,14 @@ Public Class Kategorien
     ''' <param name="Where">look if the row is correct</param>
     Public Function Update(ConnectionString As String, NewValue As PrivateTypes.Class.Category, Where As String) As Boolean
         Try
-            Dim lListUpdate As New List(Of Contracts.Database.ITable.UpdateValues)
+            Dim lListUpdate As New List(Of Global.Contracts.Database.ITable.UpdateValues)
             ' The ID column is left out, so an update never changes a category's ID.
-            Dim lValue As Contracts.Database.ITable.UpdateValues = CategoryToUpdateValues(NewValue)
+            Dim lValue As Global.Contracts.Database.ITable.UpdateValues = CategoryToUpdateValues(NewValue)
             ' Where is passed on verbatim. The caller must build the full condition and escape any
             ' quotes in it.
             lValue.Where = Where
             lListUpdate.Add(lValue)
-            Return TableManager.UpdateLine(ConnectionString, New Contracts.Database.ITable.Table With {.Name = "Kategorien"}, lListUpdate)
+            Return TableManager.UpdateLine(ConnectionString, New Global.Contracts.Database.ITable.Table With {.Name = "Kategorien"}, lListUpdate)
         Catch ex As Exception
             MsgBox(ex.Message, MsgBoxStyle.Exclamation)
             ex = Funktionen.Allgemeines.CreateNewException("Function [Update]", ex)
@@ -88,7 +88,7 @@ Public Class Kategorien
     Public Function Delete(ConnectionString As String, Where As String) As Boolean
         Try
             ' Where is used verbatim and may match more than one row.
-            Return TableManager.DeleteLine(ConnectionString, New Contracts.Database.ITable.Table With {.Name = "Kategorien"}, Where)
+            Return TableManager.DeleteLine(ConnectionString, New Global.Contracts.Database.ITable.Table With {.Name = "Kategorien"}, Where)
         Catch ex As Exception
             MsgBox(ex.Message, MsgBoxStyle.Exclamation)
             ex = Funktionen.Allgemeines.CreateNewException("Function [Delete]", ex)
@@ -112,7 +112,7 @@ Public Class Kategorien
             lRow("UserID") = NewItem.Owner
             lRow("isGlobal") = NewItem.isGlobal
             lTable.Rows.Add(lRow)
-            TableManager.InsertLine(ConnectionString, New Contracts.Database.ITable.Table With {.Name = "Kategorien"}, lTable)
+            TableManager.InsertLine(ConnectionString, New Global.Contracts.Database.ITable.Table With {.Name = "Kategorien"}, lTable)
             Return True
         Catch ex As Exception
             MsgBox(ex.Message, MsgBoxStyle.Exclamation)
@@ -128,16 +128,16 @@ Public Class Kategorien
     ''' <summary>
     ''' convert Category-Values to UpdateValues-Values
     ''' </summary>
-    Private Function CategoryToUpdateValues(Values As PrivateTypes.Class.Category, Optional SetIDToValues As Boolean = False) As Contracts.Database.ITable.UpdateValues
+    Private Function CategoryToUpdateValues(Values As PrivateTypes.Class.Category, Optional SetIDToValues As Boolean = False) As Global.Contracts.Database.ITable.UpdateValues
         Try
-            Dim lUpdateValues As New Contracts.Database.ITable.UpdateValues
+            Dim lUpdateValues As New Global.Contracts.Database.ITable.UpdateValues
             ' When this is set, ID comes first in Content, ahead of name, owner and flag.
             If SetIDToValues Then
-                lUpdateValues.Content.Add(New Contracts.Database.ITable.UpdateValues.Values With {.Column = "ID", .NewValue = Values.ID})
+                lUpdateValues.Content.Add(New Global.Contracts.Database.ITable.UpdateValues.Values With {.Column = "ID", .NewValue = Values.ID})
             End If
-            lUpdateValues.Content.Add(New Contracts.Database.ITable.UpdateValues.Values With {.Column = "Verwendungszweck", .NewValue = Values.Name})
-            lUpdateValues.Content.Add(New Contracts.Database.ITable.UpdateValues.Values With {.Column = "UserID", .NewValue = Values.Owner})
-            lUpdateValues.Content.Add(New Contracts.Database.ITable.UpdateValues.Values With {.Column = "isGlobal", .NewValue = Values.isGlobal})
+            lUpdateValues.Content.Add(New Global.Contracts.Database.ITable.UpdateValues.Values With {.Column = "Verwendungszweck", .NewValue = Values.Name})
+            lUpdateValues.Content.Add(New Global.Contracts.Database.ITable.UpdateValues.Values With {.Column = "UserID", .NewValue = Values.Owner})
+            lUpdateValues.Content.Add(New Global.Contracts.Database.ITable.UpdateValues.Values With {.Column = "isGlobal", .NewValue = Values.isGlobal})
             Return lUpdateValues
         Catch ex As Exception
             Throw ex
@@ -147,7 +147,7 @@ Public Class Kategorien
 #End Region
 
 #Region "New"
-    Public Sub New(ByVal TableManagement As Contracts.Database.ITable)
+    Public Sub New(ByVal TableManagement As Global.Contracts.Database.ITable)
         TableManager = TableManagement
     End Sub
 #End Region

@@ -16,7 +16,7 @@ Public Class MonatLesen
 
 #Region "Functions"
 
-    Public Function GetYearContent(ByVal ConnectionString As String, ByVal Jahr As String) As List(Of PrivateTypes.Class.Record)
+    Public Overloads Function GetYearContent(ByVal ConnectionString As String, ByVal Jahr As String) As List(Of PrivateTypes.Class.Record)
         Try
             Dim RecordList As List(Of PrivateTypes.Class.Record) = GetFullContentYear(ConnectionString, Jahr)
             Return RecordList

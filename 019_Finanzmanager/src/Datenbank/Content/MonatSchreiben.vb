@@ -12,7 +12,7 @@ Namespace Finanzmanager.Datenbank.Content
         ''' Create a new instance of class [MonatSchreiben]
         ''' </summary>
         ''' <param name="TableManagement">the database table interface</param>
-        Public Sub New(TableManagement As Contracts.Database.ITable)
+        Public Sub New(TableManagement As Global.Contracts.Database.ITable)
             ' This class only turns records into DataTables or update lists and hands them to the
             ' table interface.
             Me.TableManager = TableManagement
@@ -21,7 +21,7 @@ Namespace Finanzmanager.Datenbank.Content
         ''' <summary>
         ''' The Tablemanager
         ''' </summary>
-        Private Property TableManager As Contracts.Database.ITable
+        Private Property TableManager As Global.Contracts.Database.ITable
 
         ''' <summary>
         ''' Inserts the values [Values] into a monthtable [Jahr] with the month [Monat]
@@ -46,7 +46,7 @@ Namespace Finanzmanager.Datenbank.Content
 
                 ' The year string is used directly as the table name, so each year has its own
                 ' table.
-                TableManager.InsertLine(ConnectionString, New Contracts.Database.ITable.Table With {.Name = Jahr}, DTValues)
+                TableManager.InsertLine(ConnectionString, New Global.Contracts.Database.ITable.Table With {.Name = Jahr}, DTValues)
                 Return True
             Catch ex As Exception
                 ' Errors are shown, passed to the global handler and reported as False; they are
@@ -76,7 +76,7 @@ Namespace Finanzmanager.Datenbank.Content
 
                 If DTValues.Rows.Count <= 0 Then Return True
 
-                TableManager.InsertLine(ConnectionString, New Contracts.Database.ITable.Table With {.Name = Jahr}, DTValues)
+                TableManager.InsertLine(ConnectionString, New Global.Contracts.Database.ITable.Table With {.Name = Jahr}, DTValues)
                 Return True
             Catch ex As Exception
                 MsgBox(ex.Message)
@@ -103,13 +103,13 @@ Namespace Finanzmanager.Datenbank.Content
                 ' Month 0 is passed here, while the insert methods pass the caller's month; every
                 ' column the converter produces becomes an update value.
                 Dim DTValues As DataTable = Converter.RecordToMonthDataTable(LSTValues, 0)
-                Dim UpdateValues As New List(Of Contracts.Database.ITable.UpdateValues)
+                Dim UpdateValues As New List(Of Global.Contracts.Database.ITable.UpdateValues)
 
                 For Each row As DataRow In DTValues.Rows
-                    Dim UpDaValue As New Contracts.Database.ITable.UpdateValues
+                    Dim UpDaValue As New Global.Contracts.Database.ITable.UpdateValues
                     For Each column As DataColumn In DTValues.Columns
                         With UpDaValue
-                            .Content.Add(New Contracts.Database.ITable.UpdateValues.Values With {.Column = column.ColumnName, .NewValue = row.Item(column)})
+                            .Content.Add(New Global.Contracts.Database.ITable.UpdateValues.Values With {.Column = column.ColumnName, .NewValue = row.Item(column)})
                             ' Where is set on every column pass with the same value, so each row's
                             ' update carries exactly this one condition.
                             .Where = Where
@@ -122,7 +122,7 @@ Namespace Finanzmanager.Datenbank.Content
                 ' If the converter yields no rows, UpdateLine is not called.
                 If UpdateValues.Count <= 0 Then Return True
 
-                TableManager.UpdateLine(ConnectionString, New Contracts.Database.ITable.Table With {.Name = Jahr}, UpdateValues)
+                TableManager.UpdateLine(ConnectionString, New Global.Contracts.Database.ITable.Table With {.Name = Jahr}, UpdateValues)
                 Return True
             Catch ex As Exception
                 MsgBox(ex.Message)
@@ -138,13 +138,13 @@ Namespace Finanzmanager.Datenbank.Content
         ''' <param name="Jahr">the table name</param>
         ''' <param name="Values">the new values as records</param>
         ''' <returns>true if the update was successfully</returns>
-        Public Function Update(ConnectionString As String, Jahr As String, Values As List(Of Contracts.Database.ITable.UpdateValues)) As Boolean
+        Public Function Update(ConnectionString As String, Jahr As String, Values As List(Of Global.Contracts.Database.ITable.UpdateValues)) As Boolean
             Try
                 If IsNothing(Values) = True Then Return True
 
                 If Values.Count <= 0 Then Return True
 
-                TableManager.UpdateLine(ConnectionString, New Contracts.Database.ITable.Table With {.Name = Jahr}, Values)
+                TableManager.UpdateLine(ConnectionString, New Global.Contracts.Database.ITable.Table With {.Name = Jahr}, Values)
                 Return True
             Catch ex As Exception
                 MsgBox(ex.Message)
@@ -167,7 +167,7 @@ Namespace Finanzmanager.Datenbank.Content
                 If String.IsNullOrWhiteSpace(Where) = True Then Return True
                 ' Unlike insert and update, the result of the table interface is passed back
                 ' instead of a fixed True.
-                Return TableManager.DeleteLine(ConnectionString, New Contracts.Database.ITable.Table With {.Name = Jahr}, Where)
+                Return TableManager.DeleteLine(ConnectionString, New Global.Contracts.Database.ITable.Table With {.Name = Jahr}, Where)
             Catch ex As Exception
                 MsgBox(ex.Message)
                 Application.GlobalExceptionHandler(ex)

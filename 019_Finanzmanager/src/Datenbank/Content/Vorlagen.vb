@@ -12,7 +12,7 @@ Namespace Finanzmanager.Datenbank.Content
         ''' </summary>
         ''' <param name="TableManagement">the database table interface</param>
         ''' <param name="WriteMonth">the monthwriter implementation (for update)</param>
-        Public Sub New(TableManagement As Contracts.Database.ITable, WriteMonth As MonatSchreiben)
+        Public Sub New(TableManagement As Global.Contracts.Database.ITable, WriteMonth As MonatSchreiben)
             Me.TableManager = TableManagement
             Me.MonthWriter = WriteMonth
         End Sub
@@ -20,7 +20,7 @@ Namespace Finanzmanager.Datenbank.Content
         ''' <summary>
         ''' The TableManager
         ''' </summary>
-        Private Property TableManager As Contracts.Database.ITable
+        Private Property TableManager As Global.Contracts.Database.ITable
 
         ''' <summary>
         ''' The MonthWriter
@@ -44,7 +44,7 @@ Namespace Finanzmanager.Datenbank.Content
                 If DTValues.Rows.Count <= 0 Then Return True
 
                 ' The table name is fixed; all templates of all users share the table Vorlagen.
-                TableManager.InsertLine(ConnectionString, New Contracts.Database.ITable.Table With {.Name = "Vorlagen"}, DTValues)
+                TableManager.InsertLine(ConnectionString, New Global.Contracts.Database.ITable.Table With {.Name = "Vorlagen"}, DTValues)
                 Return True
             Catch ex As Exception
                 MsgBox(ex)
@@ -71,7 +71,7 @@ Namespace Finanzmanager.Datenbank.Content
 
                 ' The record is wrapped in a one-item list so the same converter as the list
                 ' overload can be used.
-                TableManager.InsertLine(ConnectionString, New Contracts.Database.ITable.Table With {.Name = "Vorlagen"}, DTValues)
+                TableManager.InsertLine(ConnectionString, New Global.Contracts.Database.ITable.Table With {.Name = "Vorlagen"}, DTValues)
                 Return True
             Catch ex As Exception
                 MsgBox(ex)
@@ -117,12 +117,12 @@ Namespace Finanzmanager.Datenbank.Content
         ''' <param name="ConnectionString">the connectionstring</param>
         ''' <param name="Values">the records as updatevalues</param>
         ''' <returns>true if update was successfully</returns>
-        Public Function Update(ConnectionString As String, Values As List(Of Contracts.Database.ITable.UpdateValues)) As Boolean
+        Public Function Update(ConnectionString As String, Values As List(Of Global.Contracts.Database.ITable.UpdateValues)) As Boolean
             Try
                 If IsNothing(Values) = True Then Return True
                 If Values.Count <= 0 Then Return True
 
-                TableManager.UpdateLine(ConnectionString, New Contracts.Database.ITable.Table With {.Name = "Vorlagen"}, Values)
+                TableManager.UpdateLine(ConnectionString, New Global.Contracts.Database.ITable.Table With {.Name = "Vorlagen"}, Values)
                 Return True
             Catch ex As Exception
                 MsgBox(ex.Message)
@@ -141,7 +141,7 @@ Namespace Finanzmanager.Datenbank.Content
             Try
                 ' Where is passed on as given; a blank condition is not filtered out here as it is
                 ' in MonatSchreiben.Delete.
-                Dim Result As Boolean = TableManager.DeleteLine(ConnectionString, New Contracts.Database.ITable.Table With {.Name = "Vorlagen"}, Where)
+                Dim Result As Boolean = TableManager.DeleteLine(ConnectionString, New Global.Contracts.Database.ITable.Table With {.Name = "Vorlagen"}, Where)
                 Return Result
             Catch ex As Exception
                 MsgBox(ex.Message, MsgBoxStyle.Exclamation)

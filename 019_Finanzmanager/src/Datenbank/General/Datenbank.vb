@@ -65,14 +65,14 @@ Namespace Finanzmanager.Datenbank.General
             FensterController.ShowDialog(PasswortFenster, Nothing)
 
             Try
-                Dim dbManager As Contracts.Database.IDatabase = IUContainer.Resolve(Of Contracts.Database.IDatabase)()
+                Dim dbManager As Global.Contracts.Database.IDatabase = IUContainer.Resolve(Of Global.Contracts.Database.IDatabase)()
                 ' The entered password is used as is, including an empty one.
                 If dbManager.CreateDatabase(Repository.Datenbank.Pfad, PasswortFenster.Passwort) = True Then
 
                     'Passwort erfolgreich gesetzt
                     Repository.Datenbank.Passwort = PasswortFenster.Passwort
 
-                    Dim AESManager As Contracts.AES.IAES = IUContainer.Resolve(Of Contracts.AES.IAES)()
+                    Dim AESManager As Global.Contracts.AES.IAES = IUContainer.Resolve(Of Global.Contracts.AES.IAES)()
                     ' The password is kept encrypted with MasterPW so CheckPassword can decrypt it
                     ' at the next start without asking.
                     Repository.Datenbank.AESPasswortString = AESManager.ConvertStringToAES(PasswortFenster.Passwort, Repository.Datenbank.MasterPW)
@@ -98,9 +98,9 @@ Namespace Finanzmanager.Datenbank.General
         ''' </summary>
         ''' <returns>true if login is successfully</returns>
         Public Function CheckPassword() As Boolean
-            Dim DBManager As Contracts.Database.IDatabase = IUContainer.Resolve(Of Contracts.Database.IDatabase)()
-            Dim AESManager As Contracts.AES.IAES = IUContainer.Resolve(Of Contracts.AES.IAES)()
-            Dim Xml As Contracts.Xml.IXml = IUContainer.Resolve(Of Contracts.Xml.IXml)()
+            Dim DBManager As Global.Contracts.Database.IDatabase = IUContainer.Resolve(Of Global.Contracts.Database.IDatabase)()
+            Dim AESManager As Global.Contracts.AES.IAES = IUContainer.Resolve(Of Global.Contracts.AES.IAES)()
+            Dim Xml As Global.Contracts.Xml.IXml = IUContainer.Resolve(Of Global.Contracts.Xml.IXml)()
 
             ' Order at startup: try the saved key first, ask the user only if it fails, and give
             ' exactly one attempt.
@@ -170,9 +170,9 @@ Namespace Finanzmanager.Datenbank.General
         ''' </summary>
         ''' <param name="ConnectionString">the connectionstring</param>
         ''' <returns>the year tables</returns>
-        Public Function GetYearTables(ConnectionString As String) As List(Of Contracts.Database.ITable.Table)
+        Public Function GetYearTables(ConnectionString As String) As List(Of Global.Contracts.Database.ITable.Table)
             Try
-                Dim dbManager As Contracts.Database.IDatabase = IUContainer.Resolve(Of Contracts.Database.IDatabase)()
+                Dim dbManager As Global.Contracts.Database.IDatabase = IUContainer.Resolve(Of Global.Contracts.Database.IDatabase)()
                 Return dbManager.GetYearTables(ConnectionString)
             Catch ex As Exception
                 MsgBox(ex.Message, MsgBoxStyle.Exclamation)
@@ -188,9 +188,9 @@ Namespace Finanzmanager.Datenbank.General
         ''' </summary>
         ''' <param name="ConnectionString">the connectionstring</param>
         ''' <returns>the special tables</returns>
-        Public Function GetSpecialTables(ConnectionString As String) As List(Of Contracts.Database.ITable.Table)
+        Public Function GetSpecialTables(ConnectionString As String) As List(Of Global.Contracts.Database.ITable.Table)
             Try
-                Dim dbManager As Contracts.Database.IDatabase = IUContainer.Resolve(Of Contracts.Database.IDatabase)()
+                Dim dbManager As Global.Contracts.Database.IDatabase = IUContainer.Resolve(Of Global.Contracts.Database.IDatabase)()
                 Return dbManager.GetSpecialTables(ConnectionString)
             Catch ex As Exception
                 MsgBox(ex.Message, MsgBoxStyle.Exclamation)
@@ -205,9 +205,9 @@ Namespace Finanzmanager.Datenbank.General
         ''' <param name="ConnectionString">the connectionstring</param>
         ''' <param name="SkipSystemTables">true to skip the system tables</param>
         ''' <returns>the tables</returns>
-        Public Function GetAllTables(ConnectionString As String, Optional SkipSystemTables As Boolean = True) As List(Of Contracts.Database.ITable.Table)
+        Public Function GetAllTables(ConnectionString As String, Optional SkipSystemTables As Boolean = True) As List(Of Global.Contracts.Database.ITable.Table)
             Try
-                Dim dbManager As Contracts.Database.IDatabase = IUContainer.Resolve(Of Contracts.Database.IDatabase)()
+                Dim dbManager As Global.Contracts.Database.IDatabase = IUContainer.Resolve(Of Global.Contracts.Database.IDatabase)()
                 Return dbManager.GetAllTables(ConnectionString, SkipSystemTables)
             Catch ex As Exception
                 MsgBox(ex.Message, MsgBoxStyle.Exclamation)
@@ -224,7 +224,7 @@ Namespace Finanzmanager.Datenbank.General
         ''' <returns>true if the database have a password</returns>
         Public Function HasDatabasePassword(Path As String) As Boolean
             Try
-                Dim DBManager As Contracts.Database.IDatabase = IUContainer.Resolve(Of Contracts.Database.IDatabase)()
+                Dim DBManager As Global.Contracts.Database.IDatabase = IUContainer.Resolve(Of Global.Contracts.Database.IDatabase)()
                 Return DBManager.hasDatabasePassword(Path)
             Catch ex As Exception
                 ' This method and the two below rethrow, unlike the table queries above, so their
@@ -242,7 +242,7 @@ Namespace Finanzmanager.Datenbank.General
         ''' <returns>true if the password was changed</returns>
         Public Function ChangeDBPassword(Path As String, NewPassword As String, OldPassword As String) As Boolean
             Try
-                Dim DBManager As Contracts.Database.IDatabase = IUContainer.Resolve(Of Contracts.Database.IDatabase)()
+                Dim DBManager As Global.Contracts.Database.IDatabase = IUContainer.Resolve(Of Global.Contracts.Database.IDatabase)()
                 ' The argument order differs: this method takes path, new, old; ChangeDBPasswort
                 ' takes old, new, path.
                 Return DBManager.ChangeDBPasswort(OldPassword, NewPassword, Path)
@@ -260,7 +260,7 @@ Namespace Finanzmanager.Datenbank.General
         ''' <returns>True the databese was compress </returns>
         Public Function CompressDatabase(InputPath As String, OutputPath As String, Password As String) As Boolean
             Try
-                Dim DBManager As Contracts.Database.IDatabase = IUContainer.Resolve(Of Contracts.Database.IDatabase)()
+                Dim DBManager As Global.Contracts.Database.IDatabase = IUContainer.Resolve(Of Global.Contracts.Database.IDatabase)()
                 ' InputPath and OutputPath are passed separately and the one password is used for
                 ' the call.
                 Return DBManager.CompactDatabase(InputPath, OutputPath, Password, False)

@@ -16,7 +16,7 @@ Public Class TabellenVerwalten
     Public Property Repository As Data.Repositories.Repository
 
     <Dependency()>
-    Public Property lng As Contracts.Repository.ILngRepository
+    Public Property lng As Global.Contracts.Repository.ILngRepository
 
    
     ''' <summary>
@@ -24,28 +24,28 @@ Public Class TabellenVerwalten
     ''' row cell by cell) and creates the table on the repository connection. Errors are shown in a
     ''' message box, passed to the global handler, and returned as False.
     ''' </summary>
-    Public Function CreateTable(TableInfo As Contracts.Xml.IXmlTableReader.XmlTable) As Boolean
+    Public Function CreateTable(TableInfo As Global.Contracts.Xml.IXmlTableReader.XmlTable) As Boolean
         Try
 
-            Dim ITable = IUContainer.Resolve(Of Contracts.Database.ITable)
-            Dim Table As New Contracts.Database.ITable.Table
+            Dim ITable = IUContainer.Resolve(Of Global.Contracts.Database.ITable)
+            Dim Table As New Global.Contracts.Database.ITable.Table
             With Table
                 .CreatePrimaryKey = TableInfo.CreatePrimaryKey
                 .Name = TableInfo.Name
                 .PrimaryKey = TableInfo.PrimaryKey
                 For Each Spalten In TableInfo.Spalten
-                    .Spalten.Add(New Contracts.Database.ITable.Table.Column With {
+                    .Spalten.Add(New Global.Contracts.Database.ITable.Table.Column With {
                                  .Name = Spalten.Name,
                                  .Typ = Spalten.Typ
                         })
                 Next
 
                 For Each Item In TableInfo.DefaultContent
-                    Dim NewDefaultContent As New Contracts.Database.ITable.Table.RowContent
+                    Dim NewDefaultContent As New Global.Contracts.Database.ITable.Table.RowContent
                     For Each Con In Item.RowContent
-                        NewDefaultContent.RowContent.Add(New Contracts.Database.ITable.Table.RowContent.Content With {
+                        NewDefaultContent.Contents.Add(New Global.Contracts.Database.ITable.Table.RowContent.Content With {
                                                             .ColumnName = Con.ColumnName,
-                                                            .Content = Con.Content,
+                                                            .Value = Con.Value,
                                                             .Typ = Con.Typ
                                                         })
                     Next
@@ -70,11 +70,11 @@ Public Class TabellenVerwalten
 
     End Function
 
-    Public Function CreateTable(TableInfo As Contracts.Database.ITable.Table) As Boolean
+    Public Function CreateTable(TableInfo As Global.Contracts.Database.ITable.Table) As Boolean
 
         Try
 
-            Dim ITable = IUContainer.Resolve(Of Contracts.Database.ITable)
+            Dim ITable = IUContainer.Resolve(Of Global.Contracts.Database.ITable)
      
             Return ITable.CreateTable(Repository.Datenbank.Connection, TableInfo)
         Catch ex As Exception
@@ -97,8 +97,8 @@ Public Class TabellenVerwalten
 
         Try
 
-            Dim ITable = IUContainer.Resolve(Of Contracts.Database.ITable)
-            Dim IXmlTableReader = IUContainer.Resolve(Of Contracts.Xml.IXmlTableReader)
+            Dim ITable = IUContainer.Resolve(Of Global.Contracts.Database.ITable)
+            Dim IXmlTableReader = IUContainer.Resolve(Of Global.Contracts.Xml.IXmlTableReader)
             Dim TableInfo = IXmlTableReader.GetTableSchema(Repository.Settings.XmlTableSchemaStream, SchemaKey)
 
 
@@ -134,15 +134,15 @@ Public Class TabellenVerwalten
     ''' Only the name is set on the description that is passed to the check. False means either
     ''' "missing" or "check failed".
     ''' </summary>
-    Public Function TableExists(TableInfo As Contracts.Xml.IXmlTableReader.XmlTable) As Boolean
+    Public Function TableExists(TableInfo As Global.Contracts.Xml.IXmlTableReader.XmlTable) As Boolean
 
         Dim myMsgBoxText As String
         Dim Exists As Boolean
-        Dim Table As Contracts.Database.ITable.Table
-        Dim ITable As Contracts.Database.ITable
+        Dim Table As Global.Contracts.Database.ITable.Table
+        Dim ITable As Global.Contracts.Database.ITable
         Try
-            ITable = IUContainer.Resolve(Of Contracts.Database.ITable)
-            Table = New Contracts.Database.ITable.Table
+            ITable = IUContainer.Resolve(Of Global.Contracts.Database.ITable)
+            Table = New Global.Contracts.Database.ITable.Table
             Table.Name = TableInfo.Name
             Exists = ITable.TableExists(Repository.Datenbank.Connection, Table)
             Return Exists
@@ -157,13 +157,13 @@ Public Class TabellenVerwalten
 
     End Function
 
-    Public Function TableExists(TableInfo As Contracts.Database.ITable.Table) As Boolean
+    Public Function TableExists(TableInfo As Global.Contracts.Database.ITable.Table) As Boolean
 
         Dim myMsgBoxText As String
         Dim Exists As Boolean
-        Dim ITable As Contracts.Database.ITable
+        Dim ITable As Global.Contracts.Database.ITable
         Try
-            ITable = IUContainer.Resolve(Of Contracts.Database.ITable)
+            ITable = IUContainer.Resolve(Of Global.Contracts.Database.ITable)
 
             Exists = ITable.TableExists(Repository.Datenbank.Connection, TableInfo)
             Return Exists
@@ -182,11 +182,11 @@ Public Class TabellenVerwalten
 
         Dim myMsgBoxText As String
         Dim Exists As Boolean
-        Dim Table As Contracts.Database.ITable.Table
-        Dim ITable As Contracts.Database.ITable
+        Dim Table As Global.Contracts.Database.ITable.Table
+        Dim ITable As Global.Contracts.Database.ITable
         Try
-            ITable = IUContainer.Resolve(Of Contracts.Database.ITable)
-            Table = New Contracts.Database.ITable.Table
+            ITable = IUContainer.Resolve(Of Global.Contracts.Database.ITable)
+            Table = New Global.Contracts.Database.ITable.Table
             Table.Name = Tablename
             Exists = ITable.TableExists(Repository.Datenbank.Connection, Table)
             Return Exists
@@ -208,10 +208,10 @@ Public Class TabellenVerwalten
     Public Function CheckTables() As Boolean
         Dim myMsgBoxText As String
         Try
-            Dim ITable = IUContainer.Resolve(Of Contracts.Database.ITable)
-            Dim IXmlTableReader = IUContainer.Resolve(Of Contracts.Xml.IXmlTableReader)
+            Dim ITable = IUContainer.Resolve(Of Global.Contracts.Database.ITable)
+            Dim IXmlTableReader = IUContainer.Resolve(Of Global.Contracts.Xml.IXmlTableReader)
 
-            Dim TableList As New List(Of Contracts.Xml.IXmlTableReader.XmlTable)
+            Dim TableList As New List(Of Global.Contracts.Xml.IXmlTableReader.XmlTable)
 
             If IsNothing(Repository.Settings.XmlTableSchemaStream) Then
                 ' The exit code is set before throwing so it is still in place after the catch
@@ -236,7 +236,7 @@ Public Class TabellenVerwalten
                         ' The table that failed is deleted again, so on the next start it counts
                         ' as missing and gets created once more. Tables created earlier in this
                         ' loop are kept.
-                        ITable.DeleteTable(Repository.Datenbank.Connection, New Contracts.Database.ITable.Table With {
+                        ITable.DeleteTable(Repository.Datenbank.Connection, New Global.Contracts.Database.ITable.Table With {
                     .Name = Table.Name}
                                            )
 
@@ -270,16 +270,16 @@ Public Class TabellenVerwalten
     ''' </summary>
     Public Function Drop(ConnectionString As String, Table As String) As Boolean
         Dim myMsgBoxText As String
-        Dim TablenInfo As Contracts.Database.ITable.Table
-        Dim IdbTabel As Contracts.Database.ITable
+        Dim TablenInfo As Global.Contracts.Database.ITable.Table
+        Dim IdbTabel As Global.Contracts.Database.ITable
 
         Try
             If String.IsNullOrEmpty(Table) Then
                 Return True
             End If
 
-            IdbTabel = IUContainer.Resolve(Of Contracts.Database.ITable)
-            TablenInfo = New Contracts.Database.ITable.Table With {.Name = Table}
+            IdbTabel = IUContainer.Resolve(Of Global.Contracts.Database.ITable)
+            TablenInfo = New Global.Contracts.Database.ITable.Table With {.Name = Table}
 
             Return IdbTabel.DeleteTable(ConnectionString, TablenInfo)
         Catch ex As Exception

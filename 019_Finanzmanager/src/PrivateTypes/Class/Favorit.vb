@@ -127,6 +127,14 @@ Namespace Finanzmanager.PrivateTypes.[Class]
                 _CommandTag = value
             End Set
         End Property
+
+        ''' <summary>
+        ''' The view models' command list (ViewModelBase._Commands) holds the later generation's
+        ''' Command, which has the same three parts.
+        ''' </summary>
+        Public Shared Widening Operator CType(Value As Command) As CustomTypes.Command
+            Return New CustomTypes.Command(Value.CommandTag, Value.DisplayName, Value.gg)
+        End Operator
     End Class
 
     Public Class MonthTotal
@@ -709,7 +717,7 @@ Namespace Finanzmanager.PrivateTypes.[Class]
         Private _AESPasswortString As String = String.Empty
         Private _MaxPWLenght As Integer
 
-        Private _DatabaseInfos As Contracts.Publictypes.DatabaseInfo
+        Private _DatabaseInfos As Global.Contracts.Publictypes.DatabaseInfo
 
         Private _RequiredDatabaseVersion As New Version(0, 0, 0, 0)
 
@@ -826,11 +834,11 @@ Namespace Finanzmanager.PrivateTypes.[Class]
         End Property
 
 
-        Public Property DatabaseInfos As Contracts.Publictypes.DatabaseInfo
+        Public Property DatabaseInfos As Global.Contracts.Publictypes.DatabaseInfo
             Get
                 Return _DatabaseInfos
             End Get
-            Set(value As Contracts.Publictypes.DatabaseInfo)
+            Set(value As Global.Contracts.Publictypes.DatabaseInfo)
                 _DatabaseInfos = value
             End Set
         End Property

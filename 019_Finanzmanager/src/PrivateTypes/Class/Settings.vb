@@ -34,25 +34,25 @@ Namespace Finanzmanager.PrivateTypes.[Class]
         ''' <summary>
         ''' This placeholder user stands in until AktiverUser is set.
         ''' </summary>
-        Private _AktiverUser As New Contracts.User() With {.Name = "No User"}
+        Private _AktiverUser As New User() With {.Name = "No User"}
         Private _ListDatabaseUser As New List(Of User)
 
-        Private _GesamtEinAusWerteMonat As New Contracts.MonthTotal
+        Private _GesamtEinAusWerteMonat As New MonthTotal
         Private _GesamtEinAusWerteJahrAllUser As New Dictionary(Of Byte, MonthTotal)
         Private _GesamtEinAusWerteJahrActiveUser As New Dictionary(Of Byte, MonthTotal)
 
-        Private _Monatsdatensätze As New ObservableCollection(Of Contracts.Record)
-        Private _GlobaleKategorien As New ObservableCollection(Of Contracts.Category)
-        Private _PrivateKategorien As New ObservableCollection(Of Contracts.Category)
-        Private _PrivateKategorienHistory As New Dictionary(Of Byte, List(Of Contracts.Category))
-        Private _GlobalKategorienHistory As New Dictionary(Of Byte, List(Of Contracts.Category))
+        Private _Monatsdatensätze As New ObservableCollection(Of Record)
+        Private _GlobaleKategorien As New ObservableCollection(Of Category)
+        Private _PrivateKategorien As New ObservableCollection(Of Category)
+        Private _PrivateKategorienHistory As New Dictionary(Of Byte, List(Of Category))
+        Private _GlobalKategorienHistory As New Dictionary(Of Byte, List(Of Category))
 
-        Private _TotalKategorienValuesForJahr As New Dictionary(Of Boolean, ObservableCollection(Of Contracts.Category))
-        Private _TotalKategorienValuesForMonat As New Dictionary(Of Boolean, ObservableCollection(Of Contracts.Category))
+        Private _TotalKategorienValuesForJahr As New Dictionary(Of Boolean, ObservableCollection(Of Category))
+        Private _TotalKategorienValuesForMonat As New Dictionary(Of Boolean, ObservableCollection(Of Category))
 
-        Private _LaufendeEinnahmen As New ObservableCollection(Of Contracts.Record)
-        Private _LaufendeAusgaben As New ObservableCollection(Of Contracts.Record)
-        Private _Vorlagen As New ObservableCollection(Of Contracts.Record)
+        Private _LaufendeEinnahmen As New ObservableCollection(Of Record)
+        Private _LaufendeAusgaben As New ObservableCollection(Of Record)
+        Private _Vorlagen As New ObservableCollection(Of Record)
 
         Private _IsProgrammStart As Boolean
 
@@ -78,7 +78,7 @@ Namespace Finanzmanager.PrivateTypes.[Class]
             AddHandler Vorlagen.CollectionChanged, AddressOf VorlagenChanged
         End Sub
 
-        Public Property GesamtEinAusWerteMonat As Contracts.MonthTotal
+        Public Property GesamtEinAusWerteMonat As MonthTotal
             Get
                 Return _GesamtEinAusWerteMonat
             End Get
@@ -108,11 +108,11 @@ Namespace Finanzmanager.PrivateTypes.[Class]
             End Set
         End Property
 
-        Public Property Monatsdatensätze As ObservableCollection(Of Contracts.Record)
+        Public Property Monatsdatensätze As ObservableCollection(Of Record)
             Get
                 Return _Monatsdatensätze
             End Get
-            Set(value As ObservableCollection(Of Contracts.Record))
+            Set(value As ObservableCollection(Of Record))
                 _Monatsdatensätze = value
                 OnPropertyChanged("Monatsdatensätze")
             End Set
@@ -139,20 +139,20 @@ Namespace Finanzmanager.PrivateTypes.[Class]
                 OnPropertyChanged("ReportTitle")
             End Set
         End Property
-        Public Property AktiverUser As Contracts.User
+        Public Property AktiverUser As User
             Get
                 Return _AktiverUser
             End Get
-            Set(value As Contracts.User)
+            Set(value As User)
                 _AktiverUser = value
                 OnPropertyChanged("AktiverUser")
             End Set
         End Property
-        Public Property ListDatabaseUser As List(Of Contracts.User)
+        Public Property ListDatabaseUser As List(Of User)
             Get
                 Return _ListDatabaseUser
             End Get
-            Set(value As List(Of Contracts.User))
+            Set(value As List(Of User))
                 _ListDatabaseUser = value
                 OnPropertyChanged("ListDatabaseUser")
             End Set
@@ -232,21 +232,21 @@ Namespace Finanzmanager.PrivateTypes.[Class]
             End Set
         End Property
 
-        Public Property PrivateKategorien As ObservableCollection(Of Contracts.Category)
+        Public Property PrivateKategorien As ObservableCollection(Of Category)
             Get
                 Return _PrivateKategorien
             End Get
-            Set(value As ObservableCollection(Of Contracts.Category))
+            Set(value As ObservableCollection(Of Category))
                 _PrivateKategorien = value
                 OnPropertyChanged("PrivateKategorien")
             End Set
         End Property
 
-        Public Property GlobaleKategorien As ObservableCollection(Of Contracts.Category)
+        Public Property GlobaleKategorien As ObservableCollection(Of Category)
             Get
                 Return _GlobaleKategorien
             End Get
-            Set(value As ObservableCollection(Of Contracts.Category))
+            Set(value As ObservableCollection(Of Category))
                 _GlobaleKategorien = value
                 OnPropertyChanged("GlobaleKategorien")
             End Set
@@ -288,7 +288,7 @@ Namespace Finanzmanager.PrivateTypes.[Class]
         ''' collection is read. Only categories with a total above zero are kept, so zero and
         ''' negative totals are left out.
         ''' </summary>
-        Default Public ReadOnly Property TotalKategorienValuesForJahr(ByVal AktuellerBenutzer As Boolean, ByVal Einnahmen As Boolean) As ObservableCollection(Of Contracts.Category)
+        Default Public ReadOnly Property TotalKategorienValuesForJahr(ByVal AktuellerBenutzer As Boolean, ByVal Einnahmen As Boolean) As ObservableCollection(Of Category)
             Get
                 Dim NeueObservableCollection = New ObservableCollection(Of Category)
                 If AktuellerBenutzer Then
@@ -329,7 +329,7 @@ Namespace Finanzmanager.PrivateTypes.[Class]
         ''' This uses the same key mapping and the same filter above zero as
         ''' TotalKategorienValuesForJahr, and it also returns a fresh copy on every call.
         ''' </summary>
-        Public ReadOnly Property TotalKategorienValuesForMonat(ByVal AktuellerBenutzer As Boolean, ByVal Einnahmen As Boolean) As ObservableCollection(Of Contracts.Category)
+        Public ReadOnly Property TotalKategorienValuesForMonat(ByVal AktuellerBenutzer As Boolean, ByVal Einnahmen As Boolean) As ObservableCollection(Of Category)
             Get
                 Dim NeueObservableCollection = New ObservableCollection(Of Category)
                 If AktuellerBenutzer Then
@@ -364,8 +364,8 @@ Namespace Finanzmanager.PrivateTypes.[Class]
         ''' collection set here raise no PropertyChanged. Listeners can be told about the change
         ''' through FireTotalKategorienValuesChanged.
         ''' </summary>
-        Public WriteOnly Property WriteTotalKategorienValuesForJahr(ByVal isGlobal As Boolean) As ObservableCollection(Of Contracts.Category)
-            Set(value As ObservableCollection(Of Contracts.Category))
+        Public WriteOnly Property WriteTotalKategorienValuesForJahr(ByVal isGlobal As Boolean) As ObservableCollection(Of Category)
+            Set(value As ObservableCollection(Of Category))
                 _TotalKategorienValuesForJahr.Item(isGlobal) = value
             End Set
         End Property
@@ -374,8 +374,8 @@ Namespace Finanzmanager.PrivateTypes.[Class]
         ''' This follows the same replacement rule as WriteTotalKategorienValuesForJahr. The
         ''' constructor's handler stays on the first collection only.
         ''' </summary>
-        Public WriteOnly Property WriteTotalKategorienValuesForMonat(ByVal isGlobal As Boolean) As ObservableCollection(Of Contracts.Category)
-            Set(value As ObservableCollection(Of Contracts.Category))
+        Public WriteOnly Property WriteTotalKategorienValuesForMonat(ByVal isGlobal As Boolean) As ObservableCollection(Of Category)
+            Set(value As ObservableCollection(Of Category))
                 _TotalKategorienValuesForMonat.Item(isGlobal) = value
             End Set
         End Property
@@ -389,41 +389,41 @@ Namespace Finanzmanager.PrivateTypes.[Class]
             OnPropertyChanged("TotalKategorienValuesForJahr")
         End Sub
 
-        Public Property PrivateKategorienHistory As Dictionary(Of Byte, List(Of Contracts.Category))
+        Public Property PrivateKategorienHistory As Dictionary(Of Byte, List(Of Category))
             Get
                 Return _PrivateKategorienHistory
             End Get
-            Set(value As Dictionary(Of Byte, List(Of Contracts.Category)))
+            Set(value As Dictionary(Of Byte, List(Of Category)))
                 _PrivateKategorienHistory = value
                 OnPropertyChanged("PrivateKategorienHistory")
             End Set
         End Property
 
-        Public Property GlobalKategorienHistory As Dictionary(Of Byte, List(Of Contracts.Category))
+        Public Property GlobalKategorienHistory As Dictionary(Of Byte, List(Of Category))
             Get
                 Return _GlobalKategorienHistory
             End Get
-            Set(value As Dictionary(Of Byte, List(Of Contracts.Category)))
+            Set(value As Dictionary(Of Byte, List(Of Category)))
                 _GlobalKategorienHistory = value
                 OnPropertyChanged("GlobalKategorienHistory")
             End Set
         End Property
 
-        Public Property LaufendeEinnahmen As ObservableCollection(Of Contracts.Record)
+        Public Property LaufendeEinnahmen As ObservableCollection(Of Record)
             Get
                 Return _LaufendeEinnahmen
             End Get
-            Set(value As ObservableCollection(Of Contracts.Record))
+            Set(value As ObservableCollection(Of Record))
                 _LaufendeEinnahmen = value
                 OnPropertyChanged("LaufendeEinnahmen")
             End Set
         End Property
 
-        Public Property LaufendeAusgaben As ObservableCollection(Of Contracts.Record)
+        Public Property LaufendeAusgaben As ObservableCollection(Of Record)
             Get
                 Return _LaufendeAusgaben
             End Get
-            Set(value As ObservableCollection(Of Contracts.Record))
+            Set(value As ObservableCollection(Of Record))
                 _LaufendeAusgaben = value
                 OnPropertyChanged("LaufendeAusgaben")
             End Set
@@ -437,11 +437,11 @@ Namespace Finanzmanager.PrivateTypes.[Class]
             OnPropertyChanged("LaufendeAusgaben")
         End Sub
 
-        Public Property Vorlagen As ObservableCollection(Of Contracts.Record)
+        Public Property Vorlagen As ObservableCollection(Of Record)
             Get
                 Return _Vorlagen
             End Get
-            Set(value As ObservableCollection(Of Contracts.Record))
+            Set(value As ObservableCollection(Of Record))
                 _Vorlagen = value
                 OnPropertyChanged("Vorlagen")
             End Set

@@ -34,7 +34,7 @@ Namespace Finanzmanager.ViewModel.Usercontrols
         Private _InSearch As Boolean = False
         Private _SearchText As String = String.Empty
 
-        Private _SearchController As Controller.Search
+        Private _SearchController As Search
 
         Public Property TrvCategories As New ObservableCollection(Of TreeItem)
         Public Property TrvBankAccounts As New ObservableCollection(Of TreeItem)
@@ -514,7 +514,7 @@ Namespace Finanzmanager.ViewModel.Usercontrols
             Return tNewCategories
         End Function
 
-        Private Function GetNewBankAccountsIDs(ByVal BankAccounts As List(Of Model.BankAccount)) As List(Of Integer)
+        Private Function GetNewBankAccountsIDs(ByVal BankAccounts As List(Of BankAccount)) As List(Of Integer)
             Dim lNewBankAccounts As New List(Of Integer)
             Try
                 Dim tExistingBankAccounts As New List(Of Integer)
@@ -578,7 +578,7 @@ Namespace Finanzmanager.ViewModel.Usercontrols
                     ' The handler is removed from the previous Search before it is replaced. A
                     ' late result from an earlier search then can no longer overwrite the list.
                     If Not IsNothing(_SearchController) Then RemoveHandler _SearchController.SearchCompleted, AddressOf SearchController_SearchCompleted
-                    _SearchController = IUContainer.Resolve(Of Controller.Search)
+                    _SearchController = IUContainer.Resolve(Of Search)
                     AddHandler _SearchController.SearchCompleted, AddressOf SearchController_SearchCompleted
                     _SearchController.RunSearch(lSearchOption)
                 End If

@@ -31,7 +31,7 @@ Namespace Finanzmanager.ViewModel.Usercontrols
         Private _TrvCategories As New CustomTypes.ObservableCollection(Of ViewModel.Control.TreeItem)
         Private _LineChart As Visifire.Charts.Chart
 
-        Private WithEvents BGW As New ComponentModel.BackgroundWorker
+        Private WithEvents BGW As New BackgroundWorker
         Private CalculatedValuesPie As New List(Of Category)
         Private CalculatedValuesLine As New Dictionary(Of Byte, List(Of Category))
 

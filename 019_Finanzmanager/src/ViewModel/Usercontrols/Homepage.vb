@@ -137,7 +137,7 @@ Public Class Homepage
         If ProgramInfo.SelectedBankAccount.ID < 0 Then
             lMonthBookings = ProgramInfo.MonthBookings.ToList()
         Else
-            lMonthBookings = ProgramInfo.MonthBookings.ToList.FindAll(Function(lBooking) lBooking.BankAccountID = ProgramInfo.SelectedBankAccount.ID)
+            lMonthBookings = ProgramInfo.MonthBookings.ToList.FindAll(Function(lBooking) lBooking.BankAccount.ID = ProgramInfo.SelectedBankAccount.ID)
         End If
         Dim lExpenditure As Decimal = 0
         Dim lRegularExpenditure As Decimal = 0

@@ -35,7 +35,7 @@ Namespace Finanzmanager.ViewModel.Usercontrols
     End Property
 
 
-    Public MustOverride ReadOnly Property RegularBookings As System.Collections.ObjectModel.ObservableCollection(Of RegularBooking)
+    Public MustOverride ReadOnly Property RegularBookings As ObservableCollection(Of RegularBooking)
 
     Private _Selected As RegularBooking
     Public Property Selected As RegularBooking

@@ -8,7 +8,7 @@ Imports Finanzmanager.Customtypes
 Imports Finanzmanager.Model
 Imports Finanzmanager.ViewModel.Control
 Imports Finanzmanager.Classes.Functions
-Imports HexCodeToColor = Finanzmanager.Classes.Functions.Converter.HexCodeToColor
+Imports Finanzmanager.Classes.Functions.Converter
 
 Namespace Finanzmanager.ViewModel.Usercontrols
 
@@ -20,11 +20,11 @@ Namespace Finanzmanager.ViewModel.Usercontrols
     Public Class Statistic
         Inherits WorkspaceBase
 
-        Private WithEvents _BGW As ComponentModel.BackgroundWorker
+        Private WithEvents _BGW As BackgroundWorker
         Private _TrvCategories As New CustomTypes.ObservableCollection(Of TreeItem)
         Private _TrvBankAccounts As New CustomTypes.ObservableCollection(Of TreeItem)
         Private _Chart As Chart
-        Private _StatisticClickedCategory As Control.CategoryStatistic
+        Private _StatisticClickedCategory As CategoryStatistic
         Private _SelectedChartType As String
         Private _CalculateFrom As Date
         Private _CalculateUntil As Date
@@ -104,11 +104,11 @@ Namespace Finanzmanager.ViewModel.Usercontrols
             End Get
         End Property
 
-        Public Property StatisticClickedCategory As Control.CategoryStatistic
+        Public Property StatisticClickedCategory As CategoryStatistic
             Get
                 Return _StatisticClickedCategory
             End Get
-            Set(value As Control.CategoryStatistic)
+            Set(value As CategoryStatistic)
                 _StatisticClickedCategory = value
                 OnPropertyChanged("StatisticClickedCategory")
             End Set
@@ -526,7 +526,7 @@ Namespace Finanzmanager.ViewModel.Usercontrols
             If IsNothing(_BGW) Then
                 ' Assigning the WithEvents field attaches the Handles methods for DoWork and
                 ' RunWorkerCompleted.
-                _BGW = New ComponentModel.BackgroundWorker
+                _BGW = New BackgroundWorker
                 With _BGW
                     .WorkerSupportsCancellation = True
                     .WorkerReportsProgress = True

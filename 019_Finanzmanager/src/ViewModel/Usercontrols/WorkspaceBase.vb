@@ -20,6 +20,11 @@ Namespace Finanzmanager.ViewModel.Usercontrols
             HasFocus = False
         End Sub
 
+        Public Sub New(Container As Microsoft.Practices.Unity.IUnityContainer, Name As String)
+            MyBase.New(Container, Name)
+            HasFocus = False
+        End Sub
+
 #End Region
 
 

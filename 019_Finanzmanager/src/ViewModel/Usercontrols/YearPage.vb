@@ -19,7 +19,7 @@ Namespace Finanzmanager.ViewModel.Usercontrols
         Private _AmountRemaining As Decimal = 0D
         Private _TotalExpenditure As Decimal = 0D
         Private _TotalRevenue As Decimal = 0D
-        Private _BarChartContext As New ObjectModel.ObservableCollection(Of Usercontrol.Workspace.BarChartBooking)
+        Private _BarChartContext As New ObjectModel.ObservableCollection(Of BarChartBooking)
         Private _BarChart As Chart
         ''' <summary>
         ''' Starts at 0, so the first CalculateBalance call loads data whenever SelectedYear is
@@ -59,11 +59,11 @@ Namespace Finanzmanager.ViewModel.Usercontrols
                 OnPropertyChanged("TotalRevenue")
             End Set
         End Property
-        Public Property BarChartContext As ObjectModel.ObservableCollection(Of Usercontrol.Workspace.BarChartBooking)
+        Public Property BarChartContext As ObjectModel.ObservableCollection(Of BarChartBooking)
             Get
                 Return _BarChartContext
             End Get
-            Set(value As ObjectModel.ObservableCollection(Of Usercontrol.Workspace.BarChartBooking))
+            Set(value As ObjectModel.ObservableCollection(Of BarChartBooking))
                 _BarChartContext = value
                 OnPropertyChanged("BarChartContext")
             End Set
@@ -170,7 +170,7 @@ Namespace Finanzmanager.ViewModel.Usercontrols
                 ' thread.
                 Task.Factory.StartNew(Sub()
                                           Dim LoadedTotal As New MonthTotal
-                                          Dim LoadedBarChartBookings As New ObjectModel.ObservableCollection(Of Usercontrol.Workspace.BarChartBooking)
+                                          Dim LoadedBarChartBookings As New ObjectModel.ObservableCollection(Of BarChartBooking)
                                           Dim MonthTotals As Dictionary(Of Byte, MonthTotal) = CalculateMonthValues(ShowGlobalValues)
 
                                           For Each MonthValue In MonthTotals.Keys
@@ -178,7 +178,7 @@ Namespace Finanzmanager.ViewModel.Usercontrols
 
                                               LoadedTotal.Expenditure += MonthData.Expenditure
                                               LoadedTotal.Revenue += MonthData.Revenue
-                                              LoadedBarChartBookings.Add(New Usercontrol.Workspace.BarChartBooking(False) With {.Revenue = MonthData.Revenue, .Expenditure = MonthData.Expenditure, .Month = MonthValue})
+                                              LoadedBarChartBookings.Add(New BarChartBooking With {.Revenue = MonthData.Revenue, .Expenditure = MonthData.Expenditure, .Month = MonthValue})
 
                                           Next
 

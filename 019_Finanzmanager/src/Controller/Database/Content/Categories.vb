@@ -46,11 +46,11 @@ Namespace Finanzmanager.Controller.Database.Content
                            ByVal NewValue As Model.Category, _
                            ByVal Where As String) As Boolean
       Try
-        Dim _updateValues = New List(Of Contracts.Database.ITable.UpdateValues)
+        Dim _updateValues = New List(Of Contracts.Publictypes.Database.UpdateValue)
         Dim content = CategoryToUpdateValues(NewValue)
         content.Where = Where
         _updateValues.Add(content)
-        Return TableManager.UpdateLine(ConnectionString, New Contracts.Database.ITable.Table With {.Name = "Kategorien"}, _updateValues)
+        Return TableManager.UpdateLine(ConnectionString, New Contracts.Publictypes.Database.Table With {.Name = "Kategorien"}, _updateValues)
       Catch ex As Exception
         MsgBox(ex.Message, MsgBoxStyle.Exclamation)
         Throw Classes.Functions.Common.CreateNewException("Function [Update]", ex)
@@ -62,7 +62,7 @@ Namespace Finanzmanager.Controller.Database.Content
     ''' </summary>
     Public Function Delete(ByVal ConnectionString As String, ByVal Where As String) As Boolean
       Try
-        Return TableManager.DeleteLine(ConnectionString, New Contracts.Database.ITable.Table With {.Name = "Kategorien"}, Where)
+        Return TableManager.DeleteLine(ConnectionString, New Contracts.Publictypes.Database.Table With {.Name = "Kategorien"}, Where)
       Catch ex As Exception
         MsgBox(ex.Message, MsgBoxStyle.Exclamation)
         Throw Classes.Functions.Common.CreateNewException("Function [Delete]", ex)
@@ -86,7 +86,7 @@ Namespace Finanzmanager.Controller.Database.Content
                                  Nothing)
         _dataTable.Rows.Add(_newRow)
 
-        TableManager.InsertLine(ConnectionString, New Contracts.Database.ITable.Table With {.Name = "Kategorien"}, _dataTable)
+        TableManager.InsertLine(ConnectionString, New Contracts.Publictypes.Database.Table With {.Name = "Kategorien"}, _dataTable)
         Return True
       Catch ex As Exception
         MsgBox(ex.Message, MsgBoxStyle.Exclamation)
@@ -101,18 +101,18 @@ Namespace Finanzmanager.Controller.Database.Content
     ''' it.
     ''' </summary>
     Private Function CategoryToUpdateValues(ByVal Values As Model.Category, _
-                                            Optional ByVal SetIDToValues As Boolean = False) As Contracts.Database.ITable.UpdateValues
+                                            Optional ByVal SetIDToValues As Boolean = False) As Contracts.Publictypes.Database.UpdateValue
       Try
-        Dim Result As New Contracts.Database.ITable.UpdateValues
+        Dim Result As New Contracts.Publictypes.Database.UpdateValue
 
         If SetIDToValues Then
-          Result.Content.Add(New Contracts.Database.ITable.UpdateValues.Values With {.Column = "ID", .NewValue = Values.ID})
+          Result.Content.Add(New Contracts.Publictypes.Database.UpdateValue.Value With {.Column = "ID", .NewValue = Values.ID})
         End If
 
-        Result.Content.Add(New Contracts.Database.ITable.UpdateValues.Values With {.Column = "Name", .NewValue = Values.Name})
+        Result.Content.Add(New Contracts.Publictypes.Database.UpdateValue.Value With {.Column = "Name", .NewValue = Values.Name})
         ' As in InsertInto, the If result is Integer, so any ParentID of 0 or less is written as
         ' 0.
-        Result.Content.Add(New Contracts.Database.ITable.UpdateValues.Values With {.Column = "ParentID", .NewValue = If(Values.ParentID > 0, Values.ParentID, Nothing)})
+        Result.Content.Add(New Contracts.Publictypes.Database.UpdateValue.Value With {.Column = "ParentID", .NewValue = If(Values.ParentID > 0, Values.ParentID, Nothing)})
 
         Return Result
       Catch ex As Exception

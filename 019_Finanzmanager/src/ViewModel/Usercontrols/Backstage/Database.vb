@@ -340,10 +340,9 @@ Public Class Database
                 Try
                     ' nun die Komprimierung starten
                     Dim dc As Finanzmanager.Controller.Database.General.Database = IUContainer.Resolve(Of Finanzmanager.Controller.Database.General.Database)()
-                    ' Source and target are the same path, so the database is compressed in place
-                    ' using its current password. DatabaseSize is raised afterwards to show the
-                    ' new size.
-                    Call dc.CompressDatabase(DatabaseInfo.FullPath, DatabaseInfo.FullPath, DatabaseInfo.Password)
+                    ' The database is compressed in place using its current password.
+                    ' DatabaseSize is raised afterwards to show the new size.
+                    Call dc.CompressDatabase(DatabaseInfo.FullPath, DatabaseInfo.Password)
                     ' anschließend Größe neu berechnen
                     OnPropertyChanged("DatabaseSize")
 

@@ -32,7 +32,7 @@ Namespace Finanzmanager.ViewModel.Usercontrols.Backstage
 
         Public ReadOnly Property AvLanguages As Dictionary(Of String, String)
             Get
-                Return IUContainer.Resolve(Of ReadLanguageFile).GetContainingLanguages(GetLanguageFile)
+                Return IUContainer.Resolve(Of ReadLanguageFile).GetContainingLanguages()
             End Get
         End Property
 
@@ -133,7 +133,7 @@ Namespace Finanzmanager.ViewModel.Usercontrols.Backstage
 
                 ' Recurring bookings are rewritten for the current user in the new mode, then
                 ' everything is read again so views show the result.
-                IUContainer.Resolve(Of RegularBooking).CheckAndWriteRegular(ProgramInfo.CurrentUser)
+                IUContainer.Resolve(Of Controller.RegularBooking).CheckAndWriteRegular(ProgramInfo.CurrentUser)
                 IUContainer.Resolve(Of ContentReader).ReadAll()
                 ' Both are raised because either flag may have changed.
                 OnPropertyChanged("ExactDaysBooking")
@@ -154,7 +154,7 @@ Namespace Finanzmanager.ViewModel.Usercontrols.Backstage
 
                 WriteValueToXml("Finanzmanager/Settings/RegularRecords", "BookFullRange", value.ToString())
 
-                IUContainer.Resolve(Of RegularBooking).CheckAndWriteRegular(ProgramInfo.CurrentUser)
+                IUContainer.Resolve(Of Controller.RegularBooking).CheckAndWriteRegular(ProgramInfo.CurrentUser)
                 IUContainer.Resolve(Of ContentReader).ReadAll()
                 OnPropertyChanged("ExactDaysBooking")
                 OnPropertyChanged("BookFullRangeOfRegularBooking")
@@ -163,10 +163,9 @@ Namespace Finanzmanager.ViewModel.Usercontrols.Backstage
 
         Public Property ShowTrendline As Boolean
             Get
-                Return ProgramSetting.ShowTrendLine
+                Return ReadValueFromXml("Finanzmanager/Settings/View/YearPage", "ShowTrendLine") = "True"
             End Get
             Set(value As Boolean)
-                ProgramSetting.ShowTrendLine = value
                 WriteValueToXml("Finanzmanager/Settings/View/YearPage", "ShowTrendLine", value.ToString())
             End Set
         End Property
@@ -177,7 +176,7 @@ Namespace Finanzmanager.ViewModel.Usercontrols.Backstage
 
         Private Function LoadLanguage() As Boolean
             Dim LanguageReader As ReadLanguageFile = IUContainer.Resolve(Of ReadLanguageFile)()
-            If Not LanguageReader.LoadLanguage(GetLanguageFile(), GetLanguage(IUContainer)) Then
+            If Not LanguageReader.Read(LanguageReader.File, IUContainer.Resolve(Of Controller.ProgramSetting)().GetLanguage()) Then
                 MsgBox("Fehler beim Laden der Sprachdatei." & vbNewLine & "Error while loading language file.", MsgBoxStyle.Exclamation)
                 Return False
             End If
@@ -206,7 +205,7 @@ Namespace Finanzmanager.ViewModel.Usercontrols.Backstage
                 tmp.Add(Entry)
             Next
 
-            ProgramInfo.MonthBookings = tmp
+            ProgramInfo.MonthBookings = tmp.ToList()
             Return True
         End Function
 
