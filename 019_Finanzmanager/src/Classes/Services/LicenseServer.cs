@@ -1,3 +1,4 @@
+// Stand-in for the licence server (not reachable from this build): it refuses every licence.
 using Finanzmanager.Model;
 
 namespace Finanzmanager.Classes.Services
