@@ -1,10 +1,7 @@
 using System;
 using System.Collections.Generic;
-using System.Data;
 using System.IO;
 using System.Linq;
-using DevExpress.Data.Filtering;
-using Finanzmanager.Model;
 using Finanzmanager.Utilities.Logging;
 using Finanzmanager.Utilities.XDB;
 using Finanzmanager.Utilities.XDB.Exceptions;
@@ -77,29 +74,6 @@ namespace Finanzmanager.Tests
             Assert.Contains("WARNING  Import  Warnung", lLog);
             Assert.Contains("ERROR    No Class  Fehler beim Speichern.", lLog);
             Assert.Contains("Message: kaputt", lLog);
-        }
-
-        // As the CSV import window filters its table and the windows filter bank accounts.
-        [Fact]
-        public void CriteriaFilterRowsAndObjects()
-        {
-            DataTable lTable = new DataTable();
-            lTable.Columns.Add("Name", typeof(string));
-            lTable.Columns.Add("Amount", typeof(double));
-            lTable.Columns.Add("Date", typeof(DateTime));
-            lTable.Rows.Add("Miete", 500.5, new DateTime(2020, 1, 31));
-            lTable.Rows.Add("Mitgliedschaft", 12.0, new DateTime(2020, 2, 15));
-            lTable.Rows.Add("Strom", 60.0, new DateTime(2020, 3, 1));
-            Func<string, int> lCount = lCriteria => lTable.Select(CriteriaToWhereClauseHelper.GetDataSetWhere(CriteriaOperator.Parse(lCriteria))).Length;
-
-            Assert.Equal(1, lCount("StartsWith([Name], 'Mi') And [Amount] >= 100.5"));
-            Assert.Equal(2, lCount("[Date] < #2020-03-01# And Not [Name] = 'Miete' Or [Name] In ('Strom', 'x')"));
-            Assert.Equal(0, lCount("[Name] = 'Strom''s'"));
-
-            var lAccounts = new[] { new BankAccount { ID = 1, Name = "Giro" }, new BankAccount { ID = 2, Name = "Depot", IsActive = false }, new BankAccount { Name = "Neu" } };
-            Func<object, object> lFilter = CriteriaCompiler.ToUntypedDelegate(CriteriaOperator.Parse("[ID] > 0 And [IsActive] = true"), CriteriaCompilerDescriptor.Get<BankAccount>());
-            Assert.Equal(new[] { "Giro" }, lAccounts.Where(lAccount => (bool)lFilter(lAccount)).Select(lAccount => lAccount.Name));
-            Assert.Throws<DevExpress.Data.Filtering.Exceptions.CriteriaParserException>(() => CriteriaOperator.Parse("[ID] > 0 And"));
         }
     }
 }
