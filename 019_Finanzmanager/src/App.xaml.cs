@@ -103,12 +103,12 @@ namespace Finanzmanager
                 DevExpress.Xpf.Core.ApplicationThemeHelper.ApplicationThemeName = "Office2013LightGray";
                 
                 // When another process with the same name exists, start-up waits up to about 300
-                // ms, polling every 200 ms, for it to exit.
+                // ms, polling every 200 ms, for it to exit; if it still runs then, this one ends.
                 Process[] myProcess = Process.GetProcessesByName(AppAssemblyName.Name);
                 if (myProcess.Count() > 1)
                 {
                     DateTime exitTime = DateTime.Now.AddMilliseconds(300);
-                    while (myProcess.Count() > 1 && exitTime > DateTime.Now)
+                    while (myProcess.Count() > 1)
                     {
                         if (exitTime <= DateTime.Now)
                         {
@@ -271,6 +271,9 @@ namespace Finanzmanager
 
             // Start-up ends here: the views show the data read and the window takes input.
             IUContainer.Resolve<ProgramInfo>().IsApplicationOnStartup = false;
+            // The start page skipped its figures during the read above (start flag still set), so
+            // the views are told again that the data is there.
+            IUContainer.Resolve<ProgramInfo>().ReportThatRepositoryIsUpdated();
             MainWindow.IsHitTestVisible = true;
         }
 

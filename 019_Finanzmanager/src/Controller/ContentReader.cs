@@ -35,8 +35,9 @@ namespace Finanzmanager.Controller
         /// <summary>
         /// Reads years, categories, tags, bank accounts with their monthly balances, regular
         /// bookings, templates, the bookings of the selected month (with the previews of the
-        /// regular bookings still to come) and the auto-completion list. At start the regular
-        /// bookings that fell due since the last run are written first.
+        /// regular bookings still to come) and the auto-completion list. At start the current
+        /// month is selected and the regular bookings that fell due since the last run are written
+        /// first.
         /// </summary>
         public void ReadAll()
         {
@@ -49,7 +50,10 @@ namespace Finanzmanager.Controller
                     ProgramInfo.ReadProgress = 10;
 
                     if (ProgramInfo.IsApplicationOnStartup)
+                    {
+                        ProgramInfo.SelectedMonth = (byte)DateTime.Now.Month;
                         IUContainer.Resolve<RegularBooking>().CheckAndWriteRegular(lUser);
+                    }
 
                     List<Model.Booking> lAllBookings = Main.Booking.GetAll(lUser) ?? new List<Model.Booking>();
                     ProgramInfo.YearsInDatabase = Main.Booking.GetAllYears();

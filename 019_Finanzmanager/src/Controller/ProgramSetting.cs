@@ -359,13 +359,16 @@ namespace Finanzmanager.Controller
                     // fails.
                     DatabaseInfo.File = FD.FileName;
 
-                    // Item1 carries the success of the creation.
-                    if (!IUContainer.Resolve<Database.General.Database>().CreateDatabase(DatabaseInfo.File, !(Parameter is FileInfo)).Item1)
+                    // The success of the creation and the password given for the new database,
+                    // which CheckDatabaseSettings then stores encrypted in the settings.
+                    (bool lCreated, string lPassword) = IUContainer.Resolve<Database.General.Database>().CreateDatabase(DatabaseInfo.File, !(Parameter is FileInfo));
+                    if (!lCreated)
                     {
                         Result = false;
                         return;
                     }
 
+                    DatabaseInfo.Password = lPassword;
                     Result = true;
                 }
                 else { Result = false; }
