@@ -11,22 +11,17 @@ namespace Finanzmanager.CustomTypes
     /// </summary>
     public class ObservableCollection<T> : System.Collections.ObjectModel.ObservableCollection<T>
     {
-        protected override void OnCollectionChanged(NotifyCollectionChangedEventArgs e)
-        {
-            var lDispatcher = Application.Current?.Dispatcher;
-            if (lDispatcher != null && !lDispatcher.CheckAccess())
-                lDispatcher.Invoke(() => base.OnCollectionChanged(e));
-            else
-                base.OnCollectionChanged(e);
-        }
+        protected override void OnCollectionChanged(NotifyCollectionChangedEventArgs e) => OnUIThread(() => base.OnCollectionChanged(e));
 
-        protected override void OnPropertyChanged(PropertyChangedEventArgs e)
+        protected override void OnPropertyChanged(PropertyChangedEventArgs e) => OnUIThread(() => base.OnPropertyChanged(e));
+
+        private static void OnUIThread(System.Action Raise)
         {
             var lDispatcher = Application.Current?.Dispatcher;
             if (lDispatcher != null && !lDispatcher.CheckAccess())
-                lDispatcher.Invoke(() => base.OnPropertyChanged(e));
+                lDispatcher.Invoke(Raise);
             else
-                base.OnPropertyChanged(e);
+                Raise();
         }
     }
 }
