@@ -15,7 +15,7 @@ Public Class CheckDB
     Dim table As Contracts.Database.ITable = New Finanzmanager.Database.Table
     For Each jb As Contracts.Publictypes.Database.Table In db.GetAllTables(Connection, False).Where(Function(t) IsNumeric(t.Name))
       'auf die Jahrestabelle prüfen
-      Dim data As System.Data.DataSet = table.ReadTable(Connection, "Select * From [" & jb.Name & "]")
+      Dim data As System.Data.DataSet = table.ReadTable(Connection, "Select * From " & jb.Name)
       If data.Tables.Count > 0 Then
         Dim tb As System.Data.DataTable = data.Tables(0)
         'die Werte in der MOnatsspalte prüfen
@@ -50,7 +50,7 @@ Public Class CheckDB
                 End With
                 list.Add(u)
                 'Und der Update für den Monatswert
-                table.UpdateLine(Connection, New Contracts.Publictypes.Database.Table With {.Name = "[" & jb.Name & "]"}, list)
+                table.UpdateLine(Connection, New Contracts.Publictypes.Database.Table With {.Name = jb.Name}, list)
               End If
             Catch ex As Exception
               MsgBox("Fehler beim Umwandeln des Wertes " & sDate & " in einen Datumswert." & vbNewLine & "Datensatznummer: " & id, MsgBoxStyle.Exclamation)

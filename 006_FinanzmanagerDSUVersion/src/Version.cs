@@ -244,6 +244,10 @@ namespace Finanzmanager.DSU.Version
                 Logger.WriteLog("---- Es wurden " + Convert.ToString(DS.Tables[0].Rows.Count) + " Zeilen ausgelesen", Logger.ELogLevel.MOST);
 
                 Logger.WriteLog("+++ Die Tabelle 'TokenRelations' wird nun angepasst. +++", Logger.ELogLevel.MOST);
+                if (!Table.TableExists(ConnectionString, new Table() { Name = "TokenRelations" }))
+                {
+                    Table.CreateTable(ConnectionString, new Table() { Name = "TokenRelations", Columns = new List<TableColumn>() { new TableColumn() { Name = "TokenID", Typ = "Integer" }, new TableColumn() { Name = "AssociatedItemID", Typ = "Integer" }, new TableColumn() { Name = "AssociatedItemType", Typ = "Integer" } } });
+                }
 
                 Logger.WriteLog("---- Übernehme den Inhalt von 'TokenBookings' in 'TokenRelations' ...", Logger.ELogLevel.MOST);
                 DataTable DTBookingTemp = new DataTable();

@@ -68,7 +68,7 @@ Namespace Finanzmanager.DSU.Version
                 Dim ValueUpdateOwn As New List(Of Contracts.Database.ITable.UpdateValues)
                 ' This condition matches every row with an ID, so existing KontoID values are
                 ' overwritten with "0" as well, also when this step runs again.
-                ValueUpdateOwn.Add(New Contracts.Database.ITable.UpdateValues With {.Where = "ID is not null",
+                ValueUpdateOwn.Add(New Contracts.Database.ITable.UpdateValues With {.Where = "Where ID is not null",
                                                                                    .Content = UpdateContentOwn})
 
                 Dim tblN As Contracts.Database.ITable = New Global.Database.Table

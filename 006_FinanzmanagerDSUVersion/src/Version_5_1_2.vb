@@ -41,7 +41,7 @@ Namespace Finanzmanager.DSU.Version
                                                        .NewValue = False})
 
                 Dim ValueUpdateOwn As New List(Of Contracts.Database.ITable.UpdateValues)
-                ValueUpdateOwn.Add(New Contracts.Database.ITable.UpdateValues With {.Where = "ID is not null", _
+                ValueUpdateOwn.Add(New Contracts.Database.ITable.UpdateValues With {.Where = "Where ID is not null", _
                                                                                    .Content = UpdateContentOwn})
 
                 Dim tblN As Contracts.Database.ITable = New Global.Database.Table

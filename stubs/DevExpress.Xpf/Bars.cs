@@ -53,11 +53,14 @@ namespace DevExpress.Xpf.Bars
         public static readonly DependencyProperty CommandProperty = DependencyProperty.Register("Command", typeof(ICommand), typeof(BarItem));
         public static readonly DependencyProperty CommandParameterProperty = DependencyProperty.Register("CommandParameter", typeof(object), typeof(BarItem));
         public static readonly DependencyProperty IsVisibleProperty = DependencyProperty.Register("IsVisible", typeof(bool), typeof(BarItem), new PropertyMetadata(true));
+        public static readonly DependencyProperty HintProperty = DependencyProperty.Register("Hint", typeof(object), typeof(BarItem));
 
         public object Content { get => GetValue(ContentProperty); set => SetValue(ContentProperty, value); }
         public ICommand Command { get => (ICommand)GetValue(CommandProperty); set => SetValue(CommandProperty, value); }
         public object CommandParameter { get => GetValue(CommandParameterProperty); set => SetValue(CommandParameterProperty, value); }
         public bool IsVisible { get => (bool)GetValue(IsVisibleProperty); set => SetValue(IsVisibleProperty, value); }
+        /// <summary>Shown as the tool tip of the item.</summary>
+        public object Hint { get => GetValue(HintProperty); set => SetValue(HintProperty, value); }
 
         public event ItemClickEventHandler ItemClick;
 
@@ -84,6 +87,7 @@ namespace DevExpress.Xpf.Bars
             if (Visual is ContentControl) Visual.SetBinding(ContentControl.ContentProperty, new Binding("Content") { Source = this, TargetNullValue = Name });
             Visual.SetBinding(UIElement.IsEnabledProperty, new Binding("IsEnabled"));
             Visual.SetBinding(UIElement.VisibilityProperty, new Binding("IsVisible") { Source = this, Converter = new BooleanToVisibilityConverter() });
+            Visual.SetBinding(FrameworkElement.ToolTipProperty, new Binding("Hint") { Source = this });
         }
 
         public override string ToString() => Content?.ToString() ?? Name;

@@ -21,6 +21,7 @@ namespace Finanzmanager.Tests
     /// <summary>
     /// Classes of 019's program (Finanzmanager.exe) that run without WPF, used as the program uses them.
     /// </summary>
+    [Collection("APPDATA")]
     public class AppTests
     {
         private readonly string mAppData = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName());

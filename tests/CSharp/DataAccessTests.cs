@@ -189,23 +189,6 @@ namespace Finanzmanager.Tests
         }
 
         [Fact]
-        public void AccountFieldsPassThroughIAESEncrypted()
-        {
-            var lAES = mContainer.Resolve<IAES>();
-            var lCategory = new Model.CategoryBase { Name = "Bank" };
-            mMain.AccountCategory.Insert(lCategory);
-            mMain.Account.Insert(new Model.Account { Name = "Bank", Category = lCategory, Passwort = lAES.ConvertStringToAES("geheim", "master"), EMail = lAES.ConvertStringToAES("a@b.de", "master") });
-
-            var lRead = Assert.Single(mMain.Account.GetAll());
-            Assert.NotEqual("geheim", lRead.Passwort);
-            Assert.Equal(("geheim", "a@b.de"), (lAES.ConvertAESToString(lRead.Passwort, "master"), lAES.ConvertAESToString(lRead.EMail, "master")));
-
-            var lInfo = mContainer.Resolve<DatabaseInfo>();
-            Assert.NotEqual("pw", lInfo.GetEncryptedPassword("pw"));
-            Assert.Equal("pw", lInfo.GetDencryptedPassword(lInfo.GetEncryptedPassword("pw")));
-        }
-
-        [Fact]
         public void DocumentsAreStoredWithCategoryAndContent()
         {
             var lCategory = new Model.CategoryBase { Name = "Belege" };

@@ -66,5 +66,30 @@ namespace Finanzmanager.Tests
                 Assert.Equal(0, lTables.ReadTable(lConnection, lTable).Tables[0].Rows.Count);
             }
         }
+
+        [Fact]
+        public void CompactsDatabaseAndReportsAWrongPassword()
+        {
+            string lPath = NewPath();
+            string lConnection = $"Data Source={lPath};Version=3;Password=secret";
+            var lTable = new Table { Name = "Notes", Columns = new List<TableColumn> { new TableColumn { Name = "Text", Typ = "TEXT" } } };
+            using (var lDatabase = new Finanzmanager.Database.Database())
+            using (var lTables = new Finanzmanager.Database.Table())
+            {
+                lDatabase.CreateDatabase(lPath, "secret");
+                lTables.CreateTable(lConnection, lTable);
+                var lValues = new DataTable();
+                lValues.Columns.Add("Text");
+                for (int i = 0; i < 200; i++) lValues.Rows.Add(new string('x', 4000));
+                lTables.InsertLine(lConnection, lTable, lValues);
+                lTables.DeleteLine(lConnection, lTable, "");
+                long lBefore = new FileInfo(lPath).Length;
+
+                Assert.True(lDatabase.CompactDatabase(lPath, "secret", false));
+                Assert.True(new FileInfo(lPath).Length < lBefore / 10);
+                Assert.False(lDatabase.CompactDatabase(lPath, "wrong", false));
+                Assert.True(lTables.TableExists(lConnection, lTable));
+            }
+        }
     }
 }

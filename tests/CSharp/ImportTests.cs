@@ -18,6 +18,7 @@ namespace Finanzmanager.Tests
     // Rule.IsMatch(Booking) reads the booking's property named by the field and hands its value to
     // Condition.IsMatch; Booking holds a WPF Color and cannot load under Mono, so the values are
     // given here as Rule.IsMatch reads them.
+    [Collection("APPDATA")]
     public class ImportTests
     {
         private static Condition NewCondition(string FieldName, ConditionField.EValueType ValueType, ConditionOperator.EOperator Operator, object Value)
@@ -86,20 +87,19 @@ namespace Finanzmanager.Tests
         [Fact]
         public void SavesAndRestoresRulesAsTheRuleWindowDoes()
         {
-            // SaveRules/RestoreRules show a MessageBox on error, which Mono cannot load; their steps
-            // are taken here: the whole view model through the BinaryFormatter, read back through
-            // the view model's RulesBinder.
-            var lViewModel = (RulesViewModel)FormatterServices.GetUninitializedObject(typeof(RulesViewModel));
+            string lAppData = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName());
+            Directory.CreateDirectory(Path.Combine(lAppData, "SybeTro"));
+            Environment.SetEnvironmentVariable("APPDATA", lAppData);
+            // Under Mono, which has no WPF, the window's MessageBox calls bind to MessageBox.cs of this assembly.
+            AppDomain.CurrentDomain.AssemblyResolve += (o, e) => e.Name.StartsWith("PresentationFramework,") ? typeof(ImportTests).Assembly : null;
+            var lWindow = new RulesViewModel(1);
             var lSaved = new Rule(false) { Name = "Miete" };
             lSaved.Conditions[0].Value = "Wohnen";
             lSaved.DataFields.Category = 3;
-            lViewModel.Rules = new ObservableCollection<Rule>() { lSaved };
-            var lStream = new MemoryStream();
-            new BinaryFormatter().Serialize(lStream, lViewModel);
-            lStream.Position = 0;
-            var lBinder = (SerializationBinder)Activator.CreateInstance(typeof(RulesViewModel).GetNestedType("RulesBinder", BindingFlags.NonPublic), true);
+            lWindow.Rules.Add(lSaved);
+            lWindow.Commands["BtnSaveRule"].Action.Execute("BtnSaveRule");
 
-            var lRule = ((RulesViewModel)new BinaryFormatter() { Binder = lBinder }.Deserialize(lStream)).Rules.Single();
+            var lRule = new RulesViewModel(1).Rules.Single();
             Assert.Equal("Miete", lRule.Name);
             Assert.Equal(3, lRule.DataFields.Category);
             Assert.True(lRule.Conditions[0].IsMatch(new Category() { Name = "Wohnen" }));

@@ -26,7 +26,6 @@ namespace Finanzmanager.Tests
             Create(Connection, "Tokens", new[] { "Name TEXT" }, new object[] { "Urlaub" });
             Create(Connection, "TokenBookings", new[] { "TokenID INTEGER", "BookingID INTEGER", "RegularBookingID INTEGER" }, new object[] { 1, 1, 0 }, new object[] { 1, 0, 7 });
             Create(Connection, "Documents", new[] { "Name TEXT", "Content BLOB" }, new object[] { "Beleg", new byte[] { 1, 2, 3 } });
-            Create(Connection, "TokenRelations", new[] { "TokenID INTEGER", "AssociatedItemID INTEGER", "AssociatedItemType INTEGER" });
             Create(Connection, "TagRelations", new[] { "TagID INTEGER", "AssociatedItemID INTEGER", "AssociatedItemType INTEGER" });
             Create(Connection, "Tags", new[] { "Name TEXT" });
             Create(Connection, "DocumentFiles", new[] { "DocumentID INTEGER", "Content BLOB" });

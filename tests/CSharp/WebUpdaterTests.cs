@@ -72,5 +72,23 @@ namespace Finanzmanager.Tests
             lOffline.Check4UpdateAsync();
             Assert.True(lError.WaitOne(10000));
         }
+
+        [Fact]
+        public void DownloadsTheBuildToTheTargetFile()
+        {
+            using (Serve("setup", out string lUrl))
+            {
+                string lTarget = System.IO.Path.GetTempFileName();
+                bool? lSuccess = null;
+                var lDone = new ManualResetEvent(false);
+                var lUpdater = new Updater(new Version(8, 0)) { BuildURL = lUrl + "Setup.exe" };
+                lUpdater.DownloadFileCompleted += (o, Success) => { lSuccess = Success; lDone.Set(); };
+
+                Assert.True(lUpdater.DownloadBuildAsync(lTarget));
+                Assert.True(lDone.WaitOne(10000));
+                Assert.True(lSuccess);
+                Assert.Equal("setup", System.IO.File.ReadAllText(lTarget));
+            }
+        }
     }
 }

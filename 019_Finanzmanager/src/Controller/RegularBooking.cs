@@ -593,7 +593,7 @@ namespace Finanzmanager.Controller
                             }
                             else if (MCE.ChoosedButtonTag.ToString() == "BtnDeleteAll")
                             {
-                                DeleteRegularCompletely(ToDelete.RegularBookingID);
+                                DeleteRegularCompletely(ToDelete is Model.RegularBooking ? ToDelete.ID : ToDelete.RegularBookingID);
                             }
                         }
                     }

@@ -48,9 +48,22 @@ namespace Finanzmanager.Classes.Services
             return Activate(new ProgramLicense { SerialNumber = SerialNumber, EMail = EMail, ComputerId = Environment.MachineName, ActivationTime = DateTime.Now });
         }
 
+        /// <summary>
+        /// An accepted licence is written to the licence file, so the start after the restart finds it.
+        /// </summary>
         private bool Activate(ProgramLicense License)
         {
             License.IsValid = _Server.Accepts(License);
+            if (License.IsValid)
+            {
+                new XDocument(new XElement("License",
+                    new XElement(nameof(ProgramLicense.SerialNumber), License.SerialNumber),
+                    new XElement(nameof(ProgramLicense.Owner), License.Owner),
+                    new XElement(nameof(ProgramLicense.EMail), License.EMail),
+                    new XElement(nameof(ProgramLicense.DateOfPurchase), License.DateOfPurchase),
+                    new XElement(nameof(ProgramLicense.ActivationKey), License.ActivationKey),
+                    new XElement(nameof(ProgramLicense.ComputerId), License.ComputerId))).Save(LicenseFile);
+            }
             return License.IsValid;
         }
 
