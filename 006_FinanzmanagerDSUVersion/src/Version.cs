@@ -223,6 +223,11 @@ namespace Finanzmanager.DSU.Version
             try
             {
                 Database.Table Table = new Database.Table();
+                // 6.6.0 reads 'TokenRelations', which the current schema no longer creates.
+                if (!Table.TableExists(ConnectionString, new Table() { Name = "TokenRelations" }))
+                {
+                    Table.CreateTable(ConnectionString, new Table() { Name = "TokenRelations", Columns = new List<TableColumn>() { new TableColumn() { Name = "TokenID", Typ = "Integer" }, new TableColumn() { Name = "AssociatedItemID", Typ = "Integer" }, new TableColumn() { Name = "AssociatedItemType", Typ = "Integer" } } });
+                }
 
                 // Without TokenBookings there is nothing to move, which lets a repeated run skip
                 // this work.
@@ -244,10 +249,6 @@ namespace Finanzmanager.DSU.Version
                 Logger.WriteLog("---- Es wurden " + Convert.ToString(DS.Tables[0].Rows.Count) + " Zeilen ausgelesen", Logger.ELogLevel.MOST);
 
                 Logger.WriteLog("+++ Die Tabelle 'TokenRelations' wird nun angepasst. +++", Logger.ELogLevel.MOST);
-                if (!Table.TableExists(ConnectionString, new Table() { Name = "TokenRelations" }))
-                {
-                    Table.CreateTable(ConnectionString, new Table() { Name = "TokenRelations", Columns = new List<TableColumn>() { new TableColumn() { Name = "TokenID", Typ = "Integer" }, new TableColumn() { Name = "AssociatedItemID", Typ = "Integer" }, new TableColumn() { Name = "AssociatedItemType", Typ = "Integer" } } });
-                }
 
                 Logger.WriteLog("---- Übernehme den Inhalt von 'TokenBookings' in 'TokenRelations' ...", Logger.ELogLevel.MOST);
                 DataTable DTBookingTemp = new DataTable();
