@@ -199,6 +199,7 @@ namespace Finanzmanager.Model {
                 OnPropertyChanged(nameof(KindTranslated));
                 OnPropertyChanged(nameof(SolidColorBrush));
                 OnPropertyChanged(nameof(UniqueID));
+                OnPropertyChanged(nameof(AmountWithSign));
             }
         }
 
