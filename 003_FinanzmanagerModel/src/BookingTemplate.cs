@@ -17,7 +17,7 @@ namespace Finanzmanager.Model {
         public BookingTemplate(Dictionary<string, string> TranslatedKinds) : base(TranslatedKinds) { }
         public BookingTemplate(BookingTemplate BookingTemplate) : base(BookingTemplate) {
             _OnInitialize = true;
-            Description = BookingTemplate.Description;
+            Description = BookingTemplate._Description;
             _OnInitialize = false;
         }
         /// <summary>
