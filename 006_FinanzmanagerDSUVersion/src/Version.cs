@@ -318,6 +318,12 @@ namespace Finanzmanager.DSU.Version
                 }
                 Logger.WriteLog("---- Es wurden " + Convert.ToString(DS.Tables[0].Rows.Count) + " Zeilen ausgelesen", Logger.ELogLevel.MOST);
 
+                if (!DS.Tables[0].Columns.Contains("Content"))
+                {
+                    Logger.WriteLog("+++ Die Spalte 'Content' existiert in 'Documents' nicht mehr, demzufolge ist keine Übernahme erforderlich. +++", Logger.ELogLevel.MOST);
+                    return true;
+                }
+
                 Logger.WriteLog("+++ Die Tabelle 'DocumentFiles' wird nun befüllt. +++", Logger.ELogLevel.MOST);
 
                 Logger.WriteLog("---- Der Inhalt der Spalte 'Content' der Tabelle 'Documents' wird nun nach 'DocumentFiles.Content' verschoben ...", Logger.ELogLevel.MOST);
