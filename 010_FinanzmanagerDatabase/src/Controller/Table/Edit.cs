@@ -654,7 +654,7 @@ namespace Finanzmanager.Database.Controller.Table
                         if (!string.IsNullOrEmpty(ColumnName))
                         {
                             var iTableColumn =
-                                Table.Columns.Find(
+                                Columns.Find(
                                     delegate(Contracts.Publictypes.TableColumn lColumn)
                                     {
                                         // The match ignores case, as SQLite column names do. The
@@ -832,7 +832,9 @@ namespace Finanzmanager.Database.Controller.Table
                                     }
                                     else
                                     {
-                                        Valid = ObjectOld.Equals(ObjectCopy);
+                                        Valid = ObjectOld.Equals(ObjectCopy) ||
+                                                (ObjectCopy != null && string.Equals(Convert.ToString(ObjectOld),
+                                                    Convert.ToString(ObjectCopy)));
                                     }
                                 }
 
