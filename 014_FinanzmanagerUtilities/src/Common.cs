@@ -134,7 +134,7 @@ namespace Finanzmanager.Utilities
 			// giving 10 blocks.
 			while ((int)System.Math.Ceiling((double)objects.Count / (double)blockSize) > maxBlocks)
 			{
-				blockSize += (int)System.Math.Round(targetBlockSize * 0.1, 0);
+				blockSize += System.Math.Max(1, (int)System.Math.Round(targetBlockSize * 0.1, 0));
 			}
 
 			int blocksNeeded = (int)System.Math.Ceiling((double)objects.Count / (double)blockSize);
