@@ -46,11 +46,11 @@ namespace Finanzmanager.Utilities.CustomTypes
             return true;
         }
         /// <summary>
-        /// Does not lowercase Name, unlike the setters, so a mixed-case name is never found.
+        /// Lowercases Name, like the setters, so a mixed-case name is found.
         /// </summary>
         public bool ContainsKey(string Name)
         {
-            return Dictionary.ContainsKey(Name);
+            return Dictionary.ContainsKey(Name.ToLower());
         }
         private Dictionary<string, object> Dictionary { get; set; } = new Dictionary<string, object>();
     }
