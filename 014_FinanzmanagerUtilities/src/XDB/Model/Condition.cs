@@ -170,6 +170,7 @@ namespace Finanzmanager.Utilities.XDB.Model
             // Text
             if (Field.ValueType == ConditionField.EValueType.Text)
             {
+                if (!VerifyConditionValueType(this, Value)) return false;
                 // string.Equals is ordinal and case-sensitive, so "Miete" and "miete" differ.
                 if (!string.Equals(Value.ToString(), this.Value.ToString())) return false;
             }
@@ -207,6 +208,7 @@ namespace Finanzmanager.Utilities.XDB.Model
             // Text
             if (Field.ValueType == ConditionField.EValueType.Text)
             {
+                if (!VerifyConditionValueType(this, Value)) return false;
                 if (string.Equals(Value.ToString(), this.Value.ToString())) return false;
             }
 
