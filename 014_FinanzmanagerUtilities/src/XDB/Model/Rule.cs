@@ -88,9 +88,9 @@ namespace Finanzmanager.Utilities.XDB.Model
                     XElement element = xElement.Element(lCondition.Field.FieldName.ToLower());
                     if (element == null)
                     {
-                        // A missing field counts as false even under OR, and it overwrites any
-                        // earlier result, including an OR result that was already true.
-                        lReturnValue = false;
+                        // A missing field counts as false and is combined with any earlier result,
+                        // so an OR result that was already true stays true.
+                        lReturnValue = OperatorType != EOperatorType.AND && lReturnValue == true;
                         continue;
                     }
 
