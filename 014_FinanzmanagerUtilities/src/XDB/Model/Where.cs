@@ -111,7 +111,7 @@ namespace Finanzmanager.Utilities.XDB.Model
         {
             BinaryOperator lObj = (o as BinaryOperator);
 
-            return new Condition(this.Rule)
+            return new Condition(Rule)
             {
                 Operator = new ConditionOperator
                 {
