@@ -25,6 +25,8 @@ namespace Finanzmanager.Utilities.XDB
         private System.Timers.Timer _WriteXmlToFileTimer;
         private TimeSpan _XmlWriterTimeout = new TimeSpan(0, 0, 0, 0, 500);
         private bool _XmlWriterBusy = false;
+        private readonly object _XmlCacheLock = new object();
+        private XDocument _XmlSaveSnapshot;
 
         #endregion Fields
 
@@ -524,7 +526,7 @@ namespace Finanzmanager.Utilities.XDB
 
                 return true;
             }
-            catch(Exception e)
+            catch(Exception e) when (!(e is IOException || e is UnauthorizedAccessException))
             { return false; }
         }
 
@@ -558,11 +560,10 @@ namespace Finanzmanager.Utilities.XDB
 
                         // Only the first path segment is handled here; the call recurses on the
                         // rest and returns, so the foreach never reaches a second item. The rest
-                        // path is built by removing every "segment/" occurrence, so a path that
-                        // repeats a segment name loses later parts too.
-                        if(!(xPath.Split('/').Last() == i))
+                        // path is built by cutting off the leading segment.
+                        if(xPath.IndexOf('/') >= 0)
                         {
-                            xElement = this.GetxElement(xElement, xPath.Replace(i + "/", ""));
+                            xElement = this.GetxElement(xElement, xPath.Substring(i.Length + 1));
                         }
                     }
                     else
@@ -595,9 +596,9 @@ namespace Finanzmanager.Utilities.XDB
                 {
                     xElement = xElement.Element(lFirstNode);
 
-                    if(xPath.Split('/').Last() != lFirstNode)
+                    if(xPath.IndexOf('/') >= 0)
                     {
-                        ReturnList.AddRange(this.GetxElements(xElement, xPath.Replace(lFirstNode + "/", "")));
+                        ReturnList.AddRange(this.GetxElements(xElement, xPath.Substring(lFirstNode.Length + 1)));
 
                         return ReturnList;
                     }
@@ -625,10 +626,8 @@ namespace Finanzmanager.Utilities.XDB
                 { return false; }
             }
 
-            // Recursion stops when the last segment equals the current first one. With a repeated
-            // name such as "a/b/a", it stops at the first "a" and the deeper nodes are never
-            // verified or created.
-            return (xPath.Split('/').Last() == lFirstNode) ? true : this.VerifyxElement(xElement.Element(lFirstNode), xPath.Replace(lFirstNode + "/", ""), CreateNonExistingNodes);
+            // Recursion stops when no further segment follows the current one.
+            return (xPath.IndexOf('/') < 0) ? true : this.VerifyxElement(xElement.Element(lFirstNode), xPath.Substring(lFirstNode.Length + 1), CreateNonExistingNodes);
         }
 
         private XElement UpdateXElementValues(XElement xElement, object Values, bool RemoveMissingProperties = false)
@@ -639,9 +638,9 @@ namespace Finanzmanager.Utilities.XDB
                 // direct child is created, and the Element call below returns null and throws.
                 if(xElement.Descendants(lProperty.Name.ToLower()).Count() <= 0) { xElement.Add(new XElement(lProperty.Name.ToLower())); }
 
-                // A null property value throws here. Values are stored with ToString, so their
+                // A null property value is stored as an empty string. Values are stored with ToString, so their
                 // format depends on the type and the culture.
-                xElement.Element(lProperty.Name.ToLower()).Value = lProperty.GetValue(Values, null).ToString();
+                xElement.Element(lProperty.Name.ToLower()).Value = Convert.ToString(lProperty.GetValue(Values, null));
             }
 
             if(RemoveMissingProperties)
@@ -671,12 +670,11 @@ namespace Finanzmanager.Utilities.XDB
 
         private bool UpdateDatabaseCache(XDocument xDocument)
         {
-            // Ensures the lock target below is not null on the first write. The lock is taken on
-            // the old instance, and XmlCache is replaced inside it, so later callers may lock a
-            // different object.
+            // Sets the cache on the first write. The timer saves a copy taken here, so later
+            // edits to the cached document do not touch the document being saved.
             if(XmlCache == null) { XmlCache = xDocument; }
 
-            lock(XmlCache)
+            lock(this._XmlCacheLock)
             {
                 // Each change restarts the 500 ms timer. A burst of updates is written to disk
                 // once, half a second after the last change.
@@ -686,6 +684,7 @@ namespace Finanzmanager.Utilities.XDB
                 // The stamp is written in DateTime ticks, matching the format used when a default
                 // database is created.
                 XmlCache.Root.Element("database.info").Element("lastchanged").Value = DateTime.Now.Ticks.ToString();
+                this._XmlSaveSnapshot = new XDocument(XmlCache);
 
                 if(!this.WriteXmlToFileTimer.Enabled) { this.WriteXmlToFileTimer.Start(); }
             }
@@ -715,9 +714,9 @@ namespace Finanzmanager.Utilities.XDB
 
                     if(lFileStream != null)
                     {
-                        lock(XmlCache)
+                        lock(this._XmlCacheLock)
                         {
-                            XmlCache.Save(lFileStream);
+                            this._XmlSaveSnapshot.Save(lFileStream);
                             lFileStream.Dispose();
                             // The file's write time is recorded so that GetXDocument treats the
                             // file as unchanged and keeps using the cache, until some other
@@ -796,9 +795,9 @@ namespace Finanzmanager.Utilities.XDB
                 lReader.Dispose();
                 lLockAquireStream.Dispose();
 
-                // An empty lock file, or one holding this instance's own id, is reported as
-                // existing. Only a foreign id within the minute is reported as not existing.
-                return string.IsNullOrEmpty(lContent) || lContent.Equals(this.InstanceId);
+                // An empty lock file, or one holding another instance's id, is reported as
+                // existing. Only this instance's own id is reported as not existing.
+                return string.IsNullOrEmpty(lContent) || !lContent.Equals(this.InstanceId);
             }
             catch(Exception e)
             { return false; }
