@@ -100,7 +100,7 @@ namespace Finanzmanager.DataAccess.Controller.Table
                 if (BookingTemplate == null) { return true; }
                 Contracts.Publictypes.Database.UpdateValue lUpdateValue = ToUpdateValues(BookingTemplate);
                 // The update targets exactly one row by primary key. Every column from
-                // ToUpdateValues is overwritten except Amount, which is not in that list.
+                // ToUpdateValues is overwritten.
                 lUpdateValue.Where = String.Format("ID={0}", BookingTemplate.ID);
                 // IsChanged is cleared only when the row update succeeds. The tags are saved
                 // whatever the outcome, and only their result is returned.
@@ -349,6 +349,7 @@ namespace Finanzmanager.DataAccess.Controller.Table
                         new UpdateValue.Value() {Column="Title", NewValue=BookingTemplate.Description},
                         new UpdateValue.Value() {Column="Notice", NewValue=BookingTemplate.Notice},
                         new UpdateValue.Value() {Column="Purpose", NewValue=BookingTemplate.Purpose},
+                        new UpdateValue.Value() {Column="Amount", NewValue=BookingTemplate.Amount},
                         new UpdateValue.Value() {Column="IsOffsetBooking", NewValue=BookingTemplate.IsOffsetBooking},
                         new UpdateValue.Value() {Column="CategoryName", NewValue=BookingTemplate.Category == null ? "" : BookingTemplate.Category.Name},
                         new UpdateValue.Value() {Column="CategoryID", NewValue=BookingTemplate.Category == null ? 0 : BookingTemplate.Category.ID},
