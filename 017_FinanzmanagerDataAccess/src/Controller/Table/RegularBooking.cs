@@ -383,8 +383,10 @@ namespace Finanzmanager.DataAccess.Controller.Table
                 DataTable lDataTable = ToDataTable(RegularBookings);
                 if (lDataTable.Rows.Count <= 0) return true;
 
-                // All rows go to the database in a single InsertLine call.
+                // All rows go to the database in a single InsertLine call, which writes each new
+                // database ID into its row; the rows are in the order of the bookings.
                 if (!TableManager.InsertLine(DatabaseInfo.Connection, new Table { Name = DatabaseInfo.TN_RegularBookings }, lDataTable)) return false;
+                for (int i = 0; i < RegularBookings.Count; i++) RegularBookings[i].ID = Convert.ToInt32(lDataTable.Rows[i]["ID"]);
 
                 #region ..reset status............
                 // The change flags are reset once the rows are written, before tags are saved. If
@@ -395,8 +397,8 @@ namespace Finanzmanager.DataAccess.Controller.Table
 
                 foreach (var lRegularBooking in RegularBookings)
                 {
-                    // This overload does not assign new IDs to the bookings, so the tag links use
-                    // whatever ID each booking already carries.
+                    // The new IDs were assigned to the bookings above, so the tag links use the
+                    // database ID of each booking.
                     if (!SaveTagRelations(lRegularBooking.ID, Model.TagRelation.EAssociatedItemType.RegularBooking, lRegularBooking.Tags)) return false;
                 }
 
