@@ -15,7 +15,7 @@ namespace Finanzmanager.Xml
             {
                 // The file stays open only while reading. FileMode.Open throws if it does not
                 // exist.
-                using (Stream fs = new FileStream(Document, FileMode.Open))
+                using (Stream fs = new FileStream(Document, FileMode.Open, FileAccess.Read))
                 {
                     return Reader(fs, Table);
                 }
@@ -57,7 +57,7 @@ namespace Finanzmanager.Xml
         {
             try
             {
-                using (Stream fs = new FileStream(Document, FileMode.Open))
+                using (Stream fs = new FileStream(Document, FileMode.Open, FileAccess.Read))
                 {
                     return ReaderAll(fs);
                 }
