@@ -249,7 +249,7 @@ namespace Finanzmanager.Classes.ExtendedControls
         }
 
         /// <summary>
-        /// Only the members listed here, plus a non-null RelativeSource or Source, carry over. A
+        /// Only the members listed here, plus a non-null RelativeSource, Source or ElementName, carry over. A
         /// null result makes the caller keep the original binding.
         /// </summary>
         private Binding CloneBinding(Binding Source)
@@ -270,7 +270,10 @@ namespace Finanzmanager.Classes.ExtendedControls
                     XPath = Source.XPath,
                     NotifyOnSourceUpdated = Source.NotifyOnSourceUpdated,
                     NotifyOnTargetUpdated = Source.NotifyOnTargetUpdated,
-                    NotifyOnValidationError = Source.NotifyOnValidationError
+                    NotifyOnValidationError = Source.NotifyOnValidationError,
+                    Converter = Source.Converter,
+                    ConverterParameter = Source.ConverterParameter,
+                    ConverterCulture = Source.ConverterCulture
                 };
 
                 // Each is set only when present, since a Binding accepts just one kind of source
@@ -280,6 +283,9 @@ namespace Finanzmanager.Classes.ExtendedControls
 
                 if (Source.Source != null)
                     Binding.Source = Source.Source;
+
+                if (Source.ElementName != null)
+                    Binding.ElementName = Source.ElementName;
 
                 return Binding;
             }
