@@ -34,8 +34,8 @@ namespace Finanzmanager.Classes.Helper.View.Converter
                         return false;
                 }
 
-                // With no entries, or in OR mode with all false, the result is still true.
-                return true;
+                // With no entries the result is true; in OR mode with all false it is false.
+                return mode != "or" || values.Length == 0;
             }
             catch (Exception)
             {
