@@ -245,7 +245,7 @@ namespace Finanzmanager.Controller
                         for (byte Month = 1; Month <= 12; Month++)
                         {
                             //Monate ausfiltern, wo die Buchungen nicht dem gerade ausgewählten Jahr entsprechen, und nicht vom Typ SEPABuchung sind
-                            foreach (Booking lBooking in AllBookings.FindAll(lMBooking => !lMBooking.IsOffsetBooking && lMBooking.User != null && lMBooking.User.ID == BankAccount.User.ID && lMBooking.Date.Month == Month && lMBooking.Date.Year == lIYear))
+                            foreach (Booking lBooking in AllBookings.FindAll(lMBooking => !lMBooking.IsOffsetBooking && lMBooking.BankAccount != null && lMBooking.BankAccount.ID == BankAccount.ID && lMBooking.User != null && lMBooking.User.ID == BankAccount.User.ID && lMBooking.Date.Month == Month && lMBooking.Date.Year == lIYear))
                             {
                                 //Bilanz für Buchungszeitpunkt gleich Buchungszeitpunkt setzen
                                 //Prüfen ob es bereits einen Bilanzeintrag mit den aktuellen Parametern gibt
