@@ -398,7 +398,7 @@ namespace Finanzmanager.Controller
                         // The DatabaseFile instance is disposed right after the restore.
                         using (DatabaseFile DBFile = IUContainer.Resolve<DatabaseFile>())
                         {
-                            if (DBFile.RestoreBackup(FD.FileName)) { Result = true; }
+                            Result = DBFile.RestoreBackup(FD.FileName);
                         }
                     }
                 }
