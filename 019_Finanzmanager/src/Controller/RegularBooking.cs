@@ -586,9 +586,8 @@ namespace Finanzmanager.Controller
                                 }
                                 else
                                 {
-                                    // The argument is the ID of the booking passed in, and here it
-                                    // is used as a template ID.
-                                    DeleteRegularTemplateOrSingleBooking(ToDelete.ID, true);
+                                    // The argument is the template ID of the booking passed in.
+                                    DeleteRegularTemplateOrSingleBooking(ToDelete.RegularBookingID, true);
                                 }
                             }
                             else if (MCE.ChoosedButtonTag.ToString() == "BtnDeleteAll")
@@ -654,7 +653,7 @@ namespace Finanzmanager.Controller
                                     }
                                     else
                                     {
-                                        DeleteRegularTemplateOrSingleBooking(booking.ID, true);
+                                        DeleteRegularTemplateOrSingleBooking(booking.RegularBookingID, true);
                                     }
                                 }
                                 else if (MCE.ChoosedButtonTag.ToString() == "BtnDeleteAll")
@@ -1430,7 +1429,7 @@ namespace Finanzmanager.Controller
                 {
                     IDs = string.Empty;
                     RegularBookingBookings.ForEach(lRegularBookingBoooking => { IDs += (string.IsNullOrEmpty(IDs) == true ? "" : ",") + lRegularBookingBoooking.BookingID.ToString(); });
-                    Data.Booking.Delete("ID IN (" + IDs + ")");
+                    Data.RegularBookingBooking.Delete("BookingID IN (" + IDs + ")");
                 }
 
                 return true;
