@@ -92,7 +92,8 @@ namespace Finanzmanager.Controller
                         Tag = "[Not specified]";
                     }
 
-                    // create the file if it doesn't exist
+                    // create the folder and the file if they don't exist
+                    Directory.CreateDirectory(Path.GetDirectoryName(TempfilePathlist));
                     var steam = new FileStream(TempfilePathlist, FileMode.OpenOrCreate, FileAccess.ReadWrite, FileShare.None);
                     steam.Dispose();
 
