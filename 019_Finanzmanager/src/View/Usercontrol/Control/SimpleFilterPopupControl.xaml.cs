@@ -32,6 +32,8 @@ namespace Finanzmanager.View.Usercontrol.Control
             // the filter image for bound changes.
             if (sfp.IsVisible != Convert.ToBoolean(e.NewValue))
                 sfp.IsVisible = Convert.ToBoolean(e.NewValue);
+            else
+                sfp.VerifyFilterImageState();
         }
         #endregion
 
