@@ -179,8 +179,8 @@ namespace Finanzmanager.View.Usercontrol.Workspace
         {
             var _RevenueExpenditure = "Revenue/Expenditure";
             // Pie charts cannot show negative values, so the option is disabled and cleared; a
-            // null chart type throws here.
-            if (CmbChartType.EditValue.ToString() != "Pie") ChbNegativeValues.IsEnabled = true;
+            // null chart type enables it.
+            if (Convert.ToString(CmbChartType.EditValue) != "Pie") ChbNegativeValues.IsEnabled = true;
             else
             {
                 ChbNegativeValues.IsEnabled = false;
@@ -237,12 +237,13 @@ namespace Finanzmanager.View.Usercontrol.Workspace
             }
             else CmbYAxisValueType.FilterCriteria = null;
 
-            // Outside StackedColumn the saved checkbox values are restored; a null saved value
-            // turns into false.
-            if (CmbChartType.EditValue.ToString() != "StackedColumn")
+            // Outside StackedColumn the saved checkbox values are restored (negative values not
+            // for Pie); a null saved value turns into false.
+            if (Convert.ToString(CmbChartType.EditValue) != "StackedColumn")
             {
                 ChbShowLabels.EditValue = Convert.ToBoolean(_PreviousStackedColumn["ChbShowLabels"]);
-                ChbNegativeValues.EditValue = Convert.ToBoolean(_PreviousStackedColumn["ChbNegativeValues"]);
+                if (Convert.ToString(CmbChartType.EditValue) != "Pie")
+                    ChbNegativeValues.EditValue = Convert.ToBoolean(_PreviousStackedColumn["ChbNegativeValues"]);
             }
         }
     }
