@@ -272,6 +272,7 @@ namespace DevExpress.Xpf.Grid
         public bool IsValidRowHandle(int RowHandle) => RowHandle >= 0 && RowHandle < _VisibleRows.Count;
         public bool IsGroupRowHandle(int RowHandle) => RowHandle < 0 && RowHandle != InvalidRowHandle;
         public int GetRowHandleByVisibleIndex(int VisibleIndex) => IsValidRowHandle(VisibleIndex) ? VisibleIndex : InvalidRowHandle;
+        public int GetRowHandleByListIndex(int ListIndex) => ListIndex >= 0 && ListIndex < _SourceRows.Count && _VisibleRows.Contains(_SourceRows[ListIndex]) ? _VisibleRows.IndexOf(_SourceRows[ListIndex]) : InvalidRowHandle;
         public object GetRow(int RowHandle) => IsValidRowHandle(RowHandle) ? _VisibleRows[RowHandle] : null;
         public object GetCellValue(int RowHandle, ColumnBase Column) => IsValidRowHandle(RowHandle) ? GetRowValue(_VisibleRows[RowHandle], Column) : null;
         public int[] GetSelectedRowHandles() => SelectedItems.Cast<object>().Select(r => _VisibleRows.IndexOf(r)).Where(h => h >= 0).OrderBy(h => h).ToArray();

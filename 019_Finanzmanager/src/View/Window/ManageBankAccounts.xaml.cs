@@ -27,7 +27,7 @@ namespace Finanzmanager.View.Window
         private void DataGridCrl_CustomRowFilter(object sender, DevExpress.Xpf.Grid.RowFilterEventArgs e)
         {
             // Get the traversed row's data object.
-            int rowHandle = DataGridCrl.GetRowHandleByVisibleIndex(e.ListSourceRowIndex);
+            int rowHandle = DataGridCrl.GetRowHandleByListIndex(e.ListSourceRowIndex);
 
             if (DataGridCrl.IsGroupRowHandle(rowHandle))
                 // Do not filter group rows.
