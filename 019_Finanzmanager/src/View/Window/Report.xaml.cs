@@ -22,7 +22,7 @@ namespace Finanzmanager.View.Window
         /// </summary>
         private void TreeListView_ShowGridMenu(object sender, GridMenuEventArgs e)
         {
-            var cache = ((GridCellData)((CellEditorBase)e.TargetElement).CellData).Row as TreeItem;
+            var cache = ((e.TargetElement as CellEditorBase)?.CellData as GridCellData)?.Row as TreeItem;
             if(cache != null)
             {
                 if(cache.DataContext != null && !cache.IsCategory && cache.DataContext is Tag)
