@@ -207,9 +207,15 @@ namespace Finanzmanager.ViewModel.CategoryStatistic
         [Browsable(false)]
         public int BookingCount
         {
-            // This counts every booking, skipped ones included, so averages divide by the full
-            // count even when some bookings are left out of the totals.
-            get { return Bookings.Count; }
+            // This counts only bookings that are not skipped, matching the bookings in the totals.
+            get
+            {
+                int count = 0;
+                foreach (var booking in Bookings)
+                    if (SkippedBookings == null || !SkippedBookings.Contains(booking))
+                        count++;
+                return count;
+            }
         }
 
         [Browsable(false)]
