@@ -166,8 +166,9 @@ namespace Finanzmanager.ViewModel.CategoryStatistic
             get
             {
                 // Distinct year and month pairs that contain bookings; skipped bookings are
-                // counted here as well.
-                var BookingMonths = Bookings.GroupBy(b => new { b.Date.Year, b.Date.Month })
+                // left out.
+                var BookingMonths = Bookings.Where(b => this.SkippedBookings.ToList().Find(lSkippedBooking => lSkippedBooking.ID == b.ID) == null)
+                                       .GroupBy(b => new { b.Date.Year, b.Date.Month })
                                        .OrderBy(g => g.Key.Year).ThenBy(g => g.Key.Month)
                                        .ToList();
 
@@ -237,6 +238,8 @@ namespace Finanzmanager.ViewModel.CategoryStatistic
                 TotalCurrentMonth = 0;
                 TotalNextMonth = 0;
                 Total = 0;
+                Maximum = 0;
+                DateOfMaxValue = default(DateTime);
                 // Bookings whose ID appears in the skip list are left out; matching is by ID, not
                 // by reference.
                 var IncludedBookings = new Finanzmanager.CustomTypes.List<Booking>(false, ",");
@@ -255,8 +258,8 @@ namespace Finanzmanager.ViewModel.CategoryStatistic
                     // month totals below take every included booking regardless of kind.
                     Total += this.ValuesKind == item.Kind ? (decimal)item.AmountWithSign : 0;
                     // Expenditures carry a negative sign, so the lowest signed value is the
-                    // largest expense; revenues take the highest value. Maximum is not reset
-                    // first, so it carries over from earlier runs.
+                    // largest expense; revenues take the highest value. Maximum is reset
+                    // before the loop.
                     if ((this.ValuesKind == Booking.Expenditure && Maximum >= (decimal)item.AmountWithSign) ||
                         (this.ValuesKind == Booking.Revenue && Maximum <= (decimal)item.AmountWithSign))
                     {
@@ -273,15 +276,15 @@ namespace Finanzmanager.ViewModel.CategoryStatistic
                 }
 
                 // The averages are skipped when there are no bookings, which avoids dividing by
-                // zero; in that case the previous averages and comparisons stay as they were.
+                // zero; in that case the averages and comparisons are reset to zero.
                 if (BookingCount > 0)
                 {
                     PerBooking = Math.Round(Total / BookingCount, 2);
                     // Divided as double because ConsideredMonths is fractional before the ceiling;
-                    // if the start and end dates are equal it is zero and the result is infinite,
-                    // which makes the decimal conversion throw.
-                    MonthlyAverage = (decimal)Math.Round(Convert.ToDouble(Total) / ConsideredMonths, 2);
-                    AverageMonthlyBookings = (decimal)Math.Round(Convert.ToDouble(Total) / BookingMonthsCount, 2);
+                    // if the start and end dates are equal it is zero and one month is used
+                    // instead.
+                    MonthlyAverage = (decimal)Math.Round(Convert.ToDouble(Total) / (ConsideredMonths == 0 ? 1 : ConsideredMonths), 2);
+                    AverageMonthlyBookings = BookingMonthsCount == 0 ? 0 : (decimal)Math.Round(Convert.ToDouble(Total) / BookingMonthsCount, 2);
                     // Compares against a fixed day.month.year text, so the comparisons are skipped
                     // only when the unset date formats that way in the current culture.
                     if (FocusedDate.ToShortDateString() != "01.01.0001")
@@ -299,32 +302,37 @@ namespace Finanzmanager.ViewModel.CategoryStatistic
                         {
                             TotalNextMonth += item.AmountWithSign;
                         }
-                        // The percentage against the average is computed only for a positive
-                        // average, so zero or negative averages leave the earlier values
+                        // The percentage against the average is computed only for a non-zero
+                        // average, so a zero average leaves the earlier values
                         // unchanged.
-                        if (MonthlyAverage > 0)
+                        if (MonthlyAverage != 0)
                         {
                             AmtAvCurMth = TotalCurrentMonth - MonthlyAverage;
-                            PrcAvCurMth = Math.Round(((AmtAvCurMth * 100) / MonthlyAverage), 2);
+                            PrcAvCurMth = Math.Round(((AmtAvCurMth * 100) / Math.Abs(MonthlyAverage)), 2);
                         }
-                        // The sign is flipped per kind so that a positive difference reads as an
-                        // improvement: more revenue, or less spending, in the current month.
-                        if (this.ValuesKind == Booking.Revenue)
-                        {
-                            DiffAmtNxtMth = TotalNextMonth == 0 ? 0 : TotalCurrentMonth - TotalNextMonth;
-                            DiffAmtPrvMth = TotalPreviousMonth == 0 ? 0 : TotalCurrentMonth - TotalPreviousMonth;
-                        }
-                        else
-                        {
-                            DiffAmtPrvMth = TotalPreviousMonth == 0 ? 0 : TotalPreviousMonth - TotalCurrentMonth;
-                            DiffAmtNxtMth = TotalNextMonth == 0 ? 0 : TotalNextMonth - TotalCurrentMonth;
-                        }
+                        // Expenditures are summed with their negative sign, so for both kinds a
+                        // positive difference reads as an improvement: more revenue, or less
+                        // spending, in the current month.
+                        DiffAmtNxtMth = TotalNextMonth == 0 ? 0 : TotalCurrentMonth - TotalNextMonth;
+                        DiffAmtPrvMth = TotalPreviousMonth == 0 ? 0 : TotalCurrentMonth - TotalPreviousMonth;
                         // A neighbouring month with no bookings gives 0 rather than a percentage;
                         // a zero current total is replaced by 1 to avoid dividing by zero, so the
                         // result is then the raw difference times 100.
-                        DiffPrcPrvMth = Convert.ToDecimal(TotalPreviousMonth == 0 ? 0 : Math.Round(Convert.ToDouble((DiffAmtPrvMth * 100) / (TotalCurrentMonth == 0 ? 1 : TotalCurrentMonth)), 2));
-                        DiffPrcNxtMth = Convert.ToDecimal(TotalNextMonth == 0 ? 0 : Math.Round(Convert.ToDouble((DiffAmtNxtMth * 100) / (TotalCurrentMonth == 0 ? 1 : TotalCurrentMonth)), 2));
+                        DiffPrcPrvMth = Convert.ToDecimal(TotalPreviousMonth == 0 ? 0 : Math.Round(Convert.ToDouble((DiffAmtPrvMth * 100) / Math.Abs(TotalCurrentMonth == 0 ? 1 : TotalCurrentMonth)), 2));
+                        DiffPrcNxtMth = Convert.ToDecimal(TotalNextMonth == 0 ? 0 : Math.Round(Convert.ToDouble((DiffAmtNxtMth * 100) / Math.Abs(TotalCurrentMonth == 0 ? 1 : TotalCurrentMonth)), 2));
                     }
+                }
+                else
+                {
+                    PerBooking = 0;
+                    MonthlyAverage = 0;
+                    AverageMonthlyBookings = 0;
+                    AmtAvCurMth = 0;
+                    PrcAvCurMth = 0;
+                    DiffAmtPrvMth = 0;
+                    DiffAmtNxtMth = 0;
+                    DiffPrcPrvMth = 0;
+                    DiffPrcNxtMth = 0;
                 }
             }
             catch (Exception ex)
