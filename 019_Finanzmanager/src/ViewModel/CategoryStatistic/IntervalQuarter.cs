@@ -132,6 +132,8 @@ namespace Finanzmanager.ViewModel.CategoryStatistic
             try
             {
                 Total = 0;
+                Maximum = 0;
+                DateOfMaxValue = default(DateTime);
                 TotalPreviousQuarter = 0;
                 TotalNextQuarter = 0;
                 DiffAmountNextQuarter = 0;
@@ -163,37 +165,30 @@ namespace Finanzmanager.ViewModel.CategoryStatistic
                         DateOfMaxValue = item.Date;
                     }
 
-                    // Only the month is compared, not the year, so bookings from other years that
-                    // fall in the same calendar months are counted too.
-                    if (item.Date.Month >= FirstMonthOfSelectedQuarter.Month && item.Date.Month <= LastMonthOfSelectedQuarter.Month)
+                    // The full date is compared, so only bookings of the selected quarter and its
+                    // direct neighbours are counted.
+                    if (item.Date >= FirstMonthOfSelectedQuarter && item.Date < FirstMonthOfSelectedQuarter.AddMonths(3))
                     {
                         TotalCurrentQuarter = TotalCurrentQuarter + item.AmountWithSign;
                     }
-                    else if (item.Date.Month >= FirstMonthOfSelectedQuarter.AddMonths(3).Month && item.Date.Month <= LastMonthOfSelectedQuarter.AddMonths(3).Month)
+                    else if (item.Date >= FirstMonthOfSelectedQuarter.AddMonths(3) && item.Date < FirstMonthOfSelectedQuarter.AddMonths(6))
                     {
                         TotalNextQuarter = TotalNextQuarter + item.AmountWithSign;
                     }
-                    else if (item.Date.Month >= FirstMonthOfSelectedQuarter.AddMonths(-3).Month && item.Date.Month <= LastMonthOfSelectedQuarter.AddMonths(-3).Month)
+                    else if (item.Date >= FirstMonthOfSelectedQuarter.AddMonths(-3) && item.Date < FirstMonthOfSelectedQuarter)
                     {
                         TotalPreviousQuarter = TotalPreviousQuarter + item.AmountWithSign;
                     }
                 }
 
-                // BookingCount includes skipped bookings, and it is checked here so an empty
+                // BookingCount leaves out skipped bookings, and it is checked here so an empty
                 // period gives zero instead of dividing by zero.
                 PerBooking = (BookingCount > 0 ? Math.Round(Total / BookingCount, 2) : 0);
-                // As in the monthly view, a positive difference means more revenue or less
-                // spending in the selected quarter, and an empty neighbouring quarter gives 0.
-                if (this.ValuesKind == Booking.Revenue)
-                {
-                    DiffAmountNextQuarter = TotalNextQuarter == 0 ? 0 : TotalCurrentQuarter - TotalNextQuarter;
-                    DiffAmountPrevoiusQuarter = TotalPreviousQuarter == 0 ? 0 : TotalCurrentQuarter - TotalPreviousQuarter;
-                }
-                else
-                {
-                    DiffAmountNextQuarter = TotalNextQuarter == 0 ? 0 : TotalNextQuarter - TotalCurrentQuarter;
-                    DiffAmountPrevoiusQuarter = TotalPreviousQuarter == 0 ? 0 : TotalPreviousQuarter - TotalCurrentQuarter;
-                }
+                // As in the monthly view, expenditures are summed with their negative sign, so a
+                // positive difference means more revenue or less spending in the selected quarter,
+                // and an empty neighbouring quarter gives 0.
+                DiffAmountNextQuarter = TotalNextQuarter == 0 ? 0 : TotalCurrentQuarter - TotalNextQuarter;
+                DiffAmountPrevoiusQuarter = TotalPreviousQuarter == 0 ? 0 : TotalCurrentQuarter - TotalPreviousQuarter;
             }
             catch (Exception) { }
         }
