@@ -98,7 +98,7 @@ namespace Finanzmanager.ViewModel.CategoryStatistic
     {
       get
       {
-        var t = Bookings
+        var t = Bookings.Where(b => SkippedBookings.ToList().Find(lSkippedBooking => lSkippedBooking.ID == b.ID) == null)
           .GroupBy(b => new { b.Date.Year, b.Date.Month }).OrderBy(g => g.Key.Year).ThenBy(g => g.Key.Month)
           .ToList();
 
@@ -128,9 +128,10 @@ namespace Finanzmanager.ViewModel.CategoryStatistic
     {
       try
       {
-        // Total is reset here, while Maximum and DateOfMaxValue are not, so repeated calls compare
-        // against the previous result.
+        // Total, Maximum and DateOfMaxValue are reset here, so repeated calls start from scratch.
         Total = decimal.Zero;
+        Maximum = decimal.Zero;
+        DateOfMaxValue = default(DateTime);
 
         // Ermittle Einnahme/Ausgabe-Buchungen
         Finanzmanager.CustomTypes.List<Booking> lBookingList = new Finanzmanager.CustomTypes.List<Booking>(false, ",");
@@ -172,7 +173,7 @@ namespace Finanzmanager.ViewModel.CategoryStatistic
           // MonthlyAverage divides by calendar months in the range, while AverageMonthlyBookings
           // divides by months that contain bookings. For 1200 over 4 range months, 3 of which have
           // bookings, the results are 300 and 400.
-          MonthlyAverage = (decimal)Math.Round(Convert.ToDouble(Total) / ConsideredMonths, 2);
+          MonthlyAverage = (decimal)Math.Round(Convert.ToDouble(Total) / Math.Max(1d, ConsideredMonths), 2);
           AverageMonthlyBookings = (decimal)Math.Round(Convert.ToDouble(Total) / BookingMonthsCount, 2);
         }
       }
@@ -325,6 +326,8 @@ namespace Finanzmanager.ViewModel.CategoryStatistic
       try
       {
         Total = decimal.Zero;
+        Maximum = decimal.Zero;
+        DateOfMaxValue = default(DateTime);
         TotalNextYear = decimal.Zero;
         TotalCurrentYear = decimal.Zero;
         TotalPreviousYear = decimal.Zero;
