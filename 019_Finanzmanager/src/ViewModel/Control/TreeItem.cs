@@ -880,7 +880,7 @@ namespace Finanzmanager.ViewModel.Control
                                     // any other object is searched through FindByInPropertyObject.
                                     // In both cases the node returned is the one that holds the
                                     // property, not the nested object.
-                                    if (PropertyToSearchIn.GetType().Equals(typeof(TreeItem)))
+                                    if (PropertyToSearchIn != null && PropertyToSearchIn.GetType().Equals(typeof(TreeItem)))
                                     {
 
                                         if (CurrentPropertyPath.ToLower() == InitialPropertyPath.ToLower())
@@ -894,7 +894,11 @@ namespace Finanzmanager.ViewModel.Control
 
 
                                         if (TFM07Historie != null) { continue; }
-                                        TFM07Historie = ObjectSearchIn.FindByInPropertyTreeItem(PropertyName.Split('.').Last(), Value, (TreeItem)PropertyToSearchIn, Path, InitialPropertyPath);
+                                        if (FindByInPropertyObject(PropertyName.Substring(PropertyName.IndexOf('.') + 1), Value, PropertyToSearchIn, Path, InitialPropertyPath))
+                                        {
+                                            TFM07Historie = ObjectSearchIn;
+                                            break;
+                                        }
                                         if (TFM07Historie != null) { break; }
                                     }
                                     else
@@ -1017,6 +1021,8 @@ namespace Finanzmanager.ViewModel.Control
 
         private bool CompareValue(object Value1, object Value2, int MaxLevel, int CurrLevel = 0)
         {
+
+            if (Value1 == null) { return Value2 == null; }
 
             // Numbers compare by their double value, so 1 (int) and 1.0 (decimal) are equal.
             if (Common.IsNumeric(Value1) && Common.IsNumeric(Value2))
