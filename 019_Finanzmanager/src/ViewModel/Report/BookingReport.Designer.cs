@@ -937,7 +937,7 @@ namespace Finanzmanager.ViewModel.Report {
             // CalculatedFieldMonthYear
             // 
             this.CalculatedFieldMonthYear.DataMember = "Booking";
-            this.CalculatedFieldMonthYear.Expression = "GetMonth([Date])";
+            this.CalculatedFieldMonthYear.Expression = "GetYear([Date]) * 100 + GetMonth([Date])";
             this.CalculatedFieldMonthYear.Name = "CalculatedFieldMonthYear";
             // 
             // BookingReportDateColumnIsVisible
