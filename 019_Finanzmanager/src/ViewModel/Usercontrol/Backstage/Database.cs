@@ -293,10 +293,10 @@ namespace Finanzmanager.ViewModel.Usercontrol.Backstage
                     }
                     break;
                 case "BtnCreateBackup":
-                    // The DatabaseFile is disposed when this block ends, while the backup task
-                    // started below may still be running on it.
-                    using (var DatabaseFile = Resolve<DatabaseFile>())
+                    // The DatabaseFile is disposed by the backup task started below once the
+                    // backup has run.
                     {
+                        var DatabaseFile = Resolve<DatabaseFile>();
                         var BackupBusyIndicator = new BusyIndicator(Application.Current.MainWindow) { BusyIndicatorText = lng.GetValue("Application", "CreatingBackup", "Backup is being created ...") };
                         BackupBusyIndicator.Show();
                         // The backup events may fire on the worker thread, so closing the
@@ -308,7 +308,14 @@ namespace Finanzmanager.ViewModel.Usercontrol.Backstage
                             // A short delay before starting the backup, giving the busy indicator
                             // time to appear.
                             System.Threading.Thread.Sleep(300);
-                            DatabaseFile.CreateBackup(true);
+                            try
+                            {
+                                DatabaseFile.CreateBackup(true);
+                            }
+                            finally
+                            {
+                                DatabaseFile.Dispose();
+                            }
                         });
                     }
                     break;
