@@ -1179,7 +1179,6 @@ namespace Finanzmanager.ViewModel.Usercontrol.Workspace
             // Selection is kept as bookings rather than rows, because rows may be removed or
             // reordered below. It is matched again by ID afterwards.
             List<Booking> BackupSelection = new List<Booking>(SelectedBookings.Select(lBookingDataRow => lBookingDataRow.Booking).ToList());
-            int CountBefore = ShownBookings.Count;
 
             // For each booking in the target order, an existing row is moved to the target index
             // or a new row is inserted there. Updating the rows in place, instead of replacing the
@@ -1264,12 +1263,9 @@ namespace Finanzmanager.ViewModel.Usercontrol.Workspace
                                         });
             }
 
-            // The summary is recalculated only when the row count is unchanged. When rows were
-            // added or removed, GridSummaryItem keeps its previous value.
-            if (CountBefore == ShownBookings.Count)
-            {
-                GridSummaryItem = CalculateGridSummary(ShownBookings.Select(lBookingDataRow => lBookingDataRow.Booking).ToList(), !IsInSearch);
-            }
+            // The summary is recalculated after every refresh, whether or not rows were added or
+            // removed.
+            GridSummaryItem = CalculateGridSummary(ShownBookings.Select(lBookingDataRow => lBookingDataRow.Booking).ToList(), !IsInSearch);
 
             // Verify highlighted bookings against highlighted bookings list and cleanup if needed.
             VerifyHighlightState(null, ShownBookings.ToList());
@@ -1296,9 +1292,8 @@ namespace Finanzmanager.ViewModel.Usercontrol.Workspace
 
             if (ProgramInfo.SelectedMonth == 12)
             {
-                // From December only the year goes up; the month value stays at 12. Going from
-                // December to January of the next year is not done here.
-                ProgramInfo.SelectedYear = (Convert.ToInt32(ProgramInfo.SelectedYear) + 1).ToString();
+                // From December the year goes up and the month moves to January.
+                ProgramInfo.ChangeYearAndMonth(Convert.ToInt32(ProgramInfo.SelectedYear) + 1, 1);
             }
             else
             {
@@ -1319,8 +1314,8 @@ namespace Finanzmanager.ViewModel.Usercontrol.Workspace
 
             if (ProgramInfo.SelectedMonth == 1)
             {
-                // From January only the year goes down; the month value stays at 1.
-                ProgramInfo.SelectedYear = (Convert.ToInt32(ProgramInfo.SelectedYear) - 1).ToString();
+                // From January the year goes down and the month moves to December.
+                ProgramInfo.ChangeYearAndMonth(Convert.ToInt32(ProgramInfo.SelectedYear) - 1, 12);
             }
             else
             {
