@@ -45,6 +45,7 @@ namespace Finanzmanager.ViewModel.Usercontrol.Workspace
             Chart.ToolTips.Add(new Visifire.Charts.ToolTip() { Style = (Style)VisifireResources["ToolTipStyle"] });
             #endregion
             var chartvalues = new List<ChartValue>();
+            bool revenueSliceShown = true, expenditureSliceShown = true;
             #region set  chart values
             foreach (var key in ChartValues.Keys)
             {
@@ -133,9 +134,11 @@ namespace Finanzmanager.ViewModel.Usercontrol.Workspace
                                 iC2.YValue = iC2.Y2Value;
                             }
 
-                            // If either side has no positive value, a null element is left in the
+                            // If either side has no positive value, that side is left out of the
                             // list.
-                            chartvalues = new List<ChartValue>() { iC1, iC2 };
+                            revenueSliceShown = iC1 != null;
+                            expenditureSliceShown = iC2 != null;
+                            chartvalues = new List<ChartValue>() { iC1, iC2 }.Where(lChartValue => lChartValue != null).ToList();
 
                             break;
                         case VT_REVENUE:
@@ -167,11 +170,11 @@ namespace Finanzmanager.ViewModel.Usercontrol.Workspace
                 // above.
                 var customcolorset = new ColorSet();
                 customcolorset.Id = "CustomColorSet";
-                if (SelectedYAxisValueType == VT_REVENUE || SelectedYAxisValueType == "Revenue/Expenditure")
+                if (SelectedYAxisValueType == VT_REVENUE || (SelectedYAxisValueType == "Revenue/Expenditure" && revenueSliceShown))
                 {
                     customcolorset.Brushes.Add(new SolidColorBrush() { Color = HexCodeToColor.FromHTML("#269C26") });
                 }
-                if (SelectedYAxisValueType == VT_EXPENDITURE || SelectedYAxisValueType == "Revenue/Expenditure")
+                if (SelectedYAxisValueType == VT_EXPENDITURE || (SelectedYAxisValueType == "Revenue/Expenditure" && expenditureSliceShown))
                 {
                     customcolorset.Brushes.Add(new SolidColorBrush() { Color = Colors.IndianRed });
                 }
