@@ -199,7 +199,7 @@ namespace Finanzmanager.ViewModel.Usercontrol.Workspace
             lock (ValueBaseBookings)
             {
                 // Retries the whole update after a short pause when an exception is raised, and
-                // rethrows once the retry count passes Max.
+                // rethrows once the retry count reaches Max.
                 for (int i = 0, Max = 2; i < Max;)
                 {
                     try
@@ -226,7 +226,7 @@ namespace Finanzmanager.ViewModel.Usercontrol.Workspace
                     }
                     catch (Exception)
                     {
-                        if (++i > Max) throw;
+                        if (++i >= Max) throw;
 
                         Thread.Sleep(240);
                     }
