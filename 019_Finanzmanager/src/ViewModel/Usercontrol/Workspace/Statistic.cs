@@ -514,17 +514,20 @@ namespace Finanzmanager.ViewModel.Usercontrol.Workspace
         /// <param name="JobParam">Übergabeparameter: Hinzugehörige Parameter</param>
         private void ExecuteWorker(EWorkerJob Job, List<EWorkerJobParam> JobParam = null)
         {
-            // While a calculation is running, a call from the UI thread is only queued instead of
-            // started. Calls from other threads, or when nothing is running, start a task
+            // While a calculation is running, a call from any thread is only queued instead of
+            // started. When nothing is running, the busy flag is claimed and a task starts
             // immediately.
-            if (Application.Current.Dispatcher.CheckAccess() && _CalculatingInProgress)
+            bool queued;
+            lock (JobQueue)
             {
-                lock (JobQueue)
+                queued = _CalculatingInProgress;
+                if (queued)
                 {
                     JobQueue.Add(delegate { WorkerDoWork(Job, JobParam); });
                 }
+                _CalculatingInProgress = true;
             }
-            else
+            if (!queued)
             {
                 // Only the immediate path replaces a null parameter list; a queued job keeps null,
                 // which WorkerDoWork handles through its own null check.
@@ -545,12 +548,12 @@ namespace Finanzmanager.ViewModel.Usercontrol.Workspace
             // Runs the whole job chain on a thread-pool task, so every step inside, including the
             // chart creation calls, runs off the UI thread; only the title update in DrawChart and
             // the queued follow-up job are marshalled back through the dispatcher.
+            bool released = false;
             Task.Factory.StartNew(delegate
             {
                 try
                 {
-                    // Set inside the task, so a UI call made right after starting a task, before
-                    // this line runs, can still start a second task at the same time.
+                    // Already set before the task starts; it stays set while the chain runs.
                     _CalculatingInProgress = true;
                     // Without loaded bookings, any request at or below BookingBasis is moved up to
                     // BookingBasis, so the bookings are loaded before calculation and drawing.
@@ -616,16 +619,23 @@ namespace Finanzmanager.ViewModel.Usercontrol.Workspace
                 }
                 finally
                 {
-                    // Resets the busy flag on every exit path, including the early return when
-                    // newer work is queued and the error path.
-                    _CalculatingInProgress = false;
+                    // Resets the busy flag on every exit path when no newer work is queued;
+                    // otherwise the flag stays set until the continuation starts the queued job.
+                    lock (JobQueue)
+                    {
+                        if (JobQueue.Count == 0)
+                        {
+                            _CalculatingInProgress = false;
+                            released = true;
+                        }
+                    }
                 }
             }).ContinueWith(delegate(Task o)
             {
                 // Runs after the task ends, including after an early return or an exception. Only
                 // the last queued request is kept and the others are discarded, so the newest
                 // settings win.
-                if (JobQueue.Count > 0)
+                if (!released && JobQueue.Count > 0)
                 {
                     lock (JobQueue)
                     {
