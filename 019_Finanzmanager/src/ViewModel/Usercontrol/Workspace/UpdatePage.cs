@@ -128,7 +128,11 @@ namespace Finanzmanager.ViewModel.Usercontrol.Workspace {
                         UseShellExecute = true,
                         FileName = TemporaryDownloadFile
                     };
-                    proc.Start();
+                    try {
+                        proc.Start();
+                    } catch (Exception) {
+                        break;
+                    }
 
                     (Application.Current as App).Shutdown();
                     break;
