@@ -72,6 +72,7 @@ namespace Finanzmanager.ViewModel.Usercontrol.Workspace
         private decimal _TotalExpenditure;
         private object _BarChart;
         private int PreventCalculationCounter { get; set; }
+        private bool _CalculationQueued;
         private double _TrendlineThickness = 1;
         private string _RangeNotice = string.Empty;
 
@@ -129,7 +130,7 @@ namespace Finanzmanager.ViewModel.Usercontrol.Workspace
             {
                 _SDate = value;
                 OnPropertyChanged(nameof(SDate));
-                if (PreventCalculationCounter == 0) CalculateBalance();
+                CalculateBalance();
             }
         }
 
@@ -140,7 +141,7 @@ namespace Finanzmanager.ViewModel.Usercontrol.Workspace
             {
                 _EDate = value;
                 OnPropertyChanged(nameof(EDate));
-                if (PreventCalculationCounter == 0) CalculateBalance();
+                CalculateBalance();
             }
         }
 
@@ -328,7 +329,7 @@ namespace Finanzmanager.ViewModel.Usercontrol.Workspace
                         _SDate = new DateTime(Convert.ToInt32(ProgramInfo.SelectedYear), 1, 1);
                         OnPropertyChanged(nameof(SDate));
                         OnPropertyChanged(nameof(EDate));
-                        if (PreventCalculationCounter == 0) CalculateBalance();
+                        CalculateBalance();
                     }
                     break;
                 case nameof(ProgramInfo.CurrentUser):
@@ -372,12 +373,13 @@ namespace Finanzmanager.ViewModel.Usercontrol.Workspace
         /// </summary>
         private void CalculateBalance()
         {
-            if (PreventCalculationCounter > 0) return;
+            if (PreventCalculationCounter > 0) { _CalculationQueued = true; return; }
+            _CalculationQueued = false;
 
             // The counter doubles as a busy flag for the background pass: every SDate/EDate setter
-            // and user-selection change that arrives while it is above zero is dropped, not
-            // queued, so a change made during a running calculation only shows after the next
-            // trigger. The task decrements it only on the normal path; CalculateMonthValues
+            // and user-selection change that arrives while it is above zero is queued, and one
+            // recalculation runs when the current pass finishes. The counter is decremented only
+            // on the normal path; CalculateMonthValues
             // catches its own exceptions, but a throw elsewhere in the task leaves the counter
             // raised and blocks every later calculation.
             PreventCalculationCounter++;
@@ -413,8 +415,12 @@ namespace Finanzmanager.ViewModel.Usercontrol.Workspace
                 AmountRemaining = monthTotal.Remaining;
                 BarChartContext = barChartContext;
 
-                App.Current.Dispatcher.BeginInvoke(new Action(() => { CreateBarChart(); }));
-                PreventCalculationCounter--;
+                App.Current.Dispatcher.BeginInvoke(new Action(() =>
+                {
+                    PreventCalculationCounter--;
+                    CreateBarChart();
+                    if (_CalculationQueued) CalculateBalance();
+                }));
             });
         }
 
