@@ -114,6 +114,7 @@ namespace Finanzmanager.ViewModel.Window
                     SplitBookingEntries.ForEach(lObject => lObject.PropertyChanged += SplitBookingEntry_PropertyChanged);
                 }
                 OnPropertyChanged(nameof(SplitBookingEntries));
+                OnPropertyChanged(nameof(RemainingNotice));
             }
         }
 
