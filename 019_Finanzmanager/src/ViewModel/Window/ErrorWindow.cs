@@ -222,7 +222,10 @@ namespace Finanzmanager.ViewModel.Window
             using (XmlReader xmlReader = XDocument.CreateReader())
             {
                 XmlDocument xmlDocument = new XmlDocument();
-                xmlDocument.Load(xmlReader);
+                if (XDocument.Root != null)
+                {
+                    xmlDocument.Load(xmlReader);
+                }
                 result = xmlDocument;
             }
             return result;
