@@ -421,7 +421,7 @@ namespace Finanzmanager.ViewModel.Window
                                                 && Export4Users.Contains(lBooking.User.ID) 
                                                 && lBooking.Date.Date >= ExportFrom.Date 
                                                 && lBooking.Date.Date <= ExportUntil.Date 
-                                                && Categories.Find(lCategory => lCategory.ID == lBooking.Category.ID) != null 
+                                                && (lBooking.Category == null || Categories.Find(lCategory => lCategory.ID == lBooking.Category.ID) != null) 
                                                 select lBooking)
                 {
                     FilteredBookings.Add(lTmpBooking);
