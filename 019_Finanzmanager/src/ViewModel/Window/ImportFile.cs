@@ -1092,16 +1092,21 @@ namespace Finanzmanager.ViewModel.Window
                         return;
 
                     // Verwendungszweck vergleichen
-                    FoundCategories[Booking.Category.ID] += this.CompareSection(Booking.Purpose, ImportBooking.Purpose, PointsMultiVer);
+                    double Points = this.CompareSection(Booking.Purpose, ImportBooking.Purpose, PointsMultiVer);
 
                     // Betrag vergleichen
-                    FoundCategories[Booking.Category.ID] += this.CompareSection(Booking.Amount.ToString(), ImportBooking.Amount.ToString(), PointsMultiBet);
+                    Points += this.CompareSection(Booking.Amount.ToString(), ImportBooking.Amount.ToString(), PointsMultiBet);
 
                     // Notiz vergleichen
-                    FoundCategories[Booking.Category.ID] += this.CompareSection(Booking.Notice, ImportBooking.Notice, PointsMultiNot);
+                    Points += this.CompareSection(Booking.Notice, ImportBooking.Notice, PointsMultiNot);
 
                     // Datum vergleichen
-                    FoundCategories[Booking.Category.ID] += this.CompareSection(Booking.Date.ToString(), ImportBooking.Date.ToString(), PointsMultiNot);
+                    Points += this.CompareSection(Booking.Date.ToString(), ImportBooking.Date.ToString(), PointsMultiNot);
+
+                    lock (FoundCategories)
+                    {
+                        FoundCategories[Booking.Category.ID] += Points;
+                    }
                 }
                 catch { }
             });
