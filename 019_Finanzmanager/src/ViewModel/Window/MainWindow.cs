@@ -154,14 +154,15 @@ namespace Finanzmanager.ViewModel.Window
                     return;
                 }
                 
-                // The old workspace loses focus and is disposed before the new one is assigned;
+                // The old workspace loses focus and, unless it is the update page, is disposed before the new one is assigned;
                 // after this block the field is null, so the second dispose check below never
                 // finds anything to dispose.
                 if (ActiveWorkspace != null) {
                     // Letzte Aktive Workspace deaktivieren
                     _ActiveWorkspace.HasFocus = false;
                     // Ansonsten wird die alte View beim neuen aufruf wiederverwendet.
-                    _ActiveWorkspace.Dispose();
+                    if (_ActiveWorkspace != UpdatePage)
+                        _ActiveWorkspace.Dispose();
                     _ActiveWorkspace = null;
                 }
 
