@@ -488,9 +488,9 @@ namespace Finanzmanager.ViewModel.Window
                         Categories = Main.AccountCategory.GetAll();
                         Accounts = Main.Account.GetAll();
 
-                        // If the edited account no longer has a category after the reload, the
-                        // selection is cleared.
-                        if (SelectedAccount != null && SelectedAccount.Category == null)
+                        // If the edited account has no category, or its category is no longer
+                        // among the reloaded categories, the selection is cleared.
+                        if (SelectedAccount != null && (SelectedAccount.Category == null || !Categories.Exists(lCategory => lCategory.ID == SelectedAccount.Category.ID)))
                             SelectedAccount = null;
                     }
                 }
@@ -867,13 +867,13 @@ namespace Finanzmanager.ViewModel.Window
                                 if (Prompt.GetDialogResult == WindowResults.Apply)
                                 {
                                     // The entered password is checked by decrypting the stored
-                                    // value with it. An empty result is treated as a wrong
-                                    // password. Any non-empty result is taken as the master
-                                    // password for all later encryption and decryption in this
-                                    // view.
+                                    // value with it. An empty result, or one that differs from the
+                                    // entered password, is treated as a wrong password. A matching
+                                    // result is taken as the master password for all later
+                                    // encryption and decryption in this view.
                                     MasterPasswort = IUContainer.Resolve<IAES>().ConvertAESToString(DatabaseInfo.Database.MasterPW_Accounts, Prompt.Password);
 
-                                    if (string.IsNullOrEmpty(MasterPasswort))
+                                    if (string.IsNullOrEmpty(MasterPasswort) || MasterPasswort != Prompt.Password)
                                     {
                                         App.ShowMsgBox(lng.GetValue("Global", "TypedPwFalse", "Das eingegebene Passwort war nicht korrekt."), MessageBoxButton.OK, MessageBoxImage.Exclamation);
                                         CountTry++;
