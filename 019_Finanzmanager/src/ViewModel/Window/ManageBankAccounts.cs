@@ -147,7 +147,10 @@ namespace Finanzmanager.ViewModel.Window
 
                 if (BankAccount.ID > 0)
                 {
-                    Update(BankAccount);
+                    if (!Update(BankAccount))
+                    {
+                        throw new Exception("Speichern lieferte nicht True!");
+                    }
                 }
                 else
                 {
