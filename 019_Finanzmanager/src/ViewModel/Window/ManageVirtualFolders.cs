@@ -197,13 +197,23 @@ namespace Finanzmanager.ViewModel.Window
 
                     using (var main = IUContainer.Resolve<Main>())
                     {
+                        bool LocalMappingChanged = SelectedVirtualFolder.IsPropertyChanged(nameof(SelectedVirtualFolder.LocalMapping));
+
+                        // ID <= 0 marks a folder that has never been saved, so it is inserted. Any
+                        // other folder is updated. If this fails, the tree is left as it was.
+                        if (!(SelectedVirtualFolder.ID <= 0 ? main.VirtualFolders.Insert(SelectedVirtualFolder) : main.VirtualFolders.Update(SelectedVirtualFolder)))
+                        {
+                            App.ShowMsgBox(lng.GetValue("Global", "SaveValuesError", "Leider ist beim Speichern ein Fehler aufgetreten."), MessageBoxButton.OK, MessageBoxImage.Warning);
+                            break;
+                        }
+
                         // Für die Aktualisierung auf dem Client
-                        if (SelectedVirtualFolder.IsPropertyChanged(nameof(SelectedVirtualFolder.LocalMapping)))
+                        if (LocalMappingChanged)
                         {
                             if (!string.IsNullOrEmpty(SelectedVirtualFolder.LocalMapping))
                             {
-                                // For a new folder, this runs before Insert, so the mapping is
-                                // written under the ID the folder has before it is saved.
+                                // For a new folder, this runs after Insert, so the mapping is
+                                // written under the ID the folder gets when it is saved.
                                 if (!IUContainer.Resolve<MetaDatabase>().UpdateLocalVirtualFolderMapping(SelectedVirtualFolder.ID, SelectedVirtualFolder.LocalMapping))
                                     App.ShowMsgBox(lng.GetValue("ManageVirtualFolders", "ErrorWritingLocalMapping", "Die lokale Zuordnung konnte nicht gespeichert werden."), MessageBoxButton.OK, MessageBoxImage.Warning);
                             }
@@ -212,14 +222,6 @@ namespace Finanzmanager.ViewModel.Window
                                 if (!IUContainer.Resolve<MetaDatabase>().DeleteLocalVirtualFolderMapping(SelectedVirtualFolder.ID))
                                     App.ShowMsgBox(lng.GetValue("ManageVirtualFolders", "ErrorDeletingLocalMapping", "Die lokale Zuordnung konnte nicht gelöscht werden."), MessageBoxButton.OK, MessageBoxImage.Warning);
                             }
-                        }
-
-                        // ID <= 0 marks a folder that has never been saved, so it is inserted. Any
-                        // other folder is updated. If this fails, the tree is left as it was.
-                        if (!(SelectedVirtualFolder.ID <= 0 ? main.VirtualFolders.Insert(SelectedVirtualFolder) : main.VirtualFolders.Update(SelectedVirtualFolder)))
-                        {
-                            App.ShowMsgBox(lng.GetValue("Global", "SaveValuesError", "Leider ist beim Speichern ein Fehler aufgetreten."), MessageBoxButton.OK, MessageBoxImage.Warning);
-                            break;
                         }
 
                         // The node is looked up by UniqueKey, so a folder that is already in the
