@@ -540,7 +540,7 @@ namespace Finanzmanager.ViewModel.Window
 
                                             // Line and bar charts are independent, so both can be
                                             // produced for the same option.
-                                            if (UseLineChart)
+                                            if (UseLineChart && lBookings.Count > 0)
                                             {
                                                 var lTitle = $"{lng.GetValue("Global", "LabelExpenditure", "")} ({lng.GetValue("Report", "TrvLineChart", "")})";
                                                 var lSubTitle = lng.GetValue("Global", "LabelExpenditure", "Ausgaben");
@@ -590,7 +590,7 @@ namespace Finanzmanager.ViewModel.Window
                                         {
                                             var lBookings = BookingsOfYear.FindAll(lBooking => lBooking.AmountWithSign > decimal.Zero);
 
-                                            if (UseLineChart)
+                                            if (UseLineChart && lBookings.Count > 0)
                                             {
                                                 var lTitle = $"{lng.GetValue("Global", "LabelRevenue", "")} ({lng.GetValue("Report", "TrvLineChart", "")})";
                                                 var lSubTitle = lng.GetValue("Global", "LabelRevenue", "");
@@ -1278,7 +1278,7 @@ namespace Finanzmanager.ViewModel.Window
             {
                 // For January the balance is compared with December of the previous year. If no
                 // row is found, or anything fails, the result is 0.
-                var lBankAccountBalance = ProgramInfo.BankAccountBalances.Find(lBankAccountBalance => Month != 1 ? BankAccountBalance.BankAccountID == lBankAccountBalance.BankAccountID && lBankAccountBalance.Month == Month && lBankAccountBalance.Year == Convert.ToInt32(Year) :
+                var lBankAccountBalance = ProgramInfo.BankAccountBalances.Find(lBankAccountBalance => Month != 1 ? BankAccountBalance.BankAccountID == lBankAccountBalance.BankAccountID && lBankAccountBalance.Month == Month - 1 && lBankAccountBalance.Year == Convert.ToInt32(Year) :
                                                                                                                    BankAccountBalance.BankAccountID == lBankAccountBalance.BankAccountID && lBankAccountBalance.Month == 12 && lBankAccountBalance.Year == Convert.ToInt32(Year) - 1);
 
                 if (lBankAccountBalance == null) { return 0d; }
