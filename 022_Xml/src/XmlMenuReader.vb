@@ -13,7 +13,7 @@ Public Class XmlMenuReader
         Try
             ' FileMode.Open requires the file to exist. The stream is closed once reading
             ' finishes, even on error.
-            Using fstream As Stream = New FileStream(XmlFile, FileMode.Open)
+            Using fstream As Stream = New FileStream(XmlFile, FileMode.Open, FileAccess.Read)
                 Return ReadStructurOfXml(fstream)
             End Using
         Catch ex As Exception

@@ -347,7 +347,7 @@ Public Class CSVConfigurator
 
     Private Sub ReadFile()
         Try
-            Dim FileStream As New FileStream(_FilePath, FileMode.Open)
+            Dim FileStream As New FileStream(_FilePath, FileMode.Open, FileAccess.Read)
             ' ASCIIEncoding decodes every byte above 127 as "?", so umlauts in text columns arrive
             ' as "?".
             Dim ASCIIEncode As New ASCIIEncoding

@@ -777,7 +777,7 @@ namespace Finanzmanager.Import.Rule.ViewModel {
 				if (!File.Exists(tRulesFile))
 					return;
 
-				FileStream tFS = new FileStream(tRulesFile, FileMode.Open);
+				FileStream tFS = new FileStream(tRulesFile, FileMode.Open, FileAccess.Read);
 				BinaryFormatter tBF = new BinaryFormatter();
 				tBF.Binder = new RulesBinder();
 				MainWindow tData = (MainWindow)tBF.Deserialize(tFS);
