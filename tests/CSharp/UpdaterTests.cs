@@ -81,6 +81,19 @@ namespace Finanzmanager.Tests
             Assert.Equal(new DateTime(2019, 3, 5), Convert.ToDateTime(lBooking["Date"]));
         }
 
+        // As left by a 6.5.0 step that had moved the document content when a later part of it failed.
+        [Fact]
+        public void UpdatesAgainWhenTheDocumentContentWasMovedBefore()
+        {
+            string lPath = NewDatabase("6.4.0.0", out string lConnection);
+            var lTables = new Finanzmanager.Database.Table();
+            Assert.True(lTables.DeleteColumn(lConnection, new Table { Name = "Documents", Columns = new List<TableColumn> { new TableColumn { Name = "Content" } } }));
+
+            Assert.True(new Finanzmanager.DSU.Updater().CheckDatabase(new Version(6, 7, 0, 0), lPath, "", lConnection));
+
+            Assert.Equal(new Version(6, 7, 0, 0), new Finanzmanager.Database.Database().GetDatabaseInfos("", lPath).Version);
+        }
+
         [Fact]
         public void RefusesDatabaseOlderThan64()
         {
