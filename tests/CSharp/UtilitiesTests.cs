@@ -42,6 +42,21 @@ namespace Finanzmanager.Tests
             }
         }
 
+        // Another running instance holds the lock file with its own id.
+        [Fact]
+        public void ProviderWritesOnlyWhenNoOtherInstanceHoldsTheLock()
+        {
+            string lFile = NewFile(".db");
+            File.WriteAllText(lFile + ".lck", Guid.NewGuid() + Environment.NewLine);
+            using (Provider lProvider = new Provider(lFile))
+            {
+                Assert.ThrowsAny<Exception>(() => lProvider.Insert(key: Journal, dataType: "booking", meta: new { id = 1 }, writeAction: Provider.EWriteAction.APPEND, persistent: true));
+                Assert.False(File.Exists(lFile));
+                File.Delete(lFile + ".lck");
+            }
+            Assert.True(File.Exists(lFile));
+        }
+
         [Fact]
         public void WhereFiltersWithComparisonsAndGroups()
         {
