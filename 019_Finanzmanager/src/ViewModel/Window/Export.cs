@@ -429,7 +429,7 @@ namespace Finanzmanager.ViewModel.Window
 
                 if (ExportGrouping == EGrouping.Month)
                 {
-                    FileStream LolFile = null;
+                    FileStream CsvFile = null;
                     StreamWriter CsvExport = null;
                     // Bookings are sorted by date before grouping, so rows stay in date order
                     // within each year. Groups appear in the order their first booking occurs.
@@ -457,11 +457,11 @@ namespace Finanzmanager.ViewModel.Window
                     {
                         // The file is only created when at least one group exists. An empty result
                         // therefore leaves no file, and nothing is opened afterwards.
-                        if (LolFile == null)
+                        if (CsvFile == null)
                         {
                             // CreateNew throws if the file exists, which is why any chosen file is
                             // deleted before the worker starts.
-                            LolFile = new FileStream(ExportFile, FileMode.CreateNew, FileAccess.ReadWrite, FileShare.Read);
+                            CsvFile = new FileStream(ExportFile, FileMode.CreateNew, FileAccess.ReadWrite, FileShare.Read);
                         }
 
                         if (CsvExport == null)
@@ -469,7 +469,7 @@ namespace Finanzmanager.ViewModel.Window
                             // Encoding.Default is the system ANSI code page on .NET Framework,
                             // which spreadsheet programs on the same machine read without an
                             // import dialog.
-                            CsvExport = new StreamWriter(LolFile, Encoding.Default);
+                            CsvExport = new StreamWriter(CsvFile, Encoding.Default);
                         }
 
                         foreach (Booking lBooking in lGroup.Group)
@@ -479,19 +479,19 @@ namespace Finanzmanager.ViewModel.Window
                         CsvExport.Flush();
                     }
 
-                    if (LolFile != null)
+                    if (CsvFile != null)
                     {
-                        LolFile.Flush();
+                        CsvFile.Flush();
                     }
 
-                    if (LolFile != null)
+                    if (CsvFile != null)
                     {
-                        LolFile.Close();
+                        CsvFile.Close();
                     }
                 }
                 else
                 {
-                    FileStream LolFile = null;
+                    FileStream CsvFile = null;
                     StreamWriter CsvExport = null;
                     // Grouping uses the Category object itself, so two bookings fall into the same
                     // group only if they hold the same instance. Rows inside each group keep date
@@ -518,14 +518,14 @@ namespace Finanzmanager.ViewModel.Window
                                                    Group = gr.Group
                                                })
                     {
-                        if (LolFile == null)
+                        if (CsvFile == null)
                         {
-                            LolFile = new FileStream(ExportFile, FileMode.CreateNew, FileAccess.ReadWrite, FileShare.Read);
+                            CsvFile = new FileStream(ExportFile, FileMode.CreateNew, FileAccess.ReadWrite, FileShare.Read);
                         }
 
                         if (CsvExport == null)
                         {
-                            CsvExport = new StreamWriter(LolFile, Encoding.Default);
+                            CsvExport = new StreamWriter(CsvFile, Encoding.Default);
                         }
 
                         foreach (Booking lBooking in lGroup.Group)
@@ -535,14 +535,14 @@ namespace Finanzmanager.ViewModel.Window
                         CsvExport.Flush();
                     }
 
-                    if (LolFile != null)
+                    if (CsvFile != null)
                     {
-                        LolFile.Flush();
+                        CsvFile.Flush();
                     }
 
-                    if (LolFile != null)
+                    if (CsvFile != null)
                     {
-                        LolFile.Close();
+                        CsvFile.Close();
                     }
                 }
 
