@@ -838,7 +838,7 @@ namespace Finanzmanager.ViewModel.Control
             // Nested objects are compared for equality down to three property levels.
             const int MAXINNERLEVEL = 3;
 
-            TreeItem TFM07Historie = null;
+            TreeItem FoundItem = null;
 
             if (ObjectSearchIn == null) { ObjectSearchIn = this; }
             if (String.IsNullOrEmpty(InitialPropertyPath)) { InitialPropertyPath = PropertyName; }
@@ -854,11 +854,11 @@ namespace Finanzmanager.ViewModel.Control
                 {
                     if (CompareValue(PropertyToFindInfo.GetValue(ObjectSearchIn, null), Value, MAXINNERLEVEL))
                     {
-                        TFM07Historie = ObjectSearchIn;
+                        FoundItem = ObjectSearchIn;
                     }
                 }
 
-                if (TFM07Historie == null)
+                if (FoundItem == null)
                 {
                     // If the name is a dotted path, the first segment is matched
                     // case-insensitively and followed only while the path built so far is a prefix
@@ -887,19 +887,19 @@ namespace Finanzmanager.ViewModel.Control
                                         {
                                             if (CompareValue(PropertyToSearchInInfo.GetValue(ObjectSearchIn, null), Value, MAXINNERLEVEL))
                                             {
-                                                TFM07Historie = ObjectSearchIn;
+                                                FoundItem = ObjectSearchIn;
                                                 break;
                                             }
                                         }
 
 
-                                        if (TFM07Historie != null) { continue; }
+                                        if (FoundItem != null) { continue; }
                                         if (FindByInPropertyObject(PropertyName.Substring(PropertyName.IndexOf('.') + 1), Value, PropertyToSearchIn, Path, InitialPropertyPath))
                                         {
-                                            TFM07Historie = ObjectSearchIn;
+                                            FoundItem = ObjectSearchIn;
                                             break;
                                         }
-                                        if (TFM07Historie != null) { break; }
+                                        if (FoundItem != null) { break; }
                                     }
                                     else
                                     {
@@ -907,15 +907,15 @@ namespace Finanzmanager.ViewModel.Control
                                         {
                                             if (CompareValue(PropertyToSearchInInfo.GetValue(ObjectSearchIn, null), Value, MAXINNERLEVEL))
                                             {
-                                                TFM07Historie = ObjectSearchIn;
+                                                FoundItem = ObjectSearchIn;
                                                 break;
                                             }
                                         }
-                                        if (TFM07Historie == null)
+                                        if (FoundItem == null)
                                         {
                                             if (FindByInPropertyObject(PropertyName.Split('.').Last(), Value, PropertyToSearchIn, Path, InitialPropertyPath))
                                             {
-                                                TFM07Historie = ObjectSearchIn;
+                                                FoundItem = ObjectSearchIn;
                                                 break;
                                             }
                                         }
@@ -929,13 +929,13 @@ namespace Finanzmanager.ViewModel.Control
                 }
 
                 //Die in der Node-Struktur untergeordneten Nodes auch nach Informationen durchsuchen. 
-                if ((TFM07Historie == null) && ObjectSearchIn.Children.Count > 0)
+                if ((FoundItem == null) && ObjectSearchIn.Children.Count > 0)
                 {
                     foreach (TreeItem Item in ObjectSearchIn.Children)
                     {
-                        TFM07Historie = ObjectSearchIn.FindByInPropertyTreeItem(PropertyName, Value, Item, CurrentPropertyPath = "", InitialPropertyPath = "");
+                        FoundItem = ObjectSearchIn.FindByInPropertyTreeItem(PropertyName, Value, Item, CurrentPropertyPath = "", InitialPropertyPath = "");
 
-                        if (TFM07Historie != null)
+                        if (FoundItem != null)
                         {
                             break;
                         }
@@ -948,7 +948,7 @@ namespace Finanzmanager.ViewModel.Control
                 throw new Exception(String.Format("Beim Durchsuchen der Properties ist ein Fehler aufgetreten.{0}{1}", Environment.NewLine, ex.Message), ex);
             }
 
-            return TFM07Historie;
+            return FoundItem;
         }
 
         private bool FindByInPropertyObject(string PropertyName, object Value, object ObjectSearchIn, string CurrentPropertyPath, string InitialPropertyPath)
@@ -997,8 +997,8 @@ namespace Finanzmanager.ViewModel.Control
                                 {
                                     object PropertyToSearchIn = PropertyToSearchInInfo.GetValue(ObjectSearchIn, null);
 
-                                    bool TFM07Historie = FindByInPropertyObject(PropertyName.Split('.').Last(), Value, PropertyToSearchIn, Path, InitialPropertyPath);
-                                    if (TFM07Historie)
+                                    bool Found = FindByInPropertyObject(PropertyName.Split('.').Last(), Value, PropertyToSearchIn, Path, InitialPropertyPath);
+                                    if (Found)
                                     {
                                         return true;
                                     }
