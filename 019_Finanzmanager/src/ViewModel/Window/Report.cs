@@ -641,33 +641,33 @@ namespace Finanzmanager.ViewModel.Window
                         // merged document.
                         if (ReportsForPreview.Count > 0)
                         {
-                            DevExpress.XtraReports.UI.XtraReport Dummy = null;
+                            DevExpress.XtraReports.UI.XtraReport MergedReport = null;
 
                             foreach (var lReport in ReportsForPreview)
                             {
-                                if (Dummy == null)
+                                if (MergedReport == null)
                                 {
-                                    Dummy = lReport;
-                                    Dummy.CreateDocument();
+                                    MergedReport = lReport;
+                                    MergedReport.CreateDocument();
                                 }
-                                else if (Dummy != null)
+                                else if (MergedReport != null)
                                 {
                                     lReport.CreateDocument();
-                                    Dummy.Pages.AddRange(lReport.Pages);
-                                    Dummy.PrintingSystem.ContinuousPageNumbering = true;
+                                    MergedReport.Pages.AddRange(lReport.Pages);
+                                    MergedReport.PrintingSystem.ContinuousPageNumbering = true;
                                 }
                             }
 
                             // A change to page settings forces portrait and regenerates the
                             // document from the first report only.
-                            Dummy.PrintingSystem.PageSettingsChanged += (object o, EventArgs ev) =>
+                            MergedReport.PrintingSystem.PageSettingsChanged += (object o, EventArgs ev) =>
                             {
-                                Dummy.PrintingSystem.PageSettings.Landscape = false;
-                                Dummy.CreateDocument();
+                                MergedReport.PrintingSystem.PageSettings.Landscape = false;
+                                MergedReport.CreateDocument();
                             };
 
                             // Result is read in BGW_RunWorkerCompleted, which opens the preview.
-                            if (Dummy != null) { e.Result = Dummy; }
+                            if (MergedReport != null) { e.Result = MergedReport; }
                         }
                     }
                     else
