@@ -1,5 +1,5 @@
 // Stand-in for the COM libraries "Microsoft ADO Ext. for DDL and Security" (ADOX.Catalog) and
-// "Microsoft Jet and Replication Objects" (JRO.JetEngine) that 013_Database creates with New.
+// "Microsoft Jet and Replication Objects" (JRO.JetEngine) that Database creates with New.
 // Each class hands its call on to the registered COM engine of the same ProgId, late bound. Where
 // none is registered (no COM, no Jet), it fails like the interop class does on such a machine:
 // with a COMException "class not registered" (0x80040154).

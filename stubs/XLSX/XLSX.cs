@@ -1,4 +1,4 @@
-// Stand-in for the XLSX writer library (Workbook, Worksheet, Zip) that 020_FinanzmanagerExcelConverter
+// Stand-in for the XLSX writer library (Workbook, Worksheet, Zip) that Finanzmanager.Excel.Converter
 // uses; that library is not served. Only the members 020 calls; the work is handed on to ClosedXML.
 using System;
 using System.Collections.Generic;

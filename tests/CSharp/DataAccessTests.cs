@@ -53,9 +53,9 @@ namespace Finanzmanager.Tests
         private static string SchemaFile()
         {
             var lDir = new FileInfo(typeof(DataAccessTests).Assembly.Location).Directory;
-            while (!Directory.Exists(Path.Combine(lDir.FullName, "019_Finanzmanager")))
+            while (!Directory.Exists(Path.Combine(lDir.FullName, "Finanzmanager")))
                 lDir = lDir.Parent;
-            return Path.Combine(lDir.FullName, "019_Finanzmanager", "src", "Resources", "Schemata", "Tables.xml");
+            return Path.Combine(lDir.FullName, "Finanzmanager", "src", "Resources", "Schemata", "Tables.xml");
         }
 
         [Fact]
