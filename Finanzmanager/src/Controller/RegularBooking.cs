@@ -592,7 +592,7 @@ namespace Finanzmanager.Controller
                             }
                             else if (MCE.ChoosedButtonTag.ToString() == "BtnDeleteAll")
                             {
-                                DeleteRegularCompletely(ToDelete is Model.RegularBooking ? ToDelete.ID : ToDelete.RegularBookingID);
+                                DeleteRegularCompletely(ToDelete.RegularBookingID);
                             }
                         }
                     }
