@@ -256,14 +256,14 @@ namespace Finanzmanager.ViewModel.CategoryStatistic
                 {
                     // Only bookings of the selected kind add to Total, but the maximum and the
                     // month totals below take every included booking regardless of kind.
-                    Total += this.ValuesKind == item.Kind ? (decimal)item.AmountWithSign : 0;
+                    Total += this.ValuesKind == item.Kind ? item.AmountWithSign : 0;
                     // Expenditures carry a negative sign, so the lowest signed value is the
                     // largest expense; revenues take the highest value. Maximum is reset
                     // before the loop.
-                    if ((this.ValuesKind == Booking.Expenditure && Maximum >= (decimal)item.AmountWithSign) ||
-                        (this.ValuesKind == Booking.Revenue && Maximum <= (decimal)item.AmountWithSign))
+                    if ((this.ValuesKind == Booking.Expenditure && Maximum >= item.AmountWithSign) ||
+                        (this.ValuesKind == Booking.Revenue && Maximum <= item.AmountWithSign))
                     {
-                        Maximum = (decimal)item.AmountWithSign;
+                        Maximum = item.AmountWithSign;
                         DateOfMaxValue = item.Date;
                     }
 

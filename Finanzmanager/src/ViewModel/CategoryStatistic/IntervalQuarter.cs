@@ -157,11 +157,11 @@ namespace Finanzmanager.ViewModel.CategoryStatistic
 
                 foreach (Booking item in IncludedBookings)
                 {
-                    Total += this.ValuesKind == item.Kind ? (decimal)item.AmountWithSign : 0;
-                    if ((this.ValuesKind == Booking.Expenditure && Maximum >= (decimal)item.AmountWithSign) ||
-                        (this.ValuesKind == Booking.Revenue && Maximum <= (decimal)item.AmountWithSign))
+                    Total += this.ValuesKind == item.Kind ? item.AmountWithSign : 0;
+                    if ((this.ValuesKind == Booking.Expenditure && Maximum >= item.AmountWithSign) ||
+                        (this.ValuesKind == Booking.Revenue && Maximum <= item.AmountWithSign))
                     {
-                        Maximum = (decimal)item.AmountWithSign;
+                        Maximum = item.AmountWithSign;
                         DateOfMaxValue = item.Date;
                     }
 
