@@ -1,5 +1,5 @@
 // Stand-in for the XLSX writer library (Workbook, Worksheet, Zip) that Finanzmanager.Excel.Converter
-// uses; that library is not served. Only the members 020 calls; the work is handed on to ClosedXML.
+// uses; that library is not served. Only the members Finanzmanager.Excel.Converter calls; the work is handed on to ClosedXML.
 using System;
 using System.Collections.Generic;
 using System.IO;
@@ -60,7 +60,7 @@ namespace XLSX
     }
 
     /// <summary>
-    /// Cells by (row, column) the way 020 counts them: the row as numbered in the sheet (1 = first row),
+    /// Cells by (row, column) the way Finanzmanager.Excel.Converter counts them: the row as numbered in the sheet (1 = first row),
     /// the column as an index from 0 (0 = column A), the position of a DataColumn in its table.
     /// </summary>
     public sealed class CellCollection

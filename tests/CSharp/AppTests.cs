@@ -19,7 +19,7 @@ using Xunit;
 namespace Finanzmanager.Tests
 {
     /// <summary>
-    /// Classes of 019's program (Finanzmanager.exe) that run without WPF, used as the program uses them.
+    /// Classes of the program (Finanzmanager.exe) that run without WPF, used as the program uses them.
     /// </summary>
     [Collection("APPDATA")]
     public class AppTests
@@ -29,7 +29,7 @@ namespace Finanzmanager.Tests
         public AppTests()
         {
             // The program keeps its files under %APPDATA%\SybeTro; its classes read the variable as "APPDATA",
-            // "AppData" (MetaDatabase) and "appdata" (006's Updater).
+            // "AppData" (MetaDatabase) and "appdata" (Finanzmanager.DSU's Updater).
             Directory.CreateDirectory(Path.Combine(mAppData, "SybeTro"));
             foreach (string lName in new[] { "APPDATA", "AppData", "appdata" })
                 Environment.SetEnvironmentVariable(lName, mAppData);
@@ -63,7 +63,7 @@ namespace Finanzmanager.Tests
         {
             using (var lMeta = new MetaDatabase())
             {
-                // The dictionaries 017's Main hands to MetaDatabase.UpdateJournal (App.OnStartup joins the two).
+                // The dictionaries Finanzmanager.DataAccess's Main hands to MetaDatabase.UpdateJournal (App.OnStartup joins the two).
                 Assert.True(lMeta.UpdateJournal(new Dictionary<string, string> { { "id", "5" }, { "action", "" } }, "booking"));
                 Assert.True(lMeta.UpdateJournal(new Dictionary<string, string> { { "id", "5" }, { "action", "Update" } }, "booking"));
                 Assert.True(lMeta.UpdateJournal(new Dictionary<string, string> { { "id", "3" }, { "name", "Urlaub" }, { "previous", "" }, { "action", "" } }, "tag"));

@@ -15,7 +15,7 @@ using Ctl = Finanzmanager.DataAccess.Controller.Table;
 namespace Finanzmanager.Tests
 {
     /// <summary>
-    /// 017's Main over a fresh SQLite file whose tables come from 019's Tables.xml, wired as the app does.
+    /// Finanzmanager.DataAccess's Main over a fresh SQLite file whose tables come from Finanzmanager's Tables.xml, wired as the app does.
     /// </summary>
     public class DataAccessTests
     {
@@ -38,7 +38,7 @@ namespace Finanzmanager.Tests
             mContainer.RegisterInstance(lInfo);
             mContainer.Resolve<IDatabase>().CreateDatabase(lInfo.File, lInfo.Password);
 
-            // As 019's Tables.CheckTables: every schema table that is missing is created from the XML.
+            // As Finanzmanager's Tables.CheckTables: every schema table that is missing is created from the XML.
             var lTables = mContainer.Resolve<ITable>();
             using (var lStream = File.OpenRead(SchemaFile()))
                 foreach (var lXml in mContainer.Resolve<IXmlTableReader>().GetAllTableSchema(lStream))

@@ -16,7 +16,7 @@ namespace Finanzmanager.Tests
 
         private static string NewFile(string Extension) { return Path.Combine(Path.GetTempPath(), Path.GetRandomFileName() + Extension); }
 
-        // The calls are made in the form the meta database (019 Controller/MetaDatabase.cs) makes them.
+        // The calls are made in the form the meta database (Finanzmanager/src/Controller/MetaDatabase.cs) makes them.
         [Fact]
         public void ProviderWritesReadsUpdatesAndDeletesValues()
         {

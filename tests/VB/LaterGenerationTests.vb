@@ -1,8 +1,8 @@
 Imports System.IO
 Imports Xunit
 
-' The later VB generation of 019 (start Application.xaml) reads and writes the categories table through
-' an ITable (here 010's SQLite table).
+' The later VB generation of Finanzmanager (start Application.xaml) reads and writes the categories table through
+' an ITable (here Finanzmanager.Database's SQLite table).
 Public Class LaterGenerationTests
     <Fact>
     Public Sub StoresAndReadsCategories()

@@ -2,7 +2,7 @@ Imports System.IO
 Imports Microsoft.Practices.Unity
 Imports Xunit
 
-' The older VB generation of 019 (start Application.2) loads its texts through 007's contracts:
+' The older VB generation of Finanzmanager (start Application.2) loads its texts through the older contracts (Contracts):
 ' ReadLanguageFile fills the ILngRepository (Data.Repositories.Language) from the language file.
 Public Class OlderGenerationTests
     Private Shared Function LanguageFile() As String

@@ -1,7 +1,7 @@
 Namespace Finanzmanager.Funktionen
     ''' <summary>
-    ''' The password encryption of the older generation (007's IAES): the program's AES converter
-    ''' (004) under this interface.
+    ''' The password encryption of the older generation (Contracts's IAES): the program's AES converter
+    ''' (Finanzmanager.AES) under this interface.
     ''' </summary>
     Public Class AESConverter
         Inherits Global.Finanzmanager.AES.Converter

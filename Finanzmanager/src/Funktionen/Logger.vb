@@ -2,7 +2,7 @@ Imports Contracts.Log
 
 Namespace Finanzmanager.Funktionen
     ''' <summary>
-    ''' The error log of the older generation (007's ILogger): the program's file logger (011)
+    ''' The error log of the older generation (Contracts's ILogger): the program's file logger (Finanzmanager.Logging)
     ''' writing to the given log file.
     ''' </summary>
     Public Class Logger

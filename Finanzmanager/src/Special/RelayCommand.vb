@@ -1,6 +1,6 @@
 Namespace Finanzmanager.Special
     ''' <summary>
-    ''' The command of the older generation's view models: the program's RelayCommand (014) under the
+    ''' The command of the older generation's view models: the program's RelayCommand (Finanzmanager.Utilities) under the
     ''' name these view models use.
     ''' </summary>
     Public Class RelayCommand

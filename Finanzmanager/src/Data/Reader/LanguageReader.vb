@@ -2,8 +2,8 @@ Imports Contracts.LanguageReader
 
 Namespace Finanzmanager.Data.Reader
     ''' <summary>
-    ''' The language file reader of the older generation (007's ILanguageReader): the program's XML
-    ''' language reader (018) under this interface.
+    ''' The language file reader of the older generation (Contracts's ILanguageReader): the program's XML
+    ''' language reader (Finanzmanager.Xml) under this interface.
     ''' </summary>
     Public Class LanguageReader
         Implements ILanguageReader
