@@ -167,10 +167,11 @@ namespace Finanzmanager.Utilities.XDB.Model
             // rule form.
             Value = GetRuleCompareValue(Value);
 
+            if (!VerifyConditionValueType(this, Value)) return false;
+
             // Text
             if (Field.ValueType == ConditionField.EValueType.Text)
             {
-                if (!VerifyConditionValueType(this, Value)) return false;
                 // string.Equals is ordinal and case-sensitive, so "Miete" and "miete" differ.
                 if (!string.Equals(Value.ToString(), this.Value.ToString())) return false;
             }
@@ -178,7 +179,6 @@ namespace Finanzmanager.Utilities.XDB.Model
             // Date
             else if (Field.ValueType == ConditionField.EValueType.Date)
             {
-                if (!VerifyConditionValueType(this, Value)) return false;
                 // Only the day part is compared. For example, 05.03. at 14:30 equals 05.03. at
                 // 09:00.
                 if (!Convert.ToDateTime(Value).Date.Equals(Convert.ToDateTime(this.Value).Date)) return false;
@@ -187,7 +187,6 @@ namespace Finanzmanager.Utilities.XDB.Model
             // Number
             else
             {
-                if (!VerifyConditionValueType(this, Value)) return false;
                 // This is an exact double comparison, so values must convert to the identical
                 // double. For example, 0.1 + 0.2 does not equal 0.3.
                 if (!Convert.ToDouble(Value).Equals(Convert.ToDouble(this.Value))) return false;
@@ -205,28 +204,26 @@ namespace Finanzmanager.Utilities.XDB.Model
         {
             Value = GetRuleCompareValue(Value);
 
+            // When either side does not fit the field's type (null, or not a date or number),
+            // NotEqual also returns false. Such a value therefore matches neither Equal nor
+            // NotEqual.
+            if (!VerifyConditionValueType(this, Value)) return false;
+
             // Text
             if (Field.ValueType == ConditionField.EValueType.Text)
             {
-                if (!VerifyConditionValueType(this, Value)) return false;
                 if (string.Equals(Value.ToString(), this.Value.ToString())) return false;
             }
 
             // Date
             else if (Field.ValueType == ConditionField.EValueType.Date)
             {
-                // When either side is not a date, NotEqual also returns false. A value that cannot
-                // be read as a date therefore matches neither Equal nor NotEqual.
-                if (!VerifyConditionValueType(this, Value)) return false;
                 if (Convert.ToDateTime(Value).Date.Equals(Convert.ToDateTime(this.Value).Date)) return false;
             }
 
             // Number
             else
             {
-                // The same applies to numbers. Input that is not numeric fails both Equal and
-                // NotEqual.
-                if (!VerifyConditionValueType(this, Value)) return false;
                 if (Convert.ToDouble(Value).Equals(Convert.ToDouble(this.Value))) return false;
             }
 
