@@ -899,7 +899,6 @@ namespace Finanzmanager.ViewModel.Control
                                             FoundItem = ObjectSearchIn;
                                             break;
                                         }
-                                        if (FoundItem != null) { break; }
                                     }
                                     else
                                     {

@@ -553,8 +553,6 @@ namespace Finanzmanager.ViewModel.Usercontrol.Workspace
             {
                 try
                 {
-                    // Already set before the task starts; it stays set while the chain runs.
-                    _CalculatingInProgress = true;
                     // Without loaded bookings, any request at or below BookingBasis is moved up to
                     // BookingBasis, so the bookings are loaded before calculation and drawing.
                     // Requests above BookingBasis already pass through it on the way down.
@@ -645,10 +643,9 @@ namespace Finanzmanager.ViewModel.Usercontrol.Workspace
                             JobQueue.Clear();
                             if (JobDelegate != null)
                             {
-                                // Set again before dispatching, so UI calls made between now and
+                                // The busy flag is still set, so UI calls made between now and
                                 // the queued job's start keep being queued rather than starting
                                 // parallel tasks.
-                                _CalculatingInProgress = true;
                                 // The queued delegate calls WorkerDoWork, which starts a new task;
                                 // BeginInvoke only places that start on the UI thread.
                                 Application.Current.Dispatcher.BeginInvoke(JobDelegate);
