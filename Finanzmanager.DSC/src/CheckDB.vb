@@ -20,7 +20,7 @@ Public Class CheckDB
         Dim tb As System.Data.DataTable = data.Tables(0)
         'die Werte in der MOnatsspalte prüfen
         For Each r As System.Data.DataRow In tb.Rows
-          Dim id As Integer
+          Dim id As Integer = 0
           If IsNothing(r("ID")) = False AndAlso Not r("ID").GetType.Equals(GetType(DBNull)) Then
             id = r("ID")
           End If
