@@ -19,12 +19,16 @@ Namespace Finanzmanager.Import.Importer
 
                 ' Inhalt aus der Datei auslesen und in eine List from string hinzufügen.
                 Dim DatenListe As New List(Of String)
-                While sr.Peek <> -1
+                Try
+                    While sr.Peek <> -1
 
-                    sInhalt = sr.ReadLine()
-                    DatenListe.Add(sInhalt)
+                        sInhalt = sr.ReadLine()
+                        DatenListe.Add(sInhalt)
 
-                End While
+                    End While
+                Finally
+                    sr.Close()
+                End Try
 
                 ' MT940 Auslesen
                 Dim Blöcke As New Hashtable
@@ -177,11 +181,14 @@ Namespace Finanzmanager.Import.Importer
                                     Zeile.Add("Datum", Now.ToShortDateString.ToString)
                                 End Try
                                 Try
-                                    ' This test runs on the whole line, before the debit and
-                                    ' credit checks. Lines holding RC or RD get neither Art nor
-                                    ' Betrag.
-                                    If (InStr(dZeile.ToUpper, "RC") <> 0) OrElse (InStr(dZeile.ToUpper, "RD") <> 0) Then
+                                    ' This test runs on the line up to the first N, before the
+                                    ' debit and credit checks. Marks RC or RD there get Fehler
+                                    ' and no Betrag.
+                                    Dim sKopf As String = Left(dZeile, InStr(dZeile.ToUpper, "N")).ToUpper
+                                    If (InStr(sKopf, "RC") <> 0) OrElse (InStr(sKopf, "RD") <> 0) Then
                                         InputError = True
+                                        Zeile("Status") = "Fehler"
+                                        Zeile.Add("Art", "Error")
                                     ElseIf InStr(dZeile, "DR") <> 0 Then
                                         Zeile.Add("Art", My.Resources.Ausgabe)
                                         ' The amount runs from the marker up to the first N. For
