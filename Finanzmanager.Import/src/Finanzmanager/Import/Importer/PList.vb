@@ -1,3 +1,4 @@
+Imports System.Globalization
 Imports System.IO
 Imports System.Xml
 
@@ -42,11 +43,11 @@ Namespace Finanzmanager.Import.Importer
                                 If Not IsNothing(GetValueByName(Transaction, "Amount")) Then
                                     Dim xValue As XElement = GetValueByName(Transaction, "Amount")
                                     If Not IsNothing(xValue.Value) Then
-                                        ' IsNumeric and CDec use the current culture. The point is
-                                        ' changed to a comma, so "-12.50" becomes "-12,50", which
-                                        ' reads as -12.5 where the comma is the decimal separator.
+                                        ' The amount is read with the invariant culture, so "-12.50"
+                                        ' reads as -12.5 whatever the current culture is.
                                         ' A non-numeric value leaves Amount at 0.
-                                        If IsNumeric(xValue.Value) Then .Amount = CDec(xValue.Value.Replace(CChar("."), CChar(",")))
+                                        Dim parsedAmount As Decimal
+                                        If Decimal.TryParse(xValue.Value, NumberStyles.Float, CultureInfo.InvariantCulture, parsedAmount) Then .Amount = parsedAmount
                                     End If
                                 End If
                                 If Not IsNothing(GetValueByName(Transaction, "Category")) Then .Category = GetValueByName(Transaction, "Category").Value
@@ -196,8 +197,8 @@ Namespace Finanzmanager.Import.Importer
                         Row.Item("Verwendungszweck") = Transaktion.Payee
                         Row.Item("Kategorie") = Transaktion.Category
                         ' Assigning the date string converts it to DateTime. An empty string
-                        ' cannot be converted, so the exception is rethrown from here.
-                        Row.Item("Datum") = Transaktion.Date
+                        ' leaves the date empty.
+                        Row.Item("Datum") = If(String.IsNullOrEmpty(Transaktion.Date), CObj(DBNull.Value), Transaktion.Date)
                         ' Betrag always holds the magnitude, and the sign only picks Art. -12.50
                         ' gives 12.50 as Ausgabe, and 0 counts as Einnahmen.
                         Row.Item("Betrag") = Math.Abs(Transaktion.Amount)
