@@ -23,7 +23,7 @@ Namespace Finanzmanager.DSU.Version
             Catch ex As Exception
                 ' The version tag is appended to the message, so a failure can be traced to this
                 ' update step.
-                Throw New Exception(ex.Message & vbNewLine & "Function: [UpdateDatabase V5.1.0]", ex.InnerException)
+                Throw New Exception(ex.Message & vbNewLine & "Function: [UpdateDatabase V5.1.0]", ex)
             End Try
         End Function
 
