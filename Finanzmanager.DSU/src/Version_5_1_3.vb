@@ -125,7 +125,7 @@ Namespace Finanzmanager.DSU.Version
                     For Each Row As DataRow In myDataSet.Tables(0).Rows
                         ' List.Contains compares strings exactly, case included, so "Auto" and
                         ' "auto" become two separate categories.
-                        If Not readFolder.Contains(CStr(Row.Item(0))) Then
+                        If Not IsDBNull(Row.Item(0)) AndAlso Not readFolder.Contains(CStr(Row.Item(0))) Then
                             readFolder.Add(CStr(Row.Item(0)))
                         End If
                     Next
