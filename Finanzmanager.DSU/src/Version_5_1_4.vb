@@ -80,7 +80,7 @@ Public Class Version_5_1_4
             log.logger.Write(ex.Message, log.logger.logType.Error)
             ' The message is logged and then rethrown with this function's name added. The Finally
             ' block still logs the end of this update block.
-            Throw New Exception(ex.Message & vbNewLine & "Function: [UpdateDatabase V5.1.4]", ex.InnerException)
+            Throw New Exception(ex.Message & vbNewLine & "Function: [UpdateDatabase V5.1.4]", ex)
         Finally
             log.logger.Write("Ende Updateblock Version '5.1.4.0'", log.logger.logType.Notice)
         End Try
