@@ -93,7 +93,7 @@ Namespace Finanzmanager.DSU.Version
                 log.logger.write(ex.Message, log.logger.logType.Error)
                 ' The message is logged and then rethrown with the function name appended. Finally
                 ' writes the end marker on success, on a False return and on an exception.
-                Throw New Exception(ex.Message & vbNewLine & "Function: [UpdateDatabase V5.2.0]", ex.InnerException)
+                Throw New Exception(ex.Message & vbNewLine & "Function: [UpdateDatabase V5.2.0]", ex)
             Finally
                 log.logger.write("Ende Updateblock Version '5.2.0.0'", log.logger.logType.notice)
             End Try
@@ -282,9 +282,8 @@ Namespace Finanzmanager.DSU.Version
                                     Continue For
                                 End If
 
-                                ' Each target column takes its type from the value in the first
-                                ' row that contains it.
-                                If Not Data.Columns.Contains(column.ColumnName) Then Data.Columns.Add(column.ColumnName, dr(column.ColumnName).GetType)
+                                ' Each target column takes its type from the source column.
+                                If Not Data.Columns.Contains(column.ColumnName) Then Data.Columns.Add(column.ColumnName, column.DataType)
 
                                 'grab type of this value
                                 Type = dr(column.ColumnName).GetType
@@ -297,8 +296,8 @@ Namespace Finanzmanager.DSU.Version
                                 ElseIf Type = GetType(Date) Then
                                     nr(column.ColumnName) = CDate(dr(column.ColumnName))
                                 ElseIf Type = GetType(DBNull) Then
-                                    ' Null values are written as empty strings.
-                                    nr(column.ColumnName) = String.Empty
+                                    ' Null values are written as empty strings in text columns and stay null otherwise.
+                                    If column.DataType = GetType(String) Then nr(column.ColumnName) = String.Empty
                                 Else
                                     nr(column.ColumnName) = CStr(dr(column.ColumnName))
                                 End If
@@ -312,17 +311,13 @@ Namespace Finanzmanager.DSU.Version
 
                             'insert this values into the database
                             If Not DT.InsertLine(ConnectionString, OldTable, Data, IDLaufendes) Then
-                                ' The merge stops only when InsertLine returns False and
-                                ' IDLaufendes is above 0. With 0 the loop goes on to the booking
-                                ' update for this row.
-                                If IDLaufendes > 0 Then
-                                    If Not IsNothing(dr("ID")) Then
-                                        log.logger.write("---- die Buchungen ('" & CStr(dr("ID")) & "') für die Tabelle '" & YearTable.Name & "' konnten nicht übernommen werden! Return Code aus Function war False.", log.logger.logType.Error)
-                                    Else
-                                        log.logger.write("---- die Buchungen für die Tabelle '" & YearTable.Name & "' konnten nicht übernommen werden! Return Code aus Function war False.", log.logger.logType.Error)
-                                    End If
-                                    Return False
+                                ' The merge stops whenever InsertLine returns False.
+                                If Not IsNothing(dr("ID")) Then
+                                    log.logger.write("---- die Buchungen ('" & CStr(dr("ID")) & "') für die Tabelle '" & YearTable.Name & "' konnten nicht übernommen werden! Return Code aus Function war False.", log.logger.logType.Error)
+                                Else
+                                    log.logger.write("---- die Buchungen für die Tabelle '" & YearTable.Name & "' konnten nicht übernommen werden! Return Code aus Function war False.", log.logger.logType.Error)
                                 End If
+                                Return False
                             End If
 
                             'lets update the buchungen
@@ -351,9 +346,10 @@ Namespace Finanzmanager.DSU.Version
 
                             'update all existing values
                             If Not DBI.UpdateLine(ConnectionString, NewTable, res) Then
-                                ' A failed booking update is only logged. The loop continues, and
-                                ' those bookings keep their old IDLaufendes.
+                                ' A failed booking update is logged and ends the merge, so the
+                                ' old tables are kept.
                                 log.logger.write("---- die bestehenden Buchungen konnten nicht aktualisiert werden (" & CStr(dr("ID")) & ")! Return Code aus Function war False.", log.logger.logType.Error)
+                                Return False
                             End If
 
                             'clear data
