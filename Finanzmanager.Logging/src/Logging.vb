@@ -56,9 +56,8 @@ Public Class Logger
                                 Optional MessageLevel As ELogLevel = ELogLevel.iError)
 
     If Not IsNothing(ExceptionClass) Then
-      ' GetCurrentMethod names this method, so the category always ends in "|WriteLog", not the
-      ' caller's name.
-      Me._LogWriter.WriteLine(Message, MessageLevel, ExceptionClass.GetType.Name & "|" & System.Reflection.MethodInfo.GetCurrentMethod.Name)
+      ' The frame one above this method gives the caller's method name for the category.
+      Me._LogWriter.WriteLine(Message, MessageLevel, ExceptionClass.GetType.Name & "|" & New System.Diagnostics.StackFrame(1).GetMethod.Name)
     Else
       Me._LogWriter.WriteLine(Message, MessageLevel, "No Class")
     End If
@@ -139,12 +138,14 @@ Friend Class LogWriter
 
     If String.IsNullOrEmpty(Message) Then Return
 
+    Dim lineIndex As Integer = -1
     For Each singleMessage In Message.Split(CChar(ControlChars.Cr))
+      lineIndex += 1
       ' A line is written only when the configured level is at least its level. Configured
       ' iWarning (1) writes iError and iWarning and skips iNormal and iDebug.
       If Me._ToWriteLogLevel >= iLogLevel Then
         'No TimeStamp if line not begin with a New Line
-        If Array.IndexOf(Message.Split(CChar(ControlChars.Cr)), singleMessage) > 0 Then
+        If lineIndex > 0 Then
           ' LF is removed too, so CRLF input leaves no stray line break.
           singleMessage = singleMessage.Replace(ControlChars.Cr, "").Replace(ControlChars.Lf, "")
           Me.WriteLineToFile(String.Format("           {0}  {1}", Category, singleMessage), , NoTimestamp:=True)
@@ -227,6 +228,10 @@ Friend Class LogWriter
         Me._FileStream.Close()
       End With
     Catch ex As Exception
+      Try
+        If Not IsNothing(Me._FileStream) Then Me._FileStream.Dispose()
+      Catch
+      End Try
     End Try
   End Sub
 
