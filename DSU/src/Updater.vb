@@ -21,7 +21,9 @@ Public Class Updater
 
             If DBVersion.Version < New System.Version(4, 0, 0, 0) Then
                 Dim update As New Version.Version_4
-                update.UpdateDatabase(ConnectionString)
+                If Not update.UpdateDatabase(ConnectionString) Then
+                    Return False
+                End If
             End If
             ''Set LastUpdater Version...
             DBInfo.SetVersion(ConnectionString, "DBInfos", New System.Version(4, 0, 0, 0).ToString)
