@@ -110,7 +110,9 @@ Public Class Anlegen
             Dim cat As New ADOX.Catalog
             With cat
                 .Create(JetConnectionString(Path, Password))
-
+                Dim catConnection As Object = .ActiveConnection
+                CallByName(catConnection, "Close", CallType.Method)
+                System.Runtime.InteropServices.Marshal.ReleaseComObject(catConnection)
             End With
             cat = Nothing
 

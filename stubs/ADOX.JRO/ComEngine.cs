@@ -14,6 +14,10 @@ namespace ADOX {
         public object Create(string ConnectString) {
             return ComEngine.Call(_Engine, "Create", ConnectString);
         }
+
+        public object ActiveConnection {
+            get { return _Engine.GetType().InvokeMember("ActiveConnection", BindingFlags.GetProperty, null, _Engine, null); }
+        }
     }
 
     internal static class ComEngine {
