@@ -60,7 +60,7 @@ Public Class TabelleAnlegen
             Return True
 
         Catch ex As Exception
-            Throw New Exception(ex.Message & vbNewLine & "Function: [CreateTable]", ex.InnerException)
+            Throw New Exception(ex.Message & vbNewLine & "Function: [CreateTable]", ex)
         Finally
             If Connection.State = ConnectionState.Open Then Connection.Close()
         End Try
