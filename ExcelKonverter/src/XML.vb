@@ -58,7 +58,7 @@ Class XML
                                               New XAttribute(xmlns, "urn:schemas-microsoft-com:office:office"), _
                                               New XElement(Author, Environment.UserName.ToString), _
                                               New XElement(LastAuthor, Environment.UserName.ToString), _
-                                              New XElement(Created, Format(Now, "yyyy-MM-ddTHH:mm:ssZ").ToString), _
+                                              New XElement(Created, Format(Now.ToUniversalTime, "yyyy-MM-ddTHH:mm:ssZ").ToString), _
                                               New XElement(Company, ""), _
                                               New XElement(Version, "11.9999")), _
                                 New XElement(ExcelWorkbook, _
@@ -428,8 +428,14 @@ Class XML
 
                         Select Case col.DataType
                             Case GetType(DateTime)
-                                ' A DBNull date turns into an empty string, so CDate throws. The
-                                ' whole call then returns False and the file is not saved.
+                                ' A DBNull date is written as an empty cell, so the later cells
+                                ' keep their columns.
+                                If IsDBNull(dRow(col)) Then
+                                    root.Add(New XElement(Cell, _
+                                                          New XAttribute(StyleID, "Datum"), _
+                                                          CreateNamespaceAttribute(ss, Sheets), _
+                                                          CreateNamespaceAttribute(xmlns, Sheets)))
+                                Else
                                 Dim d As DateTime = CDate(dRow(col).ToString)
                                 root.Add(New XElement(Cell, _
                                                       New XAttribute(StyleID, "Datum"), _
@@ -438,6 +444,7 @@ Class XML
                                                       New XElement(Data, _
                                                                    New XAttribute(Type, "DateTime"), _
                                                                    Format(d, "yyyy-MM-ddTHH:mm:ss.ffff").ToString))) 'Datum
+                                End If
                             Case GetType(Decimal)
                                 ' The Number type with the Währung style shows the value as
                                 ' currency.
