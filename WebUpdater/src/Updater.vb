@@ -325,13 +325,15 @@ Public Class Updater
         fr = HttpWebRequest.Create(url)
 
         fr.Method = "GET"
-        Dim resp As WebResponse = fr.GetResponse()
-        Dim sr As New StreamReader(resp.GetResponseStream(), System.Text.Encoding.Default)
-        Dim result As String
-        result = sr.ReadToEnd
-        sr.Close()
-        resp.Close()
-        Return result
+        Using resp As WebResponse = fr.GetResponse()
+            Using sr As New StreamReader(resp.GetResponseStream(), System.Text.Encoding.Default)
+                Dim result As String
+                result = sr.ReadToEnd
+                sr.Close()
+                resp.Close()
+                Return result
+            End Using
+        End Using
     End Function
 
     ''' <summary>
@@ -357,7 +359,7 @@ Public Class Updater
                         Dim zeilen() As String = line.Split("[")
                         For Each zeile As String In zeilen
                             If InStr(1, UCase(zeile), "VERSION]", CompareMethod.Text) Then
-                                If InStr(1, UCase(zeile), appversion, CompareMethod.Text) Then
+                                If String.Equals(Split(zeile.Substring(zeile.IndexOf("]") + 1), ";")(0).Trim(), appversion, StringComparison.OrdinalIgnoreCase) Then
                                     Dim attwert() As String = Split(zeile, ";")
                                     attwert(1) = CStr(CInt(attwert(1)) + 1)
                                     ArrList.Add("[" & attwert(0) & ";" & attwert(1))
@@ -479,6 +481,7 @@ Public Class Updater
             Dim uri As New Uri(BuildURL)
 
             _WebClient.DownloadFileAsync(uri, ziel)
+            Return True
 
         Catch ex As UriFormatException
             MsgBox(ex.Message)
@@ -490,7 +493,7 @@ Public Class Updater
     ''' Bricht den Downloadvorgang ab.
     ''' </summary>
     Public Sub CancelDownload()
-        _WebClient.CancelAsync()
+        If _WebClient IsNot Nothing Then _WebClient.CancelAsync()
     End Sub
 
     'Sobald der Downloadfortschritt verändert wurde wird dieses Ereignis ausgelöst.
@@ -515,7 +518,7 @@ Public Class Updater
     Private Function GetSetupInfo(ByVal url As String) As Boolean
 
         Try
-            Dim rssReader As New XmlTextReader(url)
+            Using rssReader As New XmlTextReader(url)
             rssReader.XmlResolver = Nothing
             Dim doc As XDocument = XDocument.Load(rssReader)
             Dim root As XElement = doc.Root.Element("Setup")
@@ -535,9 +538,8 @@ Public Class Updater
             End If
 
 
-            If rssReader.ReadState <> ReadState.EndOfFile Then
-                rssReader.Close()
-            End If
+            rssReader.Close()
+            End Using
 
             Return True
 
