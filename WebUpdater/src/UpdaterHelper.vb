@@ -48,11 +48,16 @@ Public Class UpdateCaller
     ''' result.
     ''' </summary>
     Private Sub UpdateAvailableCallback(ByVal ar As IAsyncResult)
+        Dim Result As Updater.SearchResult
         Try
 
             ' EndInvoke rethrows any exception from the search, so a failed search ends in the
-            ' Catch and raises ServerError.
-            Dim Result As Updater.SearchResult = _UPDTask.EndInvoke(ar)
+            ' Catch and raises ServerError unless the operation was aborted.
+            Result = _UPDTask.EndInvoke(ar)
+        Catch
+            If Not Abort_Operation Then RaiseEvent ServerError()
+            Return
+        End Try
             If Not Abort_Operation Then
                 If Result = Updater.SearchResult.Yes Then
 
@@ -67,9 +72,6 @@ Public Class UpdateCaller
 
                 End If
             End If
-        Catch
-            RaiseEvent ServerError()
-        End Try
     End Sub
 
 
@@ -190,6 +192,7 @@ Private Shared Function FindClose( _
         If (findHandle.ToInt32() <> INVALID_HANDLE_VALUE) Then
 
 
+            Try
             Do
                 ' "." and ".." are skipped so the recursion does not loop back on the same or the
                 ' parent folder.
@@ -226,9 +229,10 @@ Private Shared Function FindClose( _
 
                 End If
             Loop While (FindNextFile(findHandle, data) <> IntPtr.Zero)
-
+            Finally
             ' close the find handle
             FindClose(findHandle)
+            End Try
         End If
 
     End Sub
