@@ -110,7 +110,7 @@ Partial Public Class Application
             AddHandler mnw.Closing, AddressOf MainWindowClosing
             Dim vm As Finanzmanager.ViewModel.Window.MainWindow = IUContainer.Resolve(Of Finanzmanager.ViewModel.Window.MainWindow)(New ParameterOverride("Name", My.Application.Info.ProductName))
 
-            AddHandler vm.CloseApplication, AddressOf MainWindowClosing
+            AddHandler vm.CloseApplication, Sub() mnw.Close()
 
             ' Creating mnw already made it Application.MainWindow, so this sets mnw's DataContext.
             MainWindow.DataContext = vm
@@ -140,6 +140,13 @@ Partial Public Class Application
     End Sub
 
     Private Sub LoadBgw_RunWorkerCompleted(sender As Object, e As RunWorkerCompletedEventArgs) Handles LoadBgw.RunWorkerCompleted
+        If e.Error IsNot Nothing Then
+            Current.Shutdown(1)
+            GlobalExceptionHandler(e.Error)
+            MsgBox("Error loading Application!" & vbNewLine & e.Error.Message, MsgBoxStyle.Critical)
+            Exit Sub
+        End If
+
         ' A failing step sets ApplicationExitCode itself; steps that set none leave the default
         ' code.
         If Not e.Result Then
@@ -517,8 +524,8 @@ Partial Public Class Application
 #Region "Unload"
 
     ''' <summary>
-    ''' Serves both the window's Closing event and the view model's CloseApplication. The backup
-    ''' check runs before shutdown.
+    ''' Serves the window's Closing event, which the view model's CloseApplication raises by closing
+    ''' the window. The backup check runs before shutdown.
     ''' </summary>
     Public Sub MainWindowClosing(sender As Object, e As EventArgs)
         Using Einstellungen = IUContainer.Resolve(Of Finanzmanager.Funktionen.Einstellungen)()
