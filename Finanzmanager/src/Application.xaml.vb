@@ -129,6 +129,7 @@ Public Class Application
         ' Holds the splash screen for half a second on the UI thread before closing it.
         System.Threading.Thread.Sleep(500)
         _SplashScreen.Close()
+        MainWindow.IsHitTestVisible = True
     End Sub
 
     ''' <summary>
