@@ -151,7 +151,7 @@ Namespace Finanzmanager.Classes.ExtendedControls
         End Sub
 
         ''' <summary>
-        ''' Runs on a pool thread. Dispatcher.Invoke blocks until OnFrameChanged finishes, and the
+        ''' Runs on a pool thread. Dispatcher.BeginInvoke queues OnFrameChanged, and the
         ''' flag drops ticks that arrive while a frame is still pending.
         ''' </summary>
         Private Sub ShowFrame(ByVal State As Object)
@@ -159,8 +159,7 @@ Namespace Finanzmanager.Classes.ExtendedControls
             If _ShowingFrame Then Return
 
             _ShowingFrame = True
-            Dispatcher.Invoke(DispatcherPriority.Normal, New Action(AddressOf OnFrameChanged))
-            _ShowingFrame = False
+            Dispatcher.BeginInvoke(DispatcherPriority.Normal, New Action(AddressOf OnFrameChanged))
 
         End Sub
 
@@ -168,6 +167,8 @@ Namespace Finanzmanager.Classes.ExtendedControls
 
             ' UI thread only. The index wraps after the last frame: with 8 frames it runs 0..7,
             ' then 0.
+            _ShowingFrame = False
+            If IsNothing(_GIFDecoder) Then Return
             Source = _GIFDecoder.Frames(_FrameIndex)
 
             _FrameIndex += 1
@@ -189,7 +190,7 @@ Namespace Finanzmanager.Classes.ExtendedControls
 
                 _FrameTimer.Dispose(_handle)
 
-                _handle.WaitOne(1000)
+                If _handle.WaitOne(1000) Then _handle.Close()
                 ' Reset so the next timer's first tick is not dropped.
                 _ShowingFrame = False
                 _FrameTimer = Nothing
