@@ -87,9 +87,9 @@ Namespace Finanzmanager.Classes.ExtendedControls
         Public Shared ReadOnly isVisibleDependencyProperty As DependencyProperty = DependencyProperty.Register("isVisible", GetType(Boolean), GetType(ExtGridViewColumn), New FrameworkPropertyMetadata(True, FrameworkPropertyMetadataOptions.BindsTwoWayByDefault Or FrameworkPropertyMetadataOptions.Journal, AddressOf isVisible_Changed))
 
         ''' <summary>
-        ''' Shared: the first nonzero width captured is the width every column gets back when shown.
+        ''' Per column: the first nonzero width captured is the width this column gets back when shown.
         ''' </summary>
-        Private Shared _defaultWidth As Double = 0
+        Private _defaultWidth As Double = 0
 
         Private Shared Sub isVisible_Changed(ByVal d As DependencyObject, ByVal e As DependencyPropertyChangedEventArgs)
 
@@ -97,11 +97,11 @@ Namespace Finanzmanager.Classes.ExtendedControls
 
                 ' Captured before the column is set to 0, so hiding then showing returns to this
                 ' width.
-                If _defaultWidth = 0 Then _defaultWidth = DirectCast(d, ExtGridViewColumn).Width
+                If DirectCast(d, ExtGridViewColumn)._defaultWidth = 0 Then DirectCast(d, ExtGridViewColumn)._defaultWidth = DirectCast(d, ExtGridViewColumn).Width
 
                 ' NewValue is Object and is converted to Boolean by late binding.
                 If e.NewValue Then
-                    DirectCast(d, ExtGridViewColumn).Width = _defaultWidth
+                    DirectCast(d, ExtGridViewColumn).Width = DirectCast(d, ExtGridViewColumn)._defaultWidth
                 Else
                     DirectCast(d, ExtGridViewColumn).Width = 0
                 End If
