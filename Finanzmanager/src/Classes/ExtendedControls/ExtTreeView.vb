@@ -69,14 +69,14 @@ Namespace Finanzmanager.Classes.ExtendedControls
         End Sub
 
         ''' <summary>
-        ''' The tree's selection reaches the bound property only when it already holds a different,
-        ''' non-null value; otherwise the event is marked handled.
+        ''' The tree's selection reaches the bound property when it holds Nothing or a different
+        ''' value; otherwise the event is marked handled.
         ''' </summary>
         Private Sub SelectedTreeViewItem_Changed(sender As Object, e As RoutedPropertyChangedEventArgs(Of Object))
 
             If Not IsNothing(e.NewValue) Then
 
-                If Not IsNothing(SelectedItem) AndAlso Not SelectedItem.Equals(e.NewValue) Then
+                If IsNothing(SelectedItem) OrElse Not SelectedItem.Equals(e.NewValue) Then
 
                     SelectedItem = e.NewValue
 
@@ -114,13 +114,13 @@ Namespace Finanzmanager.Classes.ExtendedControls
 
         ''' <summary>
         ''' Searches only the top level and selects the first name that starts with the typed text;
-        ''' StartsWith is case-sensitive. Returns False when nothing matches.
+        ''' StartsWith ignores case. Returns False when nothing matches.
         ''' </summary>
         Private Function FindItem(ByVal Items As ObservableCollection(Of TreeItem)) As Boolean
 
             For Each item As TreeItem In Items
 
-                If item.Name.StartsWith(KeyUpKies) Then
+                If item.Name.StartsWith(KeyUpKies, System.StringComparison.OrdinalIgnoreCase) Then
                     item.IsSelected = True
                     Return True
                 End If
