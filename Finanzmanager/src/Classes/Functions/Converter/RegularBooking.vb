@@ -123,7 +123,7 @@ Namespace Finanzmanager.Classes.Functions.Converter
                                 .RegularBookingID = If(DataRow(Column).GetType.IsEquivalentTo(GetType(DBNull)), 0, CInt(DataRow(Column)))
 
                             Case LCase("Betrag")
-                                .Amount = If(DataRow(Column).GetType.IsEquivalentTo(GetType(DBNull)), Decimal.Zero, CDec(FormatCurrency("{0:f2}", CDec(CStr(DataRow(Column))))))
+                                .Amount = If(DataRow(Column).GetType.IsEquivalentTo(GetType(DBNull)), Decimal.Zero, CDec(String.Format("{0:f2}", CDec(CStr(DataRow(Column))))))
 
                             Case LCase("Art")
                                 .Kind = If(DataRow(Column).GetType.IsEquivalentTo(GetType(DBNull)), "", CStr(DataRow(Column)))
