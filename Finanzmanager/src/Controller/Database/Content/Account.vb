@@ -141,7 +141,7 @@ Namespace Finanzmanager.Controller.Database.Content
                 Dim Command As String = "Select Passwort From AccountTable Where Benutzer='Default'"
                 Dim Ds As DataSet = Me.TableManager.ReadTable(ConnectionString, Command)
 
-                If IsNothing(Ds) = False AndAlso Ds.Tables.Count <> 0 Then
+                If IsNothing(Ds) = False AndAlso Ds.Tables.Count <> 0 AndAlso Ds.Tables.Item(0).Rows.Count <> 0 AndAlso IsDBNull(Ds.Tables.Item(0).Rows(0).Item("Passwort")) = False Then
                     Passwort = CStr(Ds.Tables.Item(0).Rows(0).Item("Passwort"))
                     Return True
                 End If
