@@ -253,9 +253,9 @@ Namespace Finanzmanager.Controller.Database.Content
                 If String.IsNullOrWhiteSpace(ColumnName) OrElse String.IsNullOrWhiteSpace(Value.ToString) Then Throw New Exception("[ColumnName] or [Value] empty!")
 
                 Dim StrSql As String = "Select * From Buchungen WHERE [" & ColumnName & "]="
-                ' Here any value that IsNumeric accepts goes in unquoted, so the string "42"
-                ' becomes the literal 42. FindAll quotes every String instead.
-                If IsNumeric(Value) Then
+                ' Here a non-String value that IsNumeric accepts goes in unquoted. A String is
+                ' always quoted, as in FindAll, so "42" is compared as the text '42'.
+                If IsNumeric(Value) AndAlso Not TypeOf Value Is String Then
                     StrSql &= CStr(Value)
                 Else
                     ' Quotes inside the text are doubled for the SQL string literal. For example,
