@@ -79,11 +79,10 @@ Namespace Finanzmanager.Controller.Database.Content
 
         Dim _newRow As DataRow = _dataTable.NewRow()
         _newRow("Name") = NewItem.Name
-        ' The If result is typed Integer, so Nothing here becomes 0. For example, a ParentID of -1
-        ' read by GetAll is written back as 0.
+        ' A ParentID of 0 or less is stored as null, so GetAll reads it back as -1.
         _newRow("ParentID") = If(NewItem.ParentID > 0,
-                                 NewItem.ParentID,
-                                 Nothing)
+                                 CObj(NewItem.ParentID),
+                                 DBNull.Value)
         _dataTable.Rows.Add(_newRow)
 
         TableManager.InsertLine(ConnectionString, New Contracts.Publictypes.Database.Table With {.Name = "Kategorien"}, _dataTable)
@@ -110,7 +109,7 @@ Namespace Finanzmanager.Controller.Database.Content
         End If
 
         Result.Content.Add(New Contracts.Publictypes.Database.UpdateValue.Value With {.Column = "Name", .NewValue = Values.Name})
-        ' As in InsertInto, the If result is Integer, so any ParentID of 0 or less is written as
+        ' The If result is Integer, so any ParentID of 0 or less is written as
         ' 0.
         Result.Content.Add(New Contracts.Publictypes.Database.UpdateValue.Value With {.Column = "ParentID", .NewValue = If(Values.ParentID > 0, Values.ParentID, Nothing)})
 
