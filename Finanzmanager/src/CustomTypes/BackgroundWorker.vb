@@ -38,6 +38,7 @@ Public Class BackgroundWorker
     Public WriteOnly Property WorkerWaitForMe As Boolean
         Set(value As Boolean)
             Threading.Monitor.Enter(_WaitPoints)
+            Try
 
             If value = False Then
                 Dim FoundWaitPoint As KeyValuePair(Of Integer, Boolean) = _WaitPoints.Find(Function(WaitPoint) WaitPoint.Value)
@@ -51,7 +52,9 @@ Public Class BackgroundWorker
                 _WaitPoints.Add(New KeyValuePair(Of Integer, Boolean)(_WaitPoints.Count, True))
             End If
 
-            Threading.Monitor.Exit(_WaitPoints)
+            Finally
+                Threading.Monitor.Exit(_WaitPoints)
+            End Try
         End Set
     End Property
     Private _IsBusy As Boolean
@@ -86,6 +89,7 @@ Public Class BackgroundWorker
     End Sub
 
     Protected Overrides Sub OnRunWorkerCompleted(e As System.ComponentModel.RunWorkerCompletedEventArgs)
+        SyncLock _WaitPoints
         _WorkerCompletedRequested = True
         _RunWorkerCompletedEventArgs = e
 
@@ -102,10 +106,13 @@ Public Class BackgroundWorker
             AddHandler _TimeOutTimer.Tick, AddressOf _TimeOutTimer_Tick
             _TimeOutTimer.Start()
         End If
+        End SyncLock
     End Sub
 
     Private Sub BackgroundWorker_Completed()
+        _WorkerCompletedRequested = False
         _WorkerWatch.Stop()
+        If IsNothing(_TimeOutTimer) = False Then _TimeOutTimer.Stop()
         If IsNothing(_TimeOutTimer) = False Then RemoveHandler _TimeOutTimer.Tick, AddressOf _TimeOutTimer_Tick
         ' Order: the wait-point event (only if CanWait), then the base completion event, then the
         ' worker's error is rethrown on this thread. When the work failed, IsBusy stays True.
@@ -121,7 +128,9 @@ Public Class BackgroundWorker
     ''' </summary>
     Private Sub _TimeOutTimer_Tick(sender As Object, e As System.EventArgs)
         _TimeOutTimer.Stop()
-        _WaitPoints.Clear()
+        SyncLock _WaitPoints
+            _WaitPoints.Clear()
+        End SyncLock
         If IsNothing(_STADispatcher) = False Then _STADispatcher.Invoke(Sub() BackgroundWorker_Completed())
         Me.Abort()
     End Sub
