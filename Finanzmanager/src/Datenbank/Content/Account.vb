@@ -119,14 +119,14 @@ Namespace Finanzmanager.Datenbank.Content
 
         ''' <summary>
         ''' The password of the row whose Benutzer is 'Default' is returned through the ByRef
-        ''' parameter; True only when a table came back.
+        ''' parameter; True only when a matching row came back.
         ''' </summary>
         Public Function GetMasterPW(ByVal ConnectionString As String, ByRef Passwort As String) As Boolean
             Try
                 Dim SQLCommand As String = "Select Passwort From AccountTable" & " Where " & "Benutzer='Default'"
                 Dim TableIn As DataSet = TableManager.ReadTable(ConnectionString, SQLCommand)
                 If IsNothing(TableIn) = False Then
-                    If TableIn.Tables.Count <> 0 Then
+                    If TableIn.Tables.Count <> 0 AndAlso TableIn.Tables(0).Rows.Count <> 0 Then
                         Passwort = CStr(TableIn.Tables(0).Rows(0)("Passwort"))
                         Return True
                     End If
