@@ -149,7 +149,7 @@ Public Class TabellenVerwalten
         Catch ex As Exception
             myMsgBoxText = lng.GetValue("TabellenVerwalten", "TableExistsError", "Beim Prüfen, ob die Tabelle #Placeholder# vorhanden ist, ist ein Fehler aufgetreten.")
             myMsgBoxText = ReplaceString(myMsgBoxText, "#Placeholder#", "''" & TableInfo.Name & "''")
-            ex = New Exception(myMsgBoxText, ex.InnerException)
+            ex = New Exception(myMsgBoxText, ex)
             MsgBox(ex.Message, MsgBoxStyle.Exclamation)
             Application.GlobalExceptionHandler(ex)
             Return False
@@ -170,7 +170,7 @@ Public Class TabellenVerwalten
         Catch ex As Exception
             myMsgBoxText = lng.GetValue("TabellenVerwalten", "TableExistsError", "Beim Prüfen, ob die Tabelle #Placeholder# vorhanden ist, ist ein Fehler aufgetreten.")
             myMsgBoxText = ReplaceString(myMsgBoxText, "#Placeholder#", "''" & TableInfo.Name & "''")
-            ex = New Exception(myMsgBoxText, ex.InnerException)
+            ex = New Exception(myMsgBoxText, ex)
             MsgBox(ex.Message, MsgBoxStyle.Exclamation)
             Application.GlobalExceptionHandler(ex)
             Return False
@@ -193,7 +193,7 @@ Public Class TabellenVerwalten
         Catch ex As Exception
             myMsgBoxText = lng.GetValue("TabellenVerwalten", "TableExistsError", "Beim Prüfen, ob die Tabelle #Placeholder# vorhanden ist, ist ein Fehler aufgetreten.")
             myMsgBoxText = ReplaceString(myMsgBoxText, "#Placeholder#", "''" & Tablename & "''")
-            ex = New Exception(myMsgBoxText, ex.InnerException)
+            ex = New Exception(myMsgBoxText, ex)
             MsgBox(ex.Message, MsgBoxStyle.Exclamation)
             Application.GlobalExceptionHandler(ex)
             Return False
@@ -223,9 +223,9 @@ Public Class TabellenVerwalten
             TableList = IXmlTableReader.GetAllTableSchema(Repository.Settings.XmlTableSchemaStream)
 
             For Each Table In TableList
-                ' TableExists also returns False when the check itself fails, so a failed check
-                ' leads to a create attempt here.
-                If Not TableExists(Table) Then
+                ' A failed check throws and ends in the catch block below, so only missing
+                ' tables lead to a create attempt here.
+                If Not ITable.TableExists(Repository.Datenbank.Connection, New Global.Contracts.Database.ITable.Table With {.Name = Table.Name}) Then
 
                     ' CreateTable reports its own errors and returns False, so a failure lands
                     ' here rather than in the catch block below.
