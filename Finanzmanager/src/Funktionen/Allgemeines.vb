@@ -281,7 +281,7 @@ Public Class Allgemeines
     ''' <returns></returns>
     ''' <remarks></remarks>
     Public Shared Function TextIsNotOnlyNumber(ByVal Text As String) As Boolean
-        Dim myRegex As New System.Text.RegularExpressions.Regex("[0-9 . ,]")
+        Dim myRegex As New System.Text.RegularExpressions.Regex("\A[0-9 . ,]*\z")
 
         Return Not myRegex.IsMatch(Text)
 
