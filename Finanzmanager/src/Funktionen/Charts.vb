@@ -270,7 +270,7 @@ Public Class Charts
     Private Shared Function ExportChartToFile(ByVal Path As Uri, ByVal Chart As Visifire.Charts.Chart) As Boolean
         'Chart als Bild exportieren
         If Path IsNot Nothing Then
-            Dim transform As Media.Transform
+            Dim transform As Media.Transform = Chart.LayoutTransform
 
             Try
                 transform = Chart.LayoutTransform
@@ -285,16 +285,15 @@ Public Class Charts
 
 
                 ' FileMode.Create replaces any existing file at this path.
-                Dim fs As New System.IO.FileStream(Path.LocalPath, System.IO.FileMode.Create, System.IO.FileAccess.Write)
-                Dim encoder As New Media.Imaging.PngBitmapEncoder
-                encoder.Frames.Add(Media.Imaging.BitmapFrame.Create(bmp))
-                encoder.Save(fs)
-
-                Chart.LayoutTransform = transform
-
-                fs.Close()
+                Using fs As New System.IO.FileStream(Path.LocalPath, System.IO.FileMode.Create, System.IO.FileAccess.Write)
+                    Dim encoder As New Media.Imaging.PngBitmapEncoder
+                    encoder.Frames.Add(Media.Imaging.BitmapFrame.Create(bmp))
+                    encoder.Save(fs)
+                End Using
             Catch ex As Exception
                 Throw ex
+            Finally
+                Chart.LayoutTransform = transform
             End Try
 
             ' True only means a path was given. Any failure during writing is thrown rather than
@@ -313,13 +312,14 @@ Public Class Charts
         'Chart als PNG Datei auslesen und zurückgeben
         Try
             ' FileShare.Read lets other readers open the file while this stream holds it.
-            Dim fs As New System.IO.FileStream(PicturePath, System.IO.FileMode.Open, System.IO.FileAccess.Read, System.IO.FileShare.Read)
-            Dim gpd As New Media.Imaging.PngBitmapDecoder(fs, Media.Imaging.BitmapCreateOptions.PreservePixelFormat, Media.Imaging.BitmapCacheOption.Default)
-            Dim bs As Media.Imaging.BitmapSource
-            ' A PNG holds one frame, so only frame 0 is returned.
-            bs = gpd.Frames(0)
+            Using fs As New System.IO.FileStream(PicturePath, System.IO.FileMode.Open, System.IO.FileAccess.Read, System.IO.FileShare.Read)
+                Dim gpd As New Media.Imaging.PngBitmapDecoder(fs, Media.Imaging.BitmapCreateOptions.PreservePixelFormat, Media.Imaging.BitmapCacheOption.OnLoad)
+                Dim bs As Media.Imaging.BitmapSource
+                ' A PNG holds one frame, so only frame 0 is returned.
+                bs = gpd.Frames(0)
 
-            Return bs
+                Return bs
+            End Using
         Catch ex As Exception
             ' A missing file or a decode error gives Nothing instead of an exception.
             Return Nothing
