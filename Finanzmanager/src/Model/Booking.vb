@@ -4,8 +4,8 @@ Imports System.Windows.Media
 Namespace Finanzmanager.Model
 ''' <summary>
 ''' One booking. Type, Month, Year, UniqueID, IsRegular, HasDocument and IsValid are computed on
-''' each read and raise no PropertyChanged of their own. SolidColorBrush is the exception, because
-''' the Color setter announces it.
+''' each read and raise no PropertyChanged of their own. SolidColorBrush and Type are the exceptions,
+''' because the Color setter announces SolidColorBrush and the Kind setter announces Type.
 ''' </summary>
 Public Class Booking
     Implements INotifyPropertyChanged
@@ -184,7 +184,7 @@ Public Class Booking
         Set(ByVal Value As String)
             _Kind = Value
             OnPropertyChanged("Kind")
-            OnPropertyChanged("Typ")
+            OnPropertyChanged("Type")
         End Set
     End Property
 
