@@ -42,6 +42,7 @@ Public Class Document : Implements INotifyPropertyChanged
             Me.Erstellt = .Erstellt
             Me.ID = .ID
             Me.KategorieID = .KategorieID
+            Me.Kategorie = .Kategorie
             Me.Lenght = .Lenght
             Me.Name = .Name
             Me.Notiz = .Notiz
