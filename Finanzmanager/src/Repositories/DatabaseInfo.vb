@@ -23,8 +23,11 @@ Namespace Finanzmanager.Repositories
             Set(ByVal value As String)
                 _FullPath = value
                 OnPropertyChanged("FullPath")
-                ' CreatedOn is derived from the path, so bindings to it are told to refresh along
-                ' with FullPath.
+                ' Folder, Size, Connection and CreatedOn are derived from the path, so bindings to
+                ' them are told to refresh along with FullPath.
+                OnPropertyChanged("Folder")
+                OnPropertyChanged("Size")
+                OnPropertyChanged("Connection")
                 OnPropertyChanged("CreatedOn")
             End Set
         End Property
@@ -173,7 +176,7 @@ Namespace Finanzmanager.Repositories
                 ' An empty path yields the current time instead of a file date.
                 If String.IsNullOrEmpty(FullPath) Then Return Now
                 Dim FileI As New FileInfo(FullPath)
-                If IsNothing(FileI) Then
+                If Not FileI.Exists Then
                     Return Now
                 Else
                     Return FileI.CreationTime
