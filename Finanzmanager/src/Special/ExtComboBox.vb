@@ -64,7 +64,7 @@ Namespace Finanzmanager.Special
                 Me.SetValue(UseLimitProperty, value)
             End Set
         End Property
-        Public Shared ReadOnly UseLimitProperty As DependencyProperty = DependencyProperty.Register("UseLimitProperty", GetType(Boolean), GetType(ExtComboBox))
+        Public Shared ReadOnly UseLimitProperty As DependencyProperty = DependencyProperty.Register("UseLimit", GetType(Boolean), GetType(ExtComboBox))
 
 
         ''' <summary>
@@ -91,8 +91,12 @@ Namespace Finanzmanager.Special
                             Exit Sub
                         End If
                     End If
-                    ' Stored as Integer, so the list holds numbers rather than the typed string.
-                    col.Add(CType(e.NewValue, Integer))
+                    ' Numeric text is stored as Integer; other text is stored as typed.
+                    If IsNumeric(e.NewValue) Then
+                        col.Add(CType(e.NewValue, Integer))
+                    Else
+                        col.Add(e.NewValue)
+                    End If
                     ' Selects the entry just added.
                     CType(d, ExtComboBox).SelectedValue = e.NewValue
                 End If
