@@ -81,6 +81,7 @@ Namespace Finanzmanager.Special
 		End Sub
 
 		Private Sub OnFrameChanged()
+			If IsNothing(_GIFDecoder) Then Return
 			Me.Source = _GIFDecoder.Frames.Item(_FrameIndex)
 			_FrameIndex = _FrameIndex + 1
 
@@ -92,15 +93,17 @@ Namespace Finanzmanager.Special
 		Private Sub KillCurrentTimer()
 			If IsNothing(_FrameTimer) Then Return
 
-			Dim mre As System.Threading.AutoResetEvent = New System.Threading.AutoResetEvent(False)
-			_FrameTimer.Dispose(mre)
-			mre.WaitOne(1000)
+			_FrameTimer.Dispose()
 			_ShowingFrame = False
 			_FrameTimer = Nothing
 		End Sub
 
 		Private Sub AnimatedGIFViewer_Unloaded(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs) Handles Me.Unloaded
 			KillCurrentTimer()
+		End Sub
+
+		Private Sub AnimatedGIFViewer_Loaded(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs) Handles Me.Loaded
+			If IsNothing(_FrameTimer) Then GIFSourceSet()
 		End Sub
 
 	End Class
@@ -113,10 +116,10 @@ Namespace Finanzmanager.Special
 			Dim TmpWindow As Window = TryCast(dependencyObject, Window)
 			If TmpWindow IsNot Nothing Then
 				Try
+					TmpWindow.DialogResult = CType(e.NewValue, Boolean?)
 					If IsNothing(TmpWindow.Owner) Then
 						TmpWindow.Close()
 					End If
-					TmpWindow.DialogResult = CType(e.NewValue, Boolean?)
 				Catch ex As Exception
 					TmpWindow.Close()
 				End Try
