@@ -15,21 +15,19 @@ Public Class NewRecord
             LastErrorTime = Now
             If ErrorControls.Contains(sender) = False Then ErrorControls.Add(sender)
         Else
-            ' A removal arriving within 500 ms of the last added error is ignored, so that control
-            ' stays listed and Save stays disabled.
-            Select Case Now.Subtract(LastErrorTime)
-                Case Is < New TimeSpan(0, 0, 0, 0, 500)
-                Case Else
-                    ErrorControls.Remove(sender)
-                    If ErrorControls.Count = 0 Then CmdSave.IsEnabled = True
-            End Select
+            ' A removal is ignored while the control still reports a validation error (a replaced
+            ' error is added before the old one is removed), so that control stays listed and Save stays disabled.
+            If Not Validation.GetHasError(DirectCast(sender, System.Windows.DependencyObject)) Then
+                ErrorControls.Remove(sender)
+                If ErrorControls.Count = 0 Then CmdSave.IsEnabled = True
+            End If
         End If
     End Sub
 
 
     Private Sub NewRecord_KeyUp(sender As Object, e As System.Windows.Input.KeyEventArgs) Handles Me.KeyUp
         ' Enter saves from anywhere except the note box.
-        If e.Key = Windows.Input.Key.Enter AndAlso txtNotiz.IsFocused = False Then
+        If e.Key = Windows.Input.Key.Enter AndAlso txtNotiz.IsFocused = False AndAlso CmdSave.IsEnabled AndAlso CmdSave.Command.CanExecute(CmdSave.CommandParameter) Then
             CmdSave.Command.Execute(CmdSave.CommandParameter)
         End If
     End Sub
