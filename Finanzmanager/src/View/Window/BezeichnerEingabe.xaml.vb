@@ -7,7 +7,7 @@ Public Class BezeichnerEingabe
     ''' like clicking it.
     ''' </summary>
     Private Sub TxtPw_PreviewKeyDown(sender As Object, e As Windows.Input.KeyEventArgs) Handles TxtEingabeBox.PreviewKeyDown
-        If e.Key = Windows.Input.Key.Enter Then
+        If e.Key = Windows.Input.Key.Enter AndAlso CmdÜbernehmen.Command.CanExecute(CmdÜbernehmen.CommandParameter) Then
             CmdÜbernehmen.Command.Execute(CmdÜbernehmen.CommandParameter)
         End If
     End Sub
