@@ -27,9 +27,9 @@ Public Class EditRecord
                 ErrorControls.Add(sender)
             End If
         Else
-            ' A Removed within 200 ms of the last Added from any control is ignored. The sender
-            ' then stays listed and Save stays disabled.
-            If Now.Subtract(LastErrorTime) < New TimeSpan(0, 0, 0, 0, 200) Then
+            ' A Removed while the sender still has an error (one error replaced by another) is
+            ' ignored. The sender then stays listed and Save stays disabled.
+            If Validation.GetHasError(CType(sender, DependencyObject)) Then
                 Exit Sub
             Else
                 ErrorControls.Remove(sender)
@@ -41,7 +41,7 @@ Public Class EditRecord
     End Sub
     Private Sub EditRecord_KeyUp(ByVal sender As Object, ByVal e As System.Windows.Input.KeyEventArgs) Handles Me.KeyUp
         ' Enter saves from anywhere except txtNotiz, which accepts returns as text.
-        If e.Key = Key.Enter AndAlso Me.txtNotiz.IsFocused = False Then
+        If e.Key = Key.Enter AndAlso Me.txtNotiz.IsFocused = False AndAlso Me.CmdSave.IsEnabled Then
             Me.CmdSave.Command.Execute(Me.CmdSave.CommandParameter)
         End If
     End Sub
