@@ -24,6 +24,9 @@ Public Class CategoryStatistic
         With defaultContent
             ' Copied unchanged. An unset source date stays Date.MinValue (01.01.0001).
             Me.DateOfMaxValue = .DateOfMaxValue
+            Me.MaxValue = .MaxValue
+            Me.MonthlyAverage = .MonthlyAverage
+            Me.ValuePerBooking = .ValuePerBooking
             Me.BookingCount = .BookingCount
             Me.DifferencePercentPreviousMonth = .DifferencePercentPreviousMonth
             Me.DifferencePercentThisMonth = .DifferencePercentThisMonth
