@@ -258,6 +258,7 @@ Public Class Database
                     BackupByClose = False
                     BackupMaxCounter = 5
                     Backupintervall = 3
+                    ProgramSetting.Backupname = String.Empty
                     WriteValueToXml("Finanzmanager/Settings/Backup/BackupName", "Value", String.Empty)
                 End If
 
