@@ -127,6 +127,7 @@ Namespace Finanzmanager.ViewModel.Usercontrols.Backstage
                 ' turning it off leaves the other as it is, so both can be off.
                 If value = True Then
                     ProgramSetting.BookFullRangeOfRegularBooking = False
+                    WriteValueToXml("Finanzmanager/Settings/RegularRecords", "BookFullRange", False.ToString())
                 End If
 
                 WriteValueToXml("Finanzmanager/Settings/RegularRecords", "ExactDaysBooking", value.ToString())
@@ -150,6 +151,7 @@ Namespace Finanzmanager.ViewModel.Usercontrols.Backstage
 
                 If value = True Then
                     ProgramSetting.ExactDaysBooking = False
+                    WriteValueToXml("Finanzmanager/Settings/RegularRecords", "ExactDaysBooking", False.ToString())
                 End If
 
                 WriteValueToXml("Finanzmanager/Settings/RegularRecords", "BookFullRange", value.ToString())
