@@ -422,9 +422,10 @@ Namespace Finanzmanager.ViewModel.Usercontrols
                 End With
                 lWindowController.ShowDialog(lNewBooking)
             Else
-                Dim lNewBooking As NewBooking = IUContainer.Resolve(Of NewBooking)(New ParameterOverride("Name", lng.GetValue("MonatseintragAnlegen", "Title", "Einnahme oder Ausgabe anlegen")))
-                lNewBooking.InitializeBooking(New Booking(SelectedBooking))
-                lWindowController.ShowDialog(lNewBooking)
+                Using lNewBooking As NewBooking = IUContainer.Resolve(Of NewBooking)(New ParameterOverride("Name", lng.GetValue("MonatseintragAnlegen", "Title", "Einnahme oder Ausgabe anlegen")))
+                    lNewBooking.InitializeBooking(New Booking(SelectedBooking))
+                    lWindowController.ShowDialog(lNewBooking)
+                End Using
             End If
         End Sub
 
@@ -482,6 +483,7 @@ Namespace Finanzmanager.ViewModel.Usercontrols
                 lListOfIDs = GetSelectedIds(TrvBankAccounts)
                 lListOfIDs.AddRange(GetNewBankAccountsIDs(ProgramInfo.BankAccounts))
                 CreateTrvBankAccounts(False, lListOfIDs)
+                ChangeCollectionView(Nothing, System.EventArgs.Empty)
                 ShowBookings()
             Else
                 Dim lNewInvoke As New RepositoryUpdatedRaise(AddressOf RepositoryWasUpdated)
@@ -658,6 +660,7 @@ Namespace Finanzmanager.ViewModel.Usercontrols
             CreateTrvCategories(True)
             CreateTrvBankAccounts(True)
             SelectAllCategories = True
+            ChangeCollectionView(Nothing, System.EventArgs.Empty)
             ShowBookings()
         End Sub
 #End Region
