@@ -76,9 +76,9 @@ Namespace Finanzmanager.ViewModel.Usercontrols
         End Sub
 
         Private Sub CommandFired(ByVal CommandTag As Object)
-            ' A tag of Nothing enables the Use button instead of being ignored.
+            ' A tag of Nothing enables the Use button only while a template is selected.
             If IsNothing(CommandTag) Then
-                _CmdUseIsEnabled = True
+                _CmdUseIsEnabled = Not IsNothing(ListViewSelectedItem)
                 OnPropertyChanged("CmdUseIsEnabled")
                 Exit Sub
             End If
