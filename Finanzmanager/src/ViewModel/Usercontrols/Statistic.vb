@@ -484,6 +484,7 @@ Namespace Finanzmanager.ViewModel.Usercontrols
 
         Private Sub BGW_RunWorkerCompleted(sender As Object, e As System.ComponentModel.RunWorkerCompletedEventArgs) Handles _BGW.RunWorkerCompleted
             Try
+                If e.Cancelled Then Exit Sub
                 For Each item In DirectCast(e.Result, List(Of String))
 
                     Select Case LCase(item)
@@ -507,12 +508,13 @@ Namespace Finanzmanager.ViewModel.Usercontrols
 
         Private Sub ReadAllBookings()
             Try
-                ' DatabaseValues is refilled in place, and the later month and year queries
-                ' receive this list. It must exist before the first ReadAllBookings job.
-                DatabaseValues.Clear()
+                ' DatabaseValues is filled into a new list that then replaces the old one, and the
+                ' later month and year queries receive this list.
+                Dim lBookings As New List(Of Booking)
                 For Each lYear In ProgramInfo.YearsInDatabase
-                    DatabaseValues.AddRange(IUContainer.Resolve(Of Controller.Database.Content.Bookings)().GetYearContent(DatabaseInfo.Connection, lYear))
+                    lBookings.AddRange(IUContainer.Resolve(Of Controller.Database.Content.Bookings)().GetYearContent(DatabaseInfo.Connection, lYear))
                 Next
+                DatabaseValues = lBookings
             Catch ex As Exception
                 Throw CreateNewException("Sub [ReadAllBookings]", ex)
             End Try
@@ -620,8 +622,10 @@ Namespace Finanzmanager.ViewModel.Usercontrols
 
                                 Case CalculateCategories
                                     'Event hinzufügen, welcher aufgerufen wird, wenn eine Serie geklickt wird...
-                                    .DataMappings.Clear()
                                     If ShowExpenditure = True Then
+                                        For Each lMapping In .DataMappings.ToList.FindAll(Function(m) m.MemberName = "YValue" OrElse m.MemberName = "ToolTipText" OrElse m.MemberName = "LabelText" OrElse m.MemberName = "LabelEnabled")
+                                            .DataMappings.Remove(lMapping)
+                                        Next
                                         .DataMappings.Add(New DataMapping() With {.MemberName = "YValue", .Path = "Y2Value"})
                                         .DataMappings.Add(New DataMapping() With {.MemberName = "ToolTipText", .Path = "ToolTipText2"})
                                         .DataMappings.Add(New DataMapping() With {.MemberName = "LabelText", .Path = "Y2LabelText"})
@@ -738,8 +742,10 @@ Namespace Finanzmanager.ViewModel.Usercontrols
 
                                 Case CalculateCategories
                                     'Event hinzufügen, welcher aufgerufen wird, wenn eine Serie geklickt wird...
-                                    .DataMappings.Clear()
                                     If ShowExpenditure = True Then
+                                        For Each lMapping In .DataMappings.ToList.FindAll(Function(m) m.MemberName = "YValue" OrElse m.MemberName = "ToolTipText" OrElse m.MemberName = "LabelText")
+                                            .DataMappings.Remove(lMapping)
+                                        Next
                                         .DataMappings.Add(New DataMapping() With {.MemberName = "YValue", .Path = "Y2Value"})
                                         .DataMappings.Add(New DataMapping() With {.MemberName = "ToolTipText", .Path = "ToolTipText2"})
                                         .DataMappings.Add(New DataMapping() With {.MemberName = "LabelText", .Path = "Y2LabelText"})
@@ -1322,13 +1328,14 @@ Namespace Finanzmanager.ViewModel.Usercontrols
             Try
                 Dim lCategoryStatistic As New CategoryStatistic With {.Name = Name, .ID = ID}
                 Dim lSelectedCategoryIDs As New List(Of Integer) From {ID}
+                Dim lCheckedTreeIDs As List(Of Integer) = GetTrvSelectedIds(TrvCategories)
                 ProgramInfo.Categories.ToList.ForEach(Sub(Kategorie)
                                                           If Kategorie.ID = ID Then
                                                               Kategorie.Children.ForEach(Sub(Children)
-                                                                                             ' The children's IDs join only in summarized mode.
+                                                                                             ' The checked children's IDs join only in summarized mode.
                                                                                              ' This matches CalculateMajorCategories, where a
                                                                                              ' parent bar also holds its checked children.
-                                                                                             If SummarizedCategories Then lSelectedCategoryIDs.Add(Children.ID)
+                                                                                             If SummarizedCategories AndAlso lCheckedTreeIDs.Contains(Children.ID) Then lSelectedCategoryIDs.Add(Children.ID)
                                                                                          End Sub)
                                                           End If
                                                       End Sub)
@@ -1504,7 +1511,7 @@ Namespace Finanzmanager.ViewModel.Usercontrols
                     End With
                 Next
                 TrvCategories.Add(lParentItem)
-                If Not IsNothing(TrvCategories(0)) Then TrvCategories(0).Initialize()
+                If Not IsNothing(lParentItem) Then lParentItem.Initialize()
             Next
         End Sub
 
