@@ -138,7 +138,7 @@ Namespace Finanzmanager.ViewModel.Usercontrols
             Select Case CStr(sender)
                 Case "BtnDownload"
                     ShowDownloadProgress = True
-                    _TmpFile = GetRandomTempFile() + _Updater.BuildFileExtention
+                    _TmpFile = GetRandomTempFile()
                     _Updater.DownloadBuildAsync(_TmpFile)
                     _CanDownload = False
                 Case "BtnInstall"
@@ -162,7 +162,7 @@ Namespace Finanzmanager.ViewModel.Usercontrols
         End Sub
 
         Private Function GetRandomTempFile() As String
-            Dim TmpName As String = System.IO.Path.GetTempPath + "FinanzmanagerV8-Setup"
+            Dim TmpName As String = System.IO.Path.GetTempPath + "FinanzmanagerV8-Setup" + _Updater.BuildFileExtention
             'Delete the file if possible, so we can keep the temp directory clean.
             If IO.File.Exists(TmpName) Then
                 Try
@@ -173,7 +173,7 @@ Namespace Finanzmanager.ViewModel.Usercontrols
                 'If the file wasn't deleted, fall back to random name
                 If IO.File.Exists(TmpName) Then
                     Do
-                        TmpName = System.IO.Path.GetTempPath + System.IO.Path.GetRandomFileName()
+                        TmpName = System.IO.Path.GetTempPath + System.IO.Path.GetRandomFileName() + _Updater.BuildFileExtention
                     Loop While IO.File.Exists(TmpName)
                 End If
             End If
@@ -193,10 +193,10 @@ Namespace Finanzmanager.ViewModel.Usercontrols
                 'Remove the trash
                 Try
                     System.IO.File.Delete(_TmpFile)
-                    MsgBox(lng.GetValue("UpdatePage", "MessageDownloadError", "Die Datei konnte nicht heruntergeladen werden. Bitte versuchen Sie es zu einem späteren Zeitpunkt noch einmal."), MsgBoxStyle.Information)
                 Catch ex As Exception
                     'If some error occured, just go on without deleting the trash.
                 End Try
+                MsgBox(lng.GetValue("UpdatePage", "MessageDownloadError", "Die Datei konnte nicht heruntergeladen werden. Bitte versuchen Sie es zu einem späteren Zeitpunkt noch einmal."), MsgBoxStyle.Information)
             End If
             _CanDownload = True
             ShowDownloadProgress = False
