@@ -82,9 +82,9 @@ Namespace Finanzmanager.ViewModel.Usercontrols
                 Return _ShowGlobalValues
             End Get
             Set(value As Boolean)
-                ' Calls CalculateBalance, which reloads only if the selected year has changed
-                ' since the last load.
+                ' Clears the displayed year so CalculateBalance reloads with the new setting.
                 _ShowGlobalValues = value
+                _DisplayedYear = 0
                 CalculateBalance()
             End Set
         End Property
@@ -115,6 +115,7 @@ Namespace Finanzmanager.ViewModel.Usercontrols
 
                 ' Math.Round rounds halves to even by default, so 400.5 becomes 400 and 401.5
                 ' becomes 402.
+                If MonthCount = 0 Then Return 0
                 Return Math.Round(MonthExpenditureSum / MonthCount)
             End Get
         End Property
@@ -130,6 +131,7 @@ Namespace Finanzmanager.ViewModel.Usercontrols
                 ' Uses the same month count as the expenditure average, so both trend lines divide
                 ' by the same number.
                 MonthCount = BarChartContext.Where(Function(lvalue) lvalue.Expenditure > 0 OrElse lvalue.Revenue > 0).Count
+                If MonthCount = 0 Then Return 0
                 Return Math.Round(MonthExpenditureRevenue / MonthCount)
             End Get
         End Property
@@ -152,6 +154,7 @@ Namespace Finanzmanager.ViewModel.Usercontrols
         Private Sub ProgramInfos_PropertyChanged(ByVal sender As Object, ByVal e As System.ComponentModel.PropertyChangedEventArgs) Handles _ProgramInfos.PropertyChanged
             Select Case e.PropertyName
                 Case "BookingsOfYear"
+                    _DisplayedYear = 0
                     CalculateBalance()
             End Select
         End Sub
@@ -172,6 +175,7 @@ Namespace Finanzmanager.ViewModel.Usercontrols
                                           Dim LoadedTotal As New MonthTotal
                                           Dim LoadedBarChartBookings As New ObjectModel.ObservableCollection(Of BarChartBooking)
                                           Dim MonthTotals As Dictionary(Of Byte, MonthTotal) = CalculateMonthValues(ShowGlobalValues)
+                                          If MonthTotals.Count = 0 Then _DisplayedYear = 0
 
                                           For Each MonthValue In MonthTotals.Keys
                                               Dim MonthData As MonthTotal = MonthTotals.Item(MonthValue)
@@ -291,7 +295,7 @@ Namespace Finanzmanager.ViewModel.Usercontrols
                 Dim MonthWForLoop As Byte
 
                 If ForAllUsers = True Then ProgramInfo.ProgramUser.ForEach(Sub(lUser)
-                                                                               If lUser.ID <> ProgramInfo.CurrentUser.ID OrElse lUser.HideMyData = False Then
+                                                                               If lUser.ID <> ProgramInfo.CurrentUser.ID AndAlso lUser.HideMyData = False Then
                                                                                    UserList.Add(lUser)
                                                                                End If
                                                                            End Sub)
