@@ -41,7 +41,7 @@ Namespace Finanzmanager.ViewModel.Window
                 ' Never returns an empty list. With no categories, the view gets one item named
                 ' with the placeholder text.
                 If ProgrammInfos.AlleKategorien.Count = 0 Then
-                    Return New List(Of PrivateTypes.Class.Category)({New PrivateTypes.Class.Category With {.Name = lng.GetValue("Global", "CategoryErrorItem", "Bitte erst anlegen")}})
+                    Return New List(Of PrivateTypes.Class.Category)({New PrivateTypes.Class.Category With {.Name = "(" & lng.GetValue("Global", "CategoryErrorItem", "Bitte erst anlegen") & ")"}})
                 Else
                     Return ProgrammInfos.AlleKategorien
                 End If
