@@ -212,7 +212,7 @@ Namespace Finanzmanager.ViewModel.Window
                     If dialogSaveFile.ShowDialog = True Then
                         ' FilterIndex counts from 1. With the XLSX entry present, 3 is the CSV
                         ' entry.
-                        If dialogSaveFile.FilterIndex = 3 Then
+                        If dialogSaveFile.FilterIndex = filter.Split("|"c).Length \ 2 Then
                             If MsgBox(lng.GetValue("ExportToExcel", "CSV4EachYear", "Soll für jedes Jahr eine separate CSV - Datei angelegt werden"), MsgBoxStyle.YesNo) = MsgBoxResult.Yes Then
                                 ' This value is only set when the CSV filter is chosen, and it
                                 ' keeps its last answer otherwise.
@@ -261,6 +261,7 @@ Namespace Finanzmanager.ViewModel.Window
             ' Gibt es Monate, die ausgelesen werden sollen?
             If SelectedMonths.Count = 0 Then
                 MsgBox(lng.GetValue("ExportToExcel", "NoMonthsSelected", "Es wurde kein Monat ausgewählt."), MsgBoxStyle.Exclamation)
+                e.Cancel = True
                 Exit Sub
             End If
 
@@ -269,11 +270,11 @@ Namespace Finanzmanager.ViewModel.Window
 
             ' Each run adds one step per non-empty month here and one per MonthCreationSuccessful
             ' event from the converter. Progress starts at -1. For one year with 3 months,
-            ' MaxProgress is 1 + (3 - 1) * 2 = 5, and six steps raise Progress from -1 to 5.
-            Me.MaxProgress = 1
+            ' MaxProgress is -1 + 3 * 2 = 5, and six steps raise Progress from -1 to 5.
+            Me.MaxProgress = -1
 
             For Each Key As String In SelectedMonths.Keys
-                Me.MaxProgress += (SelectedMonths(Key).Count - 1) * 2
+                Me.MaxProgress += SelectedMonths(Key).Count * 2
             Next
 
             ' Setting e.Cancel makes RunWorkerCompleted report Cancelled, so
@@ -305,7 +306,7 @@ Namespace Finanzmanager.ViewModel.Window
         End Sub
 
         Private Sub BGW_RunWorkerCompleted(ByVal sender As Object, ByVal e As System.ComponentModel.RunWorkerCompletedEventArgs) Handles BGW.RunWorkerCompleted
-            If e.Cancelled Then
+            If e.Cancelled OrElse e.Error IsNot Nothing Then
                 RaiseEvent ExportSuccessful(False)
             Else
                 RaiseEvent ExportSuccessful(True)
@@ -398,6 +399,7 @@ Namespace Finanzmanager.ViewModel.Window
                                 Row("Kontoname") = Buchungen(Buchungstabelle.Rows.IndexOf(Row)).BankAccountName
                                 Row("UniqueID") = Buchungen(Buchungstabelle.Rows.IndexOf(Row)).UniqueID
                                 Row("ArtÜbersetzt") = Buchungen(Buchungstabelle.Rows.IndexOf(Row)).KindTranslated
+                                Row("Art") = Buchungen(Buchungstabelle.Rows.IndexOf(Row)).KindTranslated
                             Next
 
                             ' The DataTable is a reference, so the renames and removals below
