@@ -51,11 +51,12 @@ Namespace Finanzmanager.ViewModel.Window
             Select Case ItemIndex
                 Case 0
 
-                    ' If a view model of this tab's type is already active, it is disposed rather
-                    ' than replaced. Indexes other than 0 and 1 do nothing.
+                    ' If a view model of this tab's type is already active, it is kept; otherwise the
+                    ' previous one is disposed and replaced. Indexes other than 0 and 1 do nothing.
                     If Not IsNothing(ActiveWorkspace) AndAlso ActiveWorkspace.GetType Is GetType(NewRecord) Then
-                        ActiveWorkspace.Dispose()
+                        ' Already shown; keep it.
                     Else
+                        If Not IsNothing(ActiveWorkspace) Then ActiveWorkspace.Dispose()
 
                         Dim CurrentViewModel As NewRecord = IUContainer.Resolve(Of NewRecord)(New ParameterOverride("Name", "NewRecord"))
                         CurrentViewModel.TextBoxVerFocused = True
@@ -70,8 +71,9 @@ Namespace Finanzmanager.ViewModel.Window
                 Case 1
 
                     If Not IsNothing(ActiveWorkspace) AndAlso ActiveWorkspace.GetType Is GetType(NewRecordTemplate) Then
-                        ActiveWorkspace.Dispose()
+                        ' Already shown; keep it.
                     Else
+                        If Not IsNothing(ActiveWorkspace) Then ActiveWorkspace.Dispose()
                         Dim CurrentViewModel As NewRecordTemplate = IUContainer.Resolve(Of NewRecordTemplate)(New ParameterOverride("Name", "NewRecordTemplate"))
 
                         _ActiveWorkspace = CurrentViewModel
