@@ -234,10 +234,13 @@ Public Class Search
         ' A fresh collection replaces the old one, so earlier matches never mix with new ones.
         SearchResult = New ObjectModel.ObservableCollection(Of Record)
 
-        If Not IsNothing(e) Then
+        If Not IsNothing(e) AndAlso IsNothing(e.Error) Then
             For Each item As Record In CType(e.Result, List(Of Record))
                 SearchResult.Add(item)
             Next
+        ElseIf Not IsNothing(e) Then
+            MsgBox(e.Error.Message, MsgBoxStyle.Exclamation)
+            Application.GlobalExceptionHandler(CreateNewException("Function[BGW_RunWorkerCompleted]", e.Error))
         End If
         ' For example, three matches give "Gefundene Datensätze: 3" with the default text.
         FoundItemsCount = lng.GetValue("Search", "FoundItemsCount", "Gefundene Datensätze:") & " " & SearchResult.Count.ToString()
@@ -349,8 +352,8 @@ Public Class Search
             Next
 
         Catch ex As Exception
-            MsgBox(ex.Message, MsgBoxStyle.Exclamation)
-            Application.GlobalExceptionHandler(CreateNewException("Function[SearchInFields]", ex))
+            ' Reported once, by the completed handler, instead of a partial result.
+            Throw CreateNewException("Function[SearchInFields]", ex)
         End Try
 
         Return Result
