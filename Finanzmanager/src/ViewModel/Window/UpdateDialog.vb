@@ -210,6 +210,8 @@ Public Class UpdateDialog
             Case "CmdDownload"
                 ProgressBarVisible = Visibility.Visible
                 CanExecuteCmd = False
+                RemoveHandler UPD.DownloadFileCompleted, AddressOf DownloadComplete
+                RemoveHandler UPD.DownloadProgressChanged, AddressOf DownloadProgressChanged
                 AddHandler UPD.DownloadFileCompleted, AddressOf DownloadComplete
                 AddHandler UPD.DownloadProgressChanged, AddressOf DownloadProgressChanged
                 Me.Progress = 0
@@ -337,9 +339,9 @@ Public Class UpdateDialog
             Meldung = Funktionen.Allgemeines.ReplaceString(lng.GetValue("UpdateDialog", "MessageInstall", "Um das Update zu installieren muss #Placeholder# beendet werden. Klicken Sie auf 'Installieren' um die Installation zu beginnen."), "#Placeholder#", My.Application.Info.ProductName)
         Else
             Try
-                IO.File.Delete(_TmpFile)
                 MsgBox(lng.GetValue("UpdateDialog", "MessageDownloadError", "Die Datei konnte nicht heruntergeladen werden. Bitte versuchen Sie es zu einem späteren Zeitpunkt noch einmal."), MsgBoxStyle.Information)
                 Meldung = lng.GetValue("UpdateDialog", "MessageDownloadError", "Die Datei konnte nicht heruntergeladen werden. Bitte versuchen Sie es zu einem späteren Zeitpunkt noch einmal.")
+                IO.File.Delete(_TmpFile)
             Catch ex As Exception
                 'nichts weiter tun
             End Try
