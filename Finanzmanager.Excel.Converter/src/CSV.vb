@@ -52,9 +52,11 @@ Class CSV
                     If DtColumn.ColumnName.ToLower = "id" Then
                         Continue For
                     End If
-                    ' CR+LF line breaks inside a value become spaces so that each row stays on one
-                    ' CSV line.
-                    strTempString &= DtRow(DtColumn).ToString.Replace(vbNewLine, " ") & ";"
+                    ' Line breaks inside a value become spaces so that each row stays on one
+                    ' CSV line. A value containing a semicolon is enclosed in double quotes.
+                    Dim strValue As String = DtRow(DtColumn).ToString.Replace(vbNewLine, " ").Replace(vbCr, " ").Replace(vbLf, " ")
+                    If strValue.Contains(";") Then strValue = """" & strValue.Replace("""", """""") & """"
+                    strTempString &= strValue & ";"
                 Next
                 strTempString = Left(strTempString, Len(strTempString) - 1)
 
