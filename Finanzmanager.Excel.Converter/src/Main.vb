@@ -132,14 +132,16 @@ Public Class Main
                 If CSVForEachYear Then
                     ' For "C:\out\Konten.csv" and year "2012" this gives "C:\out\Konten_2012.csv".
                     Dim YearFilePath As String = Path.GetDirectoryName(ExcelFilePath) & "\" & Path.GetFileNameWithoutExtension(ExcelFilePath) & "_" & Jahr & ".csv"
-                    Dim fs As New FileStream(YearFilePath, FileMode.Create, FileAccess.ReadWrite, FileShare.Write)
-                    ' Encoding.Default writes in the system's ANSI code page, not UTF-8.
-                    Dim fw As New StreamWriter(fs, Encoding.Default)
-                    For Each line As String In LstContent
-                        fw.WriteLine(line)
-                    Next
-                    fw.Close()
-                    fs.Close()
+                    Using fs As New FileStream(YearFilePath, FileMode.Create, FileAccess.ReadWrite, FileShare.Write)
+                        ' Encoding.Default writes in the system's ANSI code page, not UTF-8.
+                        Using fw As New StreamWriter(fs, Encoding.Default)
+                            For Each line As String In LstContent
+                                fw.WriteLine(line)
+                            Next
+                            fw.Close()
+                            fs.Close()
+                        End Using
+                    End Using
                     ' Cleared so the next year's file does not repeat this year's lines.
                     LstContent.Clear()
                     TableHeaderCreated = False
@@ -149,13 +151,15 @@ Public Class Main
             If Not CSVForEachYear Then
                 ' OpenOrCreate does not truncate. The file starts empty only because
                 ' ExportDataTable2Excel deleted it first.
-                Dim fs As New FileStream(ExcelFilePath, FileMode.OpenOrCreate)
-                Dim fw As New StreamWriter(fs, Encoding.Default)
-                For Each line As String In LstContent
-                    fw.WriteLine(line)
-                Next
-                fw.Close()
-                fs.Close()
+                Using fs As New FileStream(ExcelFilePath, FileMode.OpenOrCreate)
+                    Using fw As New StreamWriter(fs, Encoding.Default)
+                        For Each line As String In LstContent
+                            fw.WriteLine(line)
+                        Next
+                        fw.Close()
+                        fs.Close()
+                    End Using
+                End Using
             End If
             Return True
         Catch ex As Exception
@@ -189,6 +193,7 @@ Public Class Main
                                             For Each CurrentRow As DataRow In DtValueTable.Rows
                                                 intRow += 1
                                                 For Each CurrentColumn As DataColumn In DtValueTable.Columns
+                                                    If String.Equals(CurrentColumn.ColumnName, "ID", StringComparison.InvariantCultureIgnoreCase) Then Continue For
                                                     objWorksheet.CellCollection(intRow, DtValueTable.Columns.IndexOf(CurrentColumn)).Value = CurrentRow(CurrentColumn)
                                                 Next
                                             Next
