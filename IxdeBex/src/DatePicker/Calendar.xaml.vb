@@ -9,9 +9,9 @@ Namespace DatePicker
 Public Class Calendar : Implements INotifyPropertyChanged
 
     Public Shared Sub SelectedDate_Changed(d As DependencyObject, e As DependencyPropertyChangedEventArgs)
-        ' Going through the CLR setter raises SelectedDateChanged and PropertyChanged for
-        ' binding-driven changes. SetValue with an equal value does not re-enter this callback.
-        CType(d, Calendar).SelectedDate = CType(e.NewValue, DateTime?)
+        ' SelectedDateChanged and PropertyChanged are raised here for setter-driven and
+        ' binding-driven changes alike. SetValue with an equal value does not re-enter this callback.
+        CType(d, Calendar).RaiseSelectedDateChanged(CType(e.NewValue, DateTime?))
         CType(d, Calendar).OfficeCalenderControl.SelectedDate = CType(e.NewValue, DateTime?)
     End Sub
 
@@ -45,14 +45,17 @@ Public Class Calendar : Implements INotifyPropertyChanged
         End Get
         Set(value As DateTime?)
             Call SetValue(SelectedDateProperty, value)
-            RaiseEvent SelectedDateChanged(Me, value)
-            Call OnPropertyChanged("SelectedDate")
         End Set
     End Property
 
     Public Event PropertyChanged(sender As Object, e As PropertyChangedEventArgs) Implements INotifyPropertyChanged.PropertyChanged
     Private Sub OnPropertyChanged(Name As String)
         RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs(Name))
+    End Sub
+
+    Private Sub RaiseSelectedDateChanged(value As DateTime?)
+        RaiseEvent SelectedDateChanged(Me, value)
+        Call OnPropertyChanged("SelectedDate")
     End Sub
 
     Private Sub PART_Today_Click(sender As Object, e As RoutedEventArgs)
