@@ -69,6 +69,7 @@ Class CustomPicker : Inherits System.Windows.Controls.DatePicker : Implements IN
     ''' child is absent, nothing is done.
     ''' </summary>
     Protected Overrides Sub OnCalendarOpened(ByVal e As System.Windows.RoutedEventArgs)
+        MyBase.OnCalendarOpened(e)
         Dim MyPopup As Primitives.Popup = CType(Me.Template.FindName("PART_Popup", Me), Primitives.Popup)
         If IsNothing(MyPopup) Then Exit Sub
         Dim MyCal As System.Windows.Controls.Calendar = CType(MyPopup.Child, System.Windows.Controls.Calendar)
