@@ -42,6 +42,7 @@ Public Class TextBoxDatePicker
             ' A midnight value, as a calendar day click gives, leaves the kept time unchanged.
             If newValue.TimeOfDay <> TimeSpan.Zero Then
                 DirectCast(d, TextBoxDatePicker)._TimeOfDay = newValue.TimeOfDay
+                time = newValue.TimeOfDay
             End If
         End If
 
@@ -115,6 +116,7 @@ Public Class TextBoxDatePicker
     End Sub
 
     Private Sub CalendarOpened(sender As Object, e As RoutedEventArgs)
+        RemoveHandler RootGrid.MouseLeave, AddressOf RootGrid_MouseLeave
         AddHandler RootGrid.MouseLeave, AddressOf RootGrid_MouseLeave
     End Sub
 
