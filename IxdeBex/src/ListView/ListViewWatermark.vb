@@ -27,12 +27,11 @@ Public Class ListViewWatermark
     End Sub
 
     ''' <summary>
-    ''' Routes changes through the CLR setter to raise PropertyChanged; the equal value written back
-    ''' does not fire this callback again. Nothing is ignored.
+    ''' Raises PropertyChanged once for every value change, whatever its source; the value itself
+    ''' is left as it was set.
     ''' </summary>
     Private Shared Sub WatermarkText_Changed(d As DependencyObject, e As DependencyPropertyChangedEventArgs)
-        If IsNothing(e.NewValue) Then Exit Sub
-        DirectCast(d, ListViewWatermark).WatermarkText = e.NewValue.ToString
+        DirectCast(d, ListViewWatermark).OnPropertyChanged("WatermarkText")
     End Sub
 
     Public Property WatermarkText As String
@@ -41,7 +40,6 @@ Public Class ListViewWatermark
         End Get
         Set(value As String)
             SetValue(WatermarkProperty, value)
-            OnPropertyChanged("WatermarkText")
         End Set
     End Property
 #End Region
@@ -56,8 +54,7 @@ Public Class ListViewWatermark
                                        FrameworkPropertyMetadataOptions.Journal, New PropertyChangedCallback(AddressOf ShowHeader_Changed)))
 
     Private Shared Sub ShowHeader_Changed(d As DependencyObject, e As DependencyPropertyChangedEventArgs)
-        If IsNothing(e.NewValue) Then Exit Sub
-        DirectCast(d, ListViewWatermark).ShowHeader = e.NewValue
+        DirectCast(d, ListViewWatermark).OnPropertyChanged("ShowHeader")
     End Sub
 
     Public Property ShowHeader As Visibility
@@ -66,7 +63,6 @@ Public Class ListViewWatermark
         End Get
         Set(value As Visibility)
             SetValue(ShowHeaderProperty, value)
-            OnPropertyChanged("ShowHeader")
         End Set
     End Property
 #End Region
@@ -83,8 +79,7 @@ Public Class ListViewWatermark
                                       FrameworkPropertyMetadataOptions.Journal, New PropertyChangedCallback(AddressOf ItemForeground_Changed)))
 
     Private Shared Sub ItemForeground_Changed(d As DependencyObject, e As DependencyPropertyChangedEventArgs)
-        If IsNothing(e.NewValue) Then Exit Sub
-        DirectCast(d, ListViewWatermark).ItemForeground = e.NewValue
+        DirectCast(d, ListViewWatermark).OnPropertyChanged("ItemForeground")
     End Sub
 
     Public Property ItemForeground As Object
@@ -93,7 +88,6 @@ Public Class ListViewWatermark
         End Get
         Set(value As Object)
             SetValue(ItemForegroundProperty, value)
-            OnPropertyChanged("ItemForeground")
         End Set
     End Property
 #End Region
