@@ -16,8 +16,8 @@ Public Class XML
         ' The declaration is created before the root so it can be placed first in the document.
         Dim weaNode As XmlDeclaration = xmlDoc.CreateXmlDeclaration("1.0", "utf-8", Nothing)
 
-        Dim rootNode As XmlElement = xmlDoc.CreateElement(NameWurzelElement)
         Try
+            Dim rootNode As XmlElement = xmlDoc.CreateElement(NameWurzelElement)
             ' With no root element yet, DocumentElement is Nothing, so InsertBefore appends the
             ' declaration. It must run before the root is appended to stay in front.
             xmlDoc.InsertBefore(weaNode, xmlDoc.DocumentElement)
