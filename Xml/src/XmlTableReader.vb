@@ -14,7 +14,7 @@ Public Class XmlTableReader
         Try
             ' FileMode.Open requires the file to exist; the stream is closed when the Using block
             ' exits after the schema is built.
-            Using S As New IO.FileStream(Document, IO.FileMode.Open)
+            Using S As New IO.FileStream(Document, IO.FileMode.Open, IO.FileAccess.Read)
                 Return Reader(S, Table)
             End Using
         Catch ex As Exception
@@ -41,7 +41,7 @@ Public Class XmlTableReader
     End Function
     Public Function GetAllTableSchema(Document As String) As System.Collections.Generic.List(Of Contracts.Xml.IXmlTableReader.XmlTable) Implements Contracts.Xml.IXmlTableReader.GetAllTableSchema
         Try
-            Using S As New IO.FileStream(Document, IO.FileMode.Open)
+            Using S As New IO.FileStream(Document, IO.FileMode.Open, IO.FileAccess.Read)
                 Return ReaderAll(S)
             End Using
         Catch ex As Exception
@@ -107,7 +107,7 @@ Public Class XmlTableReader
             Next
             Return xTabelle
         Catch ex As Exception
-            Throw New Exception("Error while Reading TableSchema. Function [Reader]" & vbNewLine & ex.Message, ex.InnerException)
+            Throw New Exception("Error while Reading TableSchema. Function [Reader]" & vbNewLine & ex.Message, ex)
         Finally
             ' This runs on success and on failure, so the caller always gets the stream back
             ' positioned at its end.
