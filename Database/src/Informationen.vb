@@ -162,9 +162,9 @@ Public Class Informationen
             Next
             Return lstTables
         Catch ex As Exception
-            ' Appends the function name to the message. The new exception's inner exception is the
-            ' original's inner one, not the original itself.
-            Throw New Exception(ex.Message & vbNewLine & "Function: [GetAllTables]", ex.InnerException)
+            ' Appends the function name to the message. The original is kept as the inner
+            ' exception.
+            Throw New Exception(ex.Message & vbNewLine & "Function: [GetAllTables]", ex)
         Finally
             If DatabaseConn.State = ConnectionState.Open Then
                 DatabaseConn.Close()
@@ -188,7 +188,7 @@ Public Class Informationen
             Next
             Return lstTables
         Catch ex As Exception
-            Throw New Exception(ex.Message & vbNewLine & "Function: [GetSpecialTables]", ex.InnerException)
+            Throw New Exception(ex.Message & vbNewLine & "Function: [GetSpecialTables]", ex)
         Finally
             If DatabaseConn.State = ConnectionState.Open Then
                 DatabaseConn.Close()
@@ -211,7 +211,7 @@ Public Class Informationen
             Next
             Return lstTables
         Catch ex As Exception
-            Throw New Exception(ex.Message & vbNewLine & "Function: [GetYearTables]", ex.InnerException)
+            Throw New Exception(ex.Message & vbNewLine & "Function: [GetYearTables]", ex)
         Finally
             If DatabaseConn.State = ConnectionState.Open Then
                 DatabaseConn.Close()

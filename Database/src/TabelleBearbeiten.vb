@@ -17,7 +17,7 @@ Public Class TabelleBearbeiten
             Command.ExecuteNonQuery()
             Return True
         Catch ex As Exception
-            Throw New Exception(ex.Message & vbNewLine & "Function: [DeleteTable]", ex.InnerException)
+            Throw New Exception(ex.Message & vbNewLine & "Function: [DeleteTable]", ex)
         Finally
             If Connection.State = ConnectionState.Open Then Connection.Close()
         End Try
@@ -56,7 +56,7 @@ Public Class TabelleBearbeiten
             Next
             Return True
         Catch ex As Exception
-            Throw New Exception(ex.Message & vbNewLine & "Function: [InsertLine]", ex.InnerException)
+            Throw New Exception(ex.Message & vbNewLine & "Function: [InsertLine]", ex)
         Finally
             If Connection.State = ConnectionState.Open Then Connection.Close()
         End Try
@@ -83,7 +83,7 @@ Public Class TabelleBearbeiten
             Next
             Return True
         Catch ex As Exception
-            Throw New Exception(ex.Message & vbNewLine & "Function: [AddColumn]", ex.InnerException)
+            Throw New Exception(ex.Message & vbNewLine & "Function: [AddColumn]", ex)
         Finally
             If Connection.State = ConnectionState.Open Then Connection.Close()
         End Try
@@ -120,7 +120,7 @@ Public Class TabelleBearbeiten
             Next
             Return True
         Catch ex As Exception
-            Throw New Exception(ex.Message & vbNewLine & "Function: [UpdateLine]", ex.InnerException)
+            Throw New Exception(ex.Message & vbNewLine & "Function: [UpdateLine]", ex)
         Finally
             If Connection.State = ConnectionState.Open Then Connection.Close()
         End Try
@@ -150,7 +150,7 @@ Public Class TabelleBearbeiten
             Command.ExecuteNonQuery()
             Return True
         Catch ex As Exception
-            Throw New Exception(ex.Message & vbNewLine & "Function: [DeleteLine]", ex.InnerException)
+            Throw New Exception(ex.Message & vbNewLine & "Function: [DeleteLine]", ex)
         Finally
             If Connection.State = ConnectionState.Open Then Connection.Close()
         End Try

@@ -171,9 +171,7 @@ namespace Finanzmanager.DSU.Version
             catch (Exception ex)
             {
                 Logger.WriteLog(ex.Message, Logger.ELogLevel.FATAL);
-                // Only the inner exception is passed on, not ex itself, so the stack of the
-                // original failure is dropped.
-                throw new Exception($"{ex.Message}{Environment.NewLine}Function: [UpdateDatabase V6.5.0]", ex.InnerException);
+                throw new Exception($"{ex.Message}{Environment.NewLine}Function: [UpdateDatabase V6.5.0]", ex);
             }
             finally
             {
@@ -559,7 +557,7 @@ namespace Finanzmanager.DSU.Version
                 Logger.WriteLog(ex.Message, Logger.ELogLevel.FATAL);
                 // The exception text and the end-of-block log name 6.6.0 even though this step
                 // targets 6.7.0.0.
-                throw new Exception($"{ex.Message}{Environment.NewLine}Function: [UpdateDatabase V6.6.0]", ex.InnerException);
+                throw new Exception($"{ex.Message}{Environment.NewLine}Function: [UpdateDatabase V6.6.0]", ex);
             }
             finally
             {

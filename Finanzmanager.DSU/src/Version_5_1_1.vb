@@ -20,7 +20,7 @@ Namespace Finanzmanager.DSU.Version
 
                 Return True
             Catch ex As Exception
-                Throw New Exception(ex.Message & vbNewLine & "Function: [UpdateDatabase V5.1.1]", ex.InnerException)
+                Throw New Exception(ex.Message & vbNewLine & "Function: [UpdateDatabase V5.1.1]", ex)
             End Try
         End Function
 

@@ -13,7 +13,7 @@ Namespace Finanzmanager.DSU.Version
                 If Not UpdateTabellen(ConnectionString) Then Return False
                 Return True
             Catch ex As Exception
-                Throw New Exception(ex.Message & vbNewLine & "Function: [UpdateDatabase V5.1.2]", ex.InnerException)
+                Throw New Exception(ex.Message & vbNewLine & "Function: [UpdateDatabase V5.1.2]", ex)
             End Try
         End Function
 

@@ -27,7 +27,7 @@ Namespace Finanzmanager.DSU.Version
                 Return True
             Catch ex As Exception
                 logger.Write(ex.Message, logger.logType.Error)
-                Throw New Exception(ex.Message & vbCrLf & "Function: [UpdateDatabase V5.1.3]", ex.InnerException)
+                Throw New Exception(ex.Message & vbCrLf & "Function: [UpdateDatabase V5.1.3]", ex)
             Finally
                 ' This runs on every path: success, an early False return, or an exception.
                 logger.Write("Ende Updateblock Version '5.1.3.0'", logger.logType.Notice)

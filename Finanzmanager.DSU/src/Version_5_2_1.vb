@@ -30,7 +30,7 @@ Namespace Finanzmanager.DSU.Version
                 logger.Write(ex.Message, logger.logType.Error)
                 ' Every failure reaches the caller as an exception after being logged.
                 ' UpdateDatabase returns False only when UpdateBankAccountTable does.
-                Throw New Exception(ex.Message & vbNewLine & "Function: [UpdateDatabase V5.2.0]", ex.InnerException)
+                Throw New Exception(ex.Message & vbNewLine & "Function: [UpdateDatabase V5.2.0]", ex)
 
             Finally
                 ' The end marker is logged on success, on a False result and on an exception

@@ -33,9 +33,7 @@ namespace Finanzmanager.DSU.Version
             catch (System.Exception exc)
             {
                 Logger.WriteLog(exc.Message, Logger.ELogLevel.error);
-                // The new exception keeps exc.InnerException rather than exc, so the original
-                // stack trace survives only as message text.
-                throw new Exception(string.Format("{0}{1}{2}", exc.Message, Environment.NewLine, "Function: [UpdateDatabase V6.5.1]"), exc.InnerException);
+                throw new Exception(string.Format("{0}{1}{2}", exc.Message, Environment.NewLine, "Function: [UpdateDatabase V6.5.1]"), exc);
             }
             finally
             {

@@ -38,10 +38,7 @@ namespace Finanzmanager.DSU.Version
             catch (System.Exception exc)
             {
                 Logger.WriteLog(exc.Message, Logger.ELogLevel.error);
-                // The new exception is given exc.InnerException rather than exc itself, so the
-                // original exception's stack trace is lost and only its message text survives in
-                // the wrapper.
-                throw new Exception(string.Format("{0}{1}{2}", exc.Message, Environment.NewLine, "Function: [UpdateDatabase V6.6.0]"), exc.InnerException);
+                throw new Exception(string.Format("{0}{1}{2}", exc.Message, Environment.NewLine, "Function: [UpdateDatabase V6.6.0]"), exc);
             }
             finally
             {

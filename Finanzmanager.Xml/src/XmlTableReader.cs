@@ -22,9 +22,7 @@ namespace Finanzmanager.Xml
             }
             catch (Exception ex)
             {
-                // Rewrapping keeps the message and the inner exception but drops the caught
-                // exception itself and its stack trace.
-                throw new Exception(ex.Message, ex.InnerException);
+                throw new Exception(ex.Message, ex);
             }
         }
 
@@ -36,7 +34,7 @@ namespace Finanzmanager.Xml
             }
             catch (Exception ex)
             {
-                throw new Exception(ex.Message, ex.InnerException);
+                throw new Exception(ex.Message, ex);
             }
         }
 
@@ -49,7 +47,7 @@ namespace Finanzmanager.Xml
             }
             catch (Exception e)
             {
-                throw new Exception(e.Message, e.InnerException);
+                throw new Exception(e.Message, e);
             }
         }
 
@@ -64,7 +62,7 @@ namespace Finanzmanager.Xml
             }
             catch (Exception ex)
             {
-                throw new Exception(ex.Message, ex.InnerException);
+                throw new Exception(ex.Message, ex);
             }
         }
 
@@ -130,7 +128,7 @@ namespace Finanzmanager.Xml
             }
             catch (Exception ex)
             {
-                throw new Exception("Error while Reading TableSchema. Function [Reader]"+System.Environment.NewLine+ex.Message, ex.InnerException);
+                throw new Exception("Error while Reading TableSchema. Function [Reader]"+System.Environment.NewLine+ex.Message, ex);
             }
             finally
             {
@@ -190,7 +188,7 @@ namespace Finanzmanager.Xml
             catch (Exception ex)
             {
                 // The message names Reader even though this is ReaderAll.
-                throw new Exception("Error while Reading TableSchema. Function [Reader]" + System.Environment.NewLine + ex.Message, ex.InnerException);
+                throw new Exception("Error while Reading TableSchema. Function [Reader]" + System.Environment.NewLine + ex.Message, ex);
             }
             finally
             {

@@ -17,9 +17,9 @@ Public Class XmlMenuReader
                 Return ReadStructurOfXml(fstream)
             End Using
         Catch ex As Exception
-            ' The new exception keeps the message and the original's InnerException, but its type
-            ' becomes plain Exception.
-            Throw New Exception(ex.Message, ex.InnerException)
+            ' The new exception keeps the message and holds the original as its InnerException,
+            ' but its type becomes plain Exception.
+            Throw New Exception(ex.Message, ex)
         End Try
     End Function
 
@@ -31,7 +31,7 @@ Public Class XmlMenuReader
         Try
             Return ReadStructurOfXml(XmlFile)
         Catch ex As Exception
-            Throw New Exception(ex.Message, ex.InnerException)
+            Throw New Exception(ex.Message, ex)
         End Try
     End Function
 
@@ -127,7 +127,7 @@ Public Class XmlMenuReader
             ' Each level appends its own marker. A failure two submenus deep reads "msg", then
             ' "Function: [GetSubItems]" twice, then "Function: [ReadStructurOfXml]", each on its
             ' own line.
-            Throw New Exception(ex.Message & vbNewLine & "Function: [ReadStructurOfXml]", ex.InnerException)
+            Throw New Exception(ex.Message & vbNewLine & "Function: [ReadStructurOfXml]", ex)
         End Try
         Return rval
     End Function
@@ -195,7 +195,7 @@ Public Class XmlMenuReader
                 rval.Add(mi)
             Next
         Catch ex As Exception
-            Throw New Exception(ex.Message & vbNewLine & "Function: [GetSubItems]", ex.InnerException)
+            Throw New Exception(ex.Message & vbNewLine & "Function: [GetSubItems]", ex)
         End Try
         Return rval
     End Function

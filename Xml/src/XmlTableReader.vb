@@ -18,7 +18,7 @@ Public Class XmlTableReader
                 Return Reader(S, Table)
             End Using
         Catch ex As Exception
-            Throw New Exception(ex.Message, ex.InnerException)
+            Throw New Exception(ex.Message, ex)
         End Try
     End Function
     ''' <summary>
@@ -29,14 +29,14 @@ Public Class XmlTableReader
         Try
             Return Reader(Document, Table)
         Catch ex As Exception
-            Throw New Exception(ex.Message, ex.InnerException)
+            Throw New Exception(ex.Message, ex)
         End Try
     End Function
     Public Function GetAllTableSchema(Document As IO.Stream) As System.Collections.Generic.List(Of Contracts.Xml.IXmlTableReader.XmlTable) Implements Contracts.Xml.IXmlTableReader.GetAllTableSchema
         Try
             Return ReaderAll(Document)
         Catch ex As Exception
-            Throw New Exception(ex.Message, ex.InnerException)
+            Throw New Exception(ex.Message, ex)
         End Try
     End Function
     Public Function GetAllTableSchema(Document As String) As System.Collections.Generic.List(Of Contracts.Xml.IXmlTableReader.XmlTable) Implements Contracts.Xml.IXmlTableReader.GetAllTableSchema
@@ -45,7 +45,7 @@ Public Class XmlTableReader
                 Return ReaderAll(S)
             End Using
         Catch ex As Exception
-            Throw New Exception(ex.Message, ex.InnerException)
+            Throw New Exception(ex.Message, ex)
         End Try
     End Function
 #End Region
@@ -166,7 +166,7 @@ Public Class XmlTableReader
             Next
             Return xTabellen
         Catch ex As Exception
-            Throw New Exception("Error while Reading TableSchema. Function [Reader]" & vbNewLine & ex.Message, ex.InnerException)
+            Throw New Exception("Error while Reading TableSchema. Function [Reader]" & vbNewLine & ex.Message, ex)
         Finally
             Document.Seek(0, IO.SeekOrigin.End)
         End Try

@@ -41,7 +41,7 @@ Namespace Version
             Catch ex As Exception
                 ' The caught message is kept in the new exception's text, with the function name
                 ' added.
-                Throw New Exception(ex.Message & vbNewLine & "Function: [UpdateDatabase V4]", ex.InnerException)
+                Throw New Exception(ex.Message & vbNewLine & "Function: [UpdateDatabase V4]", ex)
             End Try
         End Function
 

@@ -104,9 +104,7 @@ namespace Finanzmanager.Database.Controller.Table
             }
             catch (Exception ex)
             {
-                // Only the message and the inner exception are kept, so the stack trace of the
-                // caught exception is dropped.
-                throw new Exception(ex.Message + Environment.NewLine + "Function: [CreateTable]", ex.InnerException);
+                throw new Exception(ex.Message + Environment.NewLine + "Function: [CreateTable]", ex);
             }
             finally
             {

@@ -33,7 +33,7 @@ namespace Finanzmanager.Database.Controller.Table
             {
                 throw new Exception(
                     string.Format("{0}{1}{2}", ex.Message, Environment.NewLine, "Function: [DeleteTable]"),
-                    ex.InnerException);
+                    ex);
             }
             finally
             {
@@ -113,7 +113,7 @@ namespace Finanzmanager.Database.Controller.Table
             {
                 throw new Exception(
                     string.Format("{0}{1}{2}", ex.Message, Environment.NewLine, "Function: [InsertLine]"),
-                    ex.InnerException);
+                    ex);
             }
             finally
             {
@@ -194,7 +194,7 @@ namespace Finanzmanager.Database.Controller.Table
             {
                 throw new Exception(
                     string.Format("{0}{1}{2}", ex.Message, Environment.NewLine, "Function: [InsertLine]"),
-                    ex.InnerException);
+                    ex);
             }
             finally
             {
@@ -247,7 +247,7 @@ namespace Finanzmanager.Database.Controller.Table
             {
                 var Output =
                     new Exception(string.Format("{0}{1}{2}{3}{4}", ex.Message, Environment.NewLine, "Function: [AddColumn]",
-                        Environment.NewLine, SqlCommand.CommandText), ex.InnerException);
+                        Environment.NewLine, SqlCommand.CommandText), ex);
                 throw Output;
             }
             finally
@@ -273,7 +273,7 @@ namespace Finanzmanager.Database.Controller.Table
             {
                 throw new Exception(
                     string.Format("{0}{1}{2}", ex.Message, Environment.NewLine, "Function: [ChangeColumnType]"),
-                    ex.InnerException);
+                    ex);
             }
         }
 
@@ -293,7 +293,7 @@ namespace Finanzmanager.Database.Controller.Table
             {
                 throw new Exception(
                     string.Format("{0}{1}{2}", ex.Message, Environment.NewLine, "Function: [DeleteColumn]"),
-                    ex.InnerException);
+                    ex);
             }
         }
 
@@ -363,7 +363,7 @@ namespace Finanzmanager.Database.Controller.Table
             {
                 throw new Exception(
                     string.Format("{0}{1}{2}", ex.Message, Environment.NewLine, "Function: [RenameColumn]"),
-                    ex.InnerException);
+                    ex);
             }
             finally
             {
@@ -455,7 +455,7 @@ namespace Finanzmanager.Database.Controller.Table
             {
                 throw new Exception(
                     string.Format("{0}{1}{2}", ex.Message, Environment.NewLine, "Function: [UpdateLine]"),
-                    ex.InnerException);
+                    ex);
             }
             finally
             {
@@ -515,7 +515,7 @@ namespace Finanzmanager.Database.Controller.Table
             {
                 throw new Exception(
                     string.Format("{0}{1}{2}", ex.Message, Environment.NewLine, "Function: [DeleteLine]"),
-                    ex.InnerException);
+                    ex);
             }
             finally
             {
@@ -888,7 +888,7 @@ namespace Finanzmanager.Database.Controller.Table
                 // DeleteColumn. DeleteColumn then adds its own function tag on top.
                 throw new Exception(
                     string.Format("{0}{1}{2}", ex.Message, Environment.NewLine, "Function: [ChangeColumnType]"),
-                    ex.InnerException);
+                    ex);
             }
             finally
             {

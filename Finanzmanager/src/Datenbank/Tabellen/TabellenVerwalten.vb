@@ -254,7 +254,7 @@ Public Class TabellenVerwalten
             myMsgBoxText = lng.GetValue("TabellenVerwalten", "CheckTablesError", "Beim prüfen der Datenbankstruktur ist ein Fehler aufgetreten.")
             myMsgBoxText = myMsgBoxText & vbNewLine & ex.Message
 
-            ex = New Exception(myMsgBoxText, ex.InnerException)
+            ex = New Exception(myMsgBoxText, ex)
 
             MsgBox(ex.Message, MsgBoxStyle.Exclamation)
 

@@ -181,10 +181,9 @@ namespace Finanzmanager.Controller.Database.Tables
             }
             catch (Exception ex)
             {
-                // The new exception keeps only ex.InnerException, so the direct error from ITable
-                // is lost. Unlike the string overload, this one rethrows the original exception
-                // after reporting it.
-                ex = new Exception(lng.GetValue("TabellenVerwalten", "TableExistsError", "Beim Prüfen, ob die Tabelle #Placeholder# vorhanden ist, ist ein Fehler aufgetreten.").ReplaceString("#Placeholder#","''" + TableInfo.Name + "''"), ex.InnerException);
+                // Unlike the string overload, this one rethrows the original exception after
+                // reporting it.
+                ex = new Exception(lng.GetValue("TabellenVerwalten", "TableExistsError", "Beim Prüfen, ob die Tabelle #Placeholder# vorhanden ist, ist ein Fehler aufgetreten.").ReplaceString("#Placeholder#","''" + TableInfo.Name + "''"), ex);
                 App.ShowMsgBox(ex.Message, MessageBoxButton.OK, MessageBoxImage.Exclamation);
                 App.GlobalExceptionHandler(ex, true);
                 throw;
@@ -207,7 +206,7 @@ namespace Finanzmanager.Controller.Database.Tables
             }
             catch (Exception ex)
             {
-                ex = new Exception(lng.GetValue("TabellenVerwalten", "TableExistsError", "Beim Prüfen, ob die Tabelle #Placeholder# vorhanden ist, ist ein Fehler aufgetreten.").ReplaceString("#Placeholder#", "''" + TableInfo.Name + "''"), ex.InnerException);
+                ex = new Exception(lng.GetValue("TabellenVerwalten", "TableExistsError", "Beim Prüfen, ob die Tabelle #Placeholder# vorhanden ist, ist ein Fehler aufgetreten.").ReplaceString("#Placeholder#", "''" + TableInfo.Name + "''"), ex);
                 App.ShowMsgBox(ex.Message, MessageBoxButton.OK, MessageBoxImage.Exclamation);
                 App.GlobalExceptionHandler(ex, true);
                 throw;
@@ -237,7 +236,7 @@ namespace Finanzmanager.Controller.Database.Tables
             {
                 // This overload returns false on error, so a failed check looks the same as a
                 // missing table.
-                ex = new Exception(lng.GetValue("TabellenVerwalten", "TableExistsError", "Beim Prüfen, ob die Tabelle #Placeholder# vorhanden ist, ist ein Fehler aufgetreten.").ReplaceString("#Placeholder#", "''" + Tablename + "''"), ex.InnerException);
+                ex = new Exception(lng.GetValue("TabellenVerwalten", "TableExistsError", "Beim Prüfen, ob die Tabelle #Placeholder# vorhanden ist, ist ein Fehler aufgetreten.").ReplaceString("#Placeholder#", "''" + Tablename + "''"), ex);
                 App.ShowMsgBox(ex.Message, System.Windows.MessageBoxButton.OK, MessageBoxImage.Exclamation);
                 App.GlobalExceptionHandler(ex, true);
                 return false;
@@ -292,9 +291,9 @@ namespace Finanzmanager.Controller.Database.Tables
             }
             catch (Exception ex)
             {
-                // The original message is appended to the localized one, while the chained inner
-                // exception skips ex itself.
-                ex = new Exception(lng.GetValue("TabellenVerwalten","CheckTablesError","Beim prüfen der Datenbankstruktur ist ein Fehler aufgetreten.") + Environment.NewLine + ex.Message, ex.InnerException);
+                // The original message is appended to the localized one, and ex is kept as the
+                // inner exception.
+                ex = new Exception(lng.GetValue("TabellenVerwalten","CheckTablesError","Beim prüfen der Datenbankstruktur ist ein Fehler aufgetreten.") + Environment.NewLine + ex.Message, ex);
                 App.ShowMsgBox(ex.Message, System.Windows.MessageBoxButton.OK, MessageBoxImage.Exclamation);
                 App.GlobalExceptionHandler(ex, true);
                 return false;
