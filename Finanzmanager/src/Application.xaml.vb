@@ -89,7 +89,7 @@ Public Class Application
             Dim pMainWindow = IUContainer.Resolve(Of ViewModel.Window.MainWindow)(
                 New ParameterOverrides From {{"Name", My.Application.Info.ProductName}})
 
-            AddHandler pMainWindow.CloseApplication, AddressOf MainWindowClosing
+            AddHandler pMainWindow.CloseApplication, Sub() MainWindow.Close()
 
             MainWindow.DataContext = pMainWindow
             ' Blocks mouse input on the main window while the background load runs.
@@ -506,9 +506,9 @@ Public Class Application
     End Function
 
     ''' <summary>
-    ''' Handles both the window's Closing event and the view model's CloseApplication event. The
-    ''' database is backed up before exit. If the backup throws, the message is shown and the
-    ''' program still shuts down.
+    ''' Handles the window's Closing event, which the view model's CloseApplication raises by
+    ''' closing the window. The database is backed up before exit. If the backup throws, the message
+    ''' is shown and the program still shuts down.
     ''' </summary>
     Public Sub MainWindowClosing(sender As Object, e As EventArgs)
         Try

@@ -554,7 +554,7 @@ Public Class Updater
 
 
         Try
-            Dim rssReader As New XmlTextReader(url)
+            Using rssReader As New XmlTextReader(url)
             rssReader.XmlResolver = Nothing
             Dim doc As XDocument = XDocument.Load(rssReader)
             Dim root As XElement = doc.Root.Element("Changelog")
@@ -578,9 +578,8 @@ Public Class Updater
                 Next
             End If
 
-            If rssReader.ReadState <> ReadState.EndOfFile Then
-                rssReader.Close()
-            End If
+            rssReader.Close()
+            End Using
 
             Return True
 

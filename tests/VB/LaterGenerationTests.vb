@@ -22,7 +22,7 @@ Public Class LaterGenerationTests
 
         Dim lRead = lCategories.GetAll(lConnection)
         Assert.Equal({"Wohnen", "Strom"}, lRead.Select(Function(c) c.Name).ToArray())
-        ' A top category is stored without a parent (0) and its child points at it.
-        Assert.Equal({0, 1}, lRead.Select(Function(c) c.ParentID).ToArray())
+        ' A top category is stored without a parent and read back as -1; its child points at it.
+        Assert.Equal({-1, 1}, lRead.Select(Function(c) c.ParentID).ToArray())
     End Sub
 End Class

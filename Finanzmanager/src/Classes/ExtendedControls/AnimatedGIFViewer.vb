@@ -199,12 +199,17 @@ Namespace Finanzmanager.Classes.ExtendedControls
         End Sub
 
         ''' <summary>
-        ''' Stops the animation. Loading again does not restart it; only a new GIFSource or GIFSpeed
-        ''' does.
+        ''' Stops the animation. Loading again restarts it.
         ''' </summary>
         Private Sub AnimatedGIFViewer_Unloaded(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs) Handles Me.Unloaded
 
             KillCurrentTimer()
+
+        End Sub
+
+        Private Sub AnimatedGIFViewer_Loaded(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs) Handles Me.Loaded
+
+            If IsNothing(_FrameTimer) Then GIFSourceSet()
 
         End Sub
 

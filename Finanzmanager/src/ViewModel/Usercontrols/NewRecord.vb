@@ -104,7 +104,7 @@ Namespace Finanzmanager.ViewModel.Usercontrols
                 ' every read so the selector is not empty. The placeholder is not part of
                 ' AlleKategorien.
                 If ProgrammInfos.AlleKategorien.Count = 0 Then
-                    Return New List(Of Category)(New Category() {New Category With {.Name = lng.GetValue("Global", "CategoryErrorItem", "Bitte erst anlegen")}})
+                    Return New List(Of Category)(New Category() {New Category With {.Name = "(" & lng.GetValue("Global", "CategoryErrorItem", "Bitte erst anlegen") & ")"}})
                 Else
                     Return ProgrammInfos.AlleKategorien
                 End If

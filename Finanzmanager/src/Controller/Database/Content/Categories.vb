@@ -109,9 +109,8 @@ Namespace Finanzmanager.Controller.Database.Content
         End If
 
         Result.Content.Add(New Contracts.Publictypes.Database.UpdateValue.Value With {.Column = "Name", .NewValue = Values.Name})
-        ' The If result is Integer, so any ParentID of 0 or less is written as
-        ' 0.
-        Result.Content.Add(New Contracts.Publictypes.Database.UpdateValue.Value With {.Column = "ParentID", .NewValue = If(Values.ParentID > 0, Values.ParentID, Nothing)})
+        ' As in InsertInto, a ParentID of 0 or less is stored as null.
+        Result.Content.Add(New Contracts.Publictypes.Database.UpdateValue.Value With {.Column = "ParentID", .NewValue = If(Values.ParentID > 0, CObj(Values.ParentID), DBNull.Value)})
 
         Return Result
       Catch ex As Exception
