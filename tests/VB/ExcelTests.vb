@@ -41,8 +41,9 @@ Public Class ExcelTests
         Dim lEvents As List(Of String) = Nothing
         Using lBook As New XLWorkbook(Export(".xlsx", lEvents))
             Dim lSheet = lBook.Worksheet("2012")
-            ' Header without ID above its values; a blank row after January's two rows.
+            ' Header and values without ID; a blank row after January's two rows.
             Assert.Equal("Datum", lSheet.Cell(1, 2).GetString())
+            Assert.True(lSheet.Cell(2, 1).IsEmpty())
             Assert.Equal(New DateTime(2012, 1, 2), lSheet.Cell(3, 2).GetDateTime())
             Assert.Equal(-25D, lSheet.Cell(3, 3).GetValue(Of Decimal)())
             Assert.True(lSheet.Cell(4, 4).IsEmpty())

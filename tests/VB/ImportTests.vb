@@ -6,10 +6,10 @@ Imports Finanzmanager.Import.Importer
 Imports Xunit
 
 Public Class ImportTests
-    ' The files carry German amounts (MT940 "12,50") or are read as such (PList), as the program does.
-    Private Shared Function Parse(Parser As Func(Of String, DataTable, DataTable), File As String) As DataTable
+    ' The files are read in a German culture, as the program is used; MT940 carries German amounts ("12,50").
+    Private Shared Function Parse(Parser As Func(Of String, DataTable, DataTable), File As String, Optional Culture As String = "de-DE") As DataTable
         Dim lCulture = Thread.CurrentThread.CurrentCulture
-        Thread.CurrentThread.CurrentCulture = New CultureInfo("de-DE")
+        Thread.CurrentThread.CurrentCulture = New CultureInfo(Culture)
         Try
             Dim lTable As New DataTable()
             For Each lColumn In {("ID", GetType(Integer)), ("Verwendungszweck", GetType(String)), ("Datum", GetType(DateTime)),
@@ -56,6 +56,16 @@ Public Class ImportTests
     End Sub
 
     <Fact>
+    Public Sub MarksMT940ReversalsButNotReferencesHoldingTheirLetters()
+        Dim lFile = Path.GetTempFileName()
+        File.WriteAllLines(lFile, {":20:STARTUMS", ":61:1203150315DR20,00NMSCCARD 4711", ":86:?20Kartenzahlung?30X",
+                                   ":61:1203160316RD5,00NTRFNONREF", ":86:?20Storno?30X", ":62F:C120316EUR0,00"})
+        Dim lTable = MT940(lFile)
+        Assert.Equal({"", "Ausgabe", 20D}, Row(lTable, 0, "Status", "Art", "Betrag"))
+        Assert.Equal({"Fehler", "Error", 0D}, Row(lTable, 1, "Status", "Art", "Betrag"))
+    End Sub
+
+    <Fact>
     Public Sub ParsesPListAccounts()
         Dim lTable = Parse(Function(lFile, lValues)
                                Assert.True(New PList().ParseFile(lFile, lValues))
@@ -66,5 +76,15 @@ Public Class ImportTests
         Assert.Equal({"Hausverwaltung", "Wohnen", New DateTime(2012, 3, 5), "Ausgabe", 12.5D, "Miete Maerz"},
                      Row(lTable, 0, "Verwendungszweck", "Kategorie", "Datum", "Art", "Betrag", "Notiz"))
         Assert.Equal({"Einnahmen", 500.5D}, Row(lTable, 1, "Art", "Betrag"))
+    End Sub
+
+    <Fact>
+    Public Sub ReadsPListAmountsWithAPointInAnyCulture()
+        ' In English the comma is the group separator, so "-12,50" would read as -1250.
+        Dim lTable = Parse(Function(lFile, lValues)
+                               Assert.True(New PList().ParseFile(lFile, lValues))
+                               Return lValues
+                           End Function, DataFile("Accounts.plist"), "en-US")
+        Assert.Equal({12.5D, 500.5D}, lTable.Rows.Cast(Of DataRow)().Select(Function(lRow) lRow("Betrag")).ToArray())
     End Sub
 End Class
