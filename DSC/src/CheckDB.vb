@@ -31,8 +31,8 @@ Public Class CheckDB
             If ds.Tables.Count > 0 Then
 
                 Dim dt As System.Data.DataTable = ds.Tables(0)
-                Dim id As Integer
                 For Each dr As System.Data.DataRow In dt.Rows
+                    Dim id As Integer = 0
 
                     If Not IsNothing(dr.Item("ID")) AndAlso Not dr.Item("ID").GetType.Equals(GetType(DBNull)) Then
                         id = dr.Item("ID")
