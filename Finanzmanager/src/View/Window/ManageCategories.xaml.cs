@@ -66,7 +66,7 @@ namespace Finanzmanager.View.Window
             // ignored.
             if (PopupInputBox.IsOpen)
             {
-                if (e.Key == Key.Return)
+                if (e.Key == Key.Return && BtnOk.Command.CanExecute(BtnOk.CommandParameter))
                     BtnOk.Command.Execute(BtnOk.CommandParameter);
                 else if (e.Key == Key.Escape)
                 {

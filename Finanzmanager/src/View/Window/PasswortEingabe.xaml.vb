@@ -13,13 +13,13 @@ Namespace Finanzmanager.View.Window
         ''' already be bound, or this throws.
         ''' </summary>
         Private Sub TxtPw_PreviewKeyDown(ByVal sender As System.Object, ByVal e As System.Windows.Input.KeyEventArgs) Handles TxtPw.PreviewKeyDown
-            If e.Key = Input.Key.Enter Then
+            If e.Key = Input.Key.Enter AndAlso Me.CmdÜbernehmen.Command.CanExecute(Me.CmdÜbernehmen.CommandParameter) Then
                 Me.CmdÜbernehmen.Command.Execute(Me.CmdÜbernehmen.CommandParameter)
             End If
         End Sub
 
         Private Sub TxtPwReply_PreviewKeyDown(ByVal sender As System.Object, ByVal e As System.Windows.Input.KeyEventArgs) Handles TxtPwReply.PreviewKeyDown
-            If e.Key = Input.Key.Enter Then
+            If e.Key = Input.Key.Enter AndAlso Me.CmdÜbernehmen.Command.CanExecute(Me.CmdÜbernehmen.CommandParameter) Then
                 Me.CmdÜbernehmen.Command.Execute(Me.CmdÜbernehmen.CommandParameter)
             End If
         End Sub

@@ -22,7 +22,7 @@ Namespace Finanzmanager.View.Window
         ''' CmdSearch.Command to be bound.
         ''' </summary>
         Private Sub Search_KeyUp(ByVal sender As System.Object, ByVal e As System.Windows.Input.KeyEventArgs) Handles MyBase.KeyUp
-            If (e.Key = Input.Key.Enter) Then
+            If (e.Key = Input.Key.Enter) AndAlso Me.CmdSearch.Command.CanExecute(Me.CmdSearch.CommandParameter) Then
                 Me.CmdSearch.Command.Execute(Me.CmdSearch.CommandParameter)
             End If
         End Sub
