@@ -112,7 +112,7 @@ namespace Finanzmanager.ViewModel.Usercontrol.Workspace {
                     DownloadProgressText = "0 / " + Common.GetFileSize("", _DownloadFileSize);
                     ShowDownloadProgress = true;
 
-                    TemporaryDownloadFile = GetRandomTempFile() + Updater.BuildFileExtention;
+                    TemporaryDownloadFile = GetRandomTempFile();
                     Controller.TempFile.AddFilenameToCleanupList(TemporaryDownloadFile);
                     if (Updater.DownloadBuildAsync(TemporaryDownloadFile)) {
                         Application.Current.MainWindow.IsHitTestVisible = false;
@@ -148,11 +148,11 @@ namespace Finanzmanager.ViewModel.Usercontrol.Workspace {
         }
 
         private string GetRandomTempFile() {
-            string f = Path.GetTempPath() + "FinanzmanagerV8-Setup";
+            string f = Path.GetTempPath() + "FinanzmanagerV8-Setup" + Updater.BuildFileExtention;
             if (File.Exists(f)) {
                 try { File.Delete(f); } catch {}
                 if (File.Exists(f)) {
-                    for (; File.Exists(f); f = Path.GetTempPath() + Path.GetRandomFileName())
+                    for (; File.Exists(f); f = Path.GetTempPath() + Path.GetRandomFileName() + Updater.BuildFileExtention)
                         continue;
                 }
             }
@@ -175,8 +175,8 @@ namespace Finanzmanager.ViewModel.Usercontrol.Workspace {
             } else {
                 try {
                     File.Delete(TemporaryDownloadFile);
-                    App.ShowMsgBox(lng.GetValue("UpdatePage", "MessageDownloadError", "Die Datei konnte nicht heruntergeladen werden. Bitte versuchen Sie es zu einem späteren Zeitpunkt noch einmal."), MessageBoxButton.OK, MessageBoxImage.Warning);
                 } catch { }
+                App.ShowMsgBox(lng.GetValue("UpdatePage", "MessageDownloadError", "Die Datei konnte nicht heruntergeladen werden. Bitte versuchen Sie es zu einem späteren Zeitpunkt noch einmal."), MessageBoxButton.OK, MessageBoxImage.Warning);
             }
         }
 
