@@ -49,9 +49,8 @@ namespace Finanzmanager.Utilities.Logging
         {
             if (ExceptionClass != null)
             {
-                // GetCurrentMethod names this WriteLog method itself, not the caller, so the
-                // category always ends in "|WriteLog".
-                this.LogWriter.WriteLine(Message, MessageLevel, ExceptionClass.GetType().Name + "|" + System.Reflection.MethodBase.GetCurrentMethod().Name);
+                // The frame one above this method gives the caller's method name for the category.
+                this.LogWriter.WriteLine(Message, MessageLevel, ExceptionClass.GetType().Name + "|" + new System.Diagnostics.StackFrame(1).GetMethod().Name);
             }
             else
             {
