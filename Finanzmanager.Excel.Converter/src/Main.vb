@@ -138,8 +138,6 @@ Public Class Main
                             For Each line As String In LstContent
                                 fw.WriteLine(line)
                             Next
-                            fw.Close()
-                            fs.Close()
                         End Using
                     End Using
                     ' Cleared so the next year's file does not repeat this year's lines.
@@ -156,8 +154,6 @@ Public Class Main
                         For Each line As String In LstContent
                             fw.WriteLine(line)
                         Next
-                        fw.Close()
-                        fs.Close()
                     End Using
                 End Using
             End If

@@ -327,11 +327,7 @@ Public Class Updater
         fr.Method = "GET"
         Using resp As WebResponse = fr.GetResponse()
             Using sr As New StreamReader(resp.GetResponseStream(), System.Text.Encoding.Default)
-                Dim result As String
-                result = sr.ReadToEnd
-                sr.Close()
-                resp.Close()
-                Return result
+                Return sr.ReadToEnd
             End Using
         End Using
     End Function
@@ -519,26 +515,25 @@ Public Class Updater
 
         Try
             Using rssReader As New XmlTextReader(url)
-            rssReader.XmlResolver = Nothing
-            Dim doc As XDocument = XDocument.Load(rssReader)
-            Dim root As XElement = doc.Root.Element("Setup")
+                rssReader.XmlResolver = Nothing
+                Dim doc As XDocument = XDocument.Load(rssReader)
+                Dim root As XElement = doc.Root.Element("Setup")
 
-            If Not IsNothing(root) Then
-                For Each child As XElement In root.Elements
-                    Select Case child.Name
-                        Case "Version"
-                            Me._CurrentVersion = New Version(child.Value)
-                        Case "Download"
-                            Me.SetupFile = child.Element("File").Value
-                            Me.SetupFolder = child.Element("Folder").Value
-                    End Select
-                Next
+                If Not IsNothing(root) Then
+                    For Each child As XElement In root.Elements
+                        Select Case child.Name
+                            Case "Version"
+                                Me._CurrentVersion = New Version(child.Value)
+                            Case "Download"
+                                Me.SetupFile = child.Element("File").Value
+                                Me.SetupFolder = child.Element("Folder").Value
+                        End Select
+                    Next
 
-                Me._BuildURL = CombineUrl(Me.SetupFolder, Me.SetupFile)
-            End If
+                    Me._BuildURL = CombineUrl(Me.SetupFolder, Me.SetupFile)
+                End If
 
 
-            rssReader.Close()
             End Using
 
             Return True
@@ -555,30 +550,29 @@ Public Class Updater
 
         Try
             Using rssReader As New XmlTextReader(url)
-            rssReader.XmlResolver = Nothing
-            Dim doc As XDocument = XDocument.Load(rssReader)
-            Dim root As XElement = doc.Root.Element("Changelog")
+                rssReader.XmlResolver = Nothing
+                Dim doc As XDocument = XDocument.Load(rssReader)
+                Dim root As XElement = doc.Root.Element("Changelog")
 
-            Me.ChangeLog = String.Empty
-            If Not IsNothing(root) Then
-                For Each child As XElement In root.Elements
-                    Dim liste As List(Of String) = GetContentFromSubNode(child)
+                Me.ChangeLog = String.Empty
+                If Not IsNothing(root) Then
+                    For Each child As XElement In root.Elements
+                        Dim liste As List(Of String) = GetContentFromSubNode(child)
 
-                    If liste.Count <> 0 Then
-                        If Not String.IsNullOrWhiteSpace(Me.ChangeLog) Then
-                            Me.ChangeLog &= vbCrLf & "   " & child.Name.LocalName & vbCrLf
-                        Else
-                            Me.ChangeLog &= "   " & child.Name.LocalName & vbCrLf
+                        If liste.Count <> 0 Then
+                            If Not String.IsNullOrWhiteSpace(Me.ChangeLog) Then
+                                Me.ChangeLog &= vbCrLf & "   " & child.Name.LocalName & vbCrLf
+                            Else
+                                Me.ChangeLog &= "   " & child.Name.LocalName & vbCrLf
+                            End If
+
+                            For Each entry In liste
+                                Me.ChangeLog &= vbTab & entry & vbCrLf
+                            Next
                         End If
+                    Next
+                End If
 
-                        For Each entry In liste
-                            Me.ChangeLog &= vbTab & entry & vbCrLf
-                        Next
-                    End If
-                Next
-            End If
-
-            rssReader.Close()
             End Using
 
             Return True
