@@ -436,14 +436,14 @@ Class XML
                                                           CreateNamespaceAttribute(ss, Sheets), _
                                                           CreateNamespaceAttribute(xmlns, Sheets)))
                                 Else
-                                Dim d As DateTime = CDate(dRow(col).ToString)
-                                root.Add(New XElement(Cell, _
-                                                      New XAttribute(StyleID, "Datum"), _
-                                                      CreateNamespaceAttribute(ss, Sheets), _
-                                                      CreateNamespaceAttribute(xmlns, Sheets), _
-                                                      New XElement(Data, _
-                                                                   New XAttribute(Type, "DateTime"), _
-                                                                   Format(d, "yyyy-MM-ddTHH:mm:ss.ffff").ToString))) 'Datum
+                                    Dim d As DateTime = CDate(dRow(col).ToString)
+                                    root.Add(New XElement(Cell, _
+                                                          New XAttribute(StyleID, "Datum"), _
+                                                          CreateNamespaceAttribute(ss, Sheets), _
+                                                          CreateNamespaceAttribute(xmlns, Sheets), _
+                                                          New XElement(Data, _
+                                                                       New XAttribute(Type, "DateTime"), _
+                                                                       Format(d, "yyyy-MM-ddTHH:mm:ss.ffff").ToString))) 'Datum
                                 End If
                             Case GetType(Decimal)
                                 ' The Number type with the Währung style shows the value as

@@ -58,20 +58,20 @@ Public Class UpdateCaller
             If Not Abort_Operation Then RaiseEvent ServerError()
             Return
         End Try
-            If Not Abort_Operation Then
-                If Result = Updater.SearchResult.Yes Then
+        If Not Abort_Operation Then
+            If Result = Updater.SearchResult.Yes Then
 
-                    RaiseEvent UpdateFound()
-                ElseIf Result = Updater.SearchResult.No Then
-                    RaiseEvent NoUpdateFound()
+                RaiseEvent UpdateFound()
+            ElseIf Result = Updater.SearchResult.No Then
+                RaiseEvent NoUpdateFound()
 
-                Else
+            Else
 
-                    ' Any result other than Yes or No counts as a server error.
-                    RaiseEvent ServerError()
+                ' Any result other than Yes or No counts as a server error.
+                RaiseEvent ServerError()
 
-                End If
             End If
+        End If
     End Sub
 
 
@@ -193,45 +193,45 @@ Private Shared Function FindClose( _
 
 
             Try
-            Do
-                ' "." and ".." are skipped so the recursion does not loop back on the same or the
-                ' parent folder.
-                If (data.sfileAttributes _
-                    And FILE_ATTRIBUTE_DIRECTORY) _
-                    = FILE_ATTRIBUTE_DIRECTORY Then
+                Do
+                    ' "." and ".." are skipped so the recursion does not loop back on the same or the
+                    ' parent folder.
+                    If (data.sfileAttributes _
+                        And FILE_ATTRIBUTE_DIRECTORY) _
+                        = FILE_ATTRIBUTE_DIRECTORY Then
 
-                    'dir found
-                    If data.fileName <> "." And
-                           data.fileName <> ".." Then
+                        'dir found
+                        If data.fileName <> "." And
+                               data.fileName <> ".." Then
 
-                        Dim parentFolder As String = _ZielFolder
-                        Dim subFolder As String = If(parentFolder = "", data.fileName, parentFolder & "\" & data.fileName)
-                        If Not Directory.Exists(Path.Combine(ProgrammOrdner, subFolder)) Then
-                            ' The local folder is created before recursing, so empty source
-                            ' folders also exist locally.
-                            Directory.CreateDirectory(Path.Combine(ProgrammOrdner, subFolder))
+                            Dim parentFolder As String = _ZielFolder
+                            Dim subFolder As String = If(parentFolder = "", data.fileName, parentFolder & "\" & data.fileName)
+                            If Not Directory.Exists(Path.Combine(ProgrammOrdner, subFolder)) Then
+                                ' The local folder is created before recursing, so empty source
+                                ' folders also exist locally.
+                                Directory.CreateDirectory(Path.Combine(ProgrammOrdner, subFolder))
+                            End If
+                            ' _ZielFolder holds the relative path of the folder being searched and is
+                            ' restored afterwards, so sibling folders are not nested. For example,
+                            ' source\bin\a.dll maps to ProgrammOrdner\bin\a.dll.
+                            _ZielFolder = subFolder
+                            FindAllFiles(Path.Combine(folder, data.fileName), pattern)
+                            _ZielFolder = parentFolder
+
                         End If
-                        ' _ZielFolder holds the relative path of the folder being searched and is
-                        ' restored afterwards, so sibling folders are not nested. For example,
-                        ' source\bin\a.dll maps to ProgrammOrdner\bin\a.dll.
-                        _ZielFolder = subFolder
-                        FindAllFiles(Path.Combine(folder, data.fileName), pattern)
-                        _ZielFolder = parentFolder
+                    ElseIf data.fileName Like pattern Then
+                        _filesVon.Add(Path.Combine(folder, data.fileName))
+                        If _ZielFolder = "" Then
+                            _filesNach.Add(Path.Combine(ProgrammOrdner, data.fileName))
+                        Else
+                            _filesNach.Add(Path.Combine(ProgrammOrdner, _ZielFolder & "\" & data.fileName))
+                        End If
 
                     End If
-                ElseIf data.fileName Like pattern Then
-                    _filesVon.Add(Path.Combine(folder, data.fileName))
-                    If _ZielFolder = "" Then
-                        _filesNach.Add(Path.Combine(ProgrammOrdner, data.fileName))
-                    Else
-                        _filesNach.Add(Path.Combine(ProgrammOrdner, _ZielFolder & "\" & data.fileName))
-                    End If
-
-                End If
-            Loop While (FindNextFile(findHandle, data) <> IntPtr.Zero)
+                Loop While (FindNextFile(findHandle, data) <> IntPtr.Zero)
             Finally
-            ' close the find handle
-            FindClose(findHandle)
+                ' close the find handle
+                FindClose(findHandle)
             End Try
         End If
 

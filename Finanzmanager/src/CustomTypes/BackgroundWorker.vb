@@ -40,17 +40,17 @@ Public Class BackgroundWorker
             Threading.Monitor.Enter(_WaitPoints)
             Try
 
-            If value = False Then
-                Dim FoundWaitPoint As KeyValuePair(Of Integer, Boolean) = _WaitPoints.Find(Function(WaitPoint) WaitPoint.Value)
+                If value = False Then
+                    Dim FoundWaitPoint As KeyValuePair(Of Integer, Boolean) = _WaitPoints.Find(Function(WaitPoint) WaitPoint.Value)
 
-                If IsNothing(FoundWaitPoint) = False Then _WaitPoints.Remove(FoundWaitPoint)
+                    If IsNothing(FoundWaitPoint) = False Then _WaitPoints.Remove(FoundWaitPoint)
 
-                If _WorkerCompletedRequested = True AndAlso _WaitPoints.Count <= 0 Then
-                    If IsNothing(_STADispatcher) = False Then _STADispatcher.Invoke(Sub() BackgroundWorker_Completed())
+                    If _WorkerCompletedRequested = True AndAlso _WaitPoints.Count <= 0 Then
+                        If IsNothing(_STADispatcher) = False Then _STADispatcher.Invoke(Sub() BackgroundWorker_Completed())
+                    End If
+                Else
+                    _WaitPoints.Add(New KeyValuePair(Of Integer, Boolean)(_WaitPoints.Count, True))
                 End If
-            Else
-                _WaitPoints.Add(New KeyValuePair(Of Integer, Boolean)(_WaitPoints.Count, True))
-            End If
 
             Finally
                 Threading.Monitor.Exit(_WaitPoints)
@@ -90,22 +90,22 @@ Public Class BackgroundWorker
 
     Protected Overrides Sub OnRunWorkerCompleted(e As System.ComponentModel.RunWorkerCompletedEventArgs)
         SyncLock _WaitPoints
-        _WorkerCompletedRequested = True
-        _RunWorkerCompletedEventArgs = e
+            _WorkerCompletedRequested = True
+            _RunWorkerCompletedEventArgs = e
 
-        If _WaitPoints.Count <= 0 Then BackgroundWorker_Completed()
+            If _WaitPoints.Count <= 0 Then BackgroundWorker_Completed()
 
-        If _WaitPoints.Count > 0 Then
-            ' IsBusy stays True while waiting for the wait points.
-            _IsBusy = True
-            _STADispatcher = Dispatcher.CurrentDispatcher
-            _TimeOutTimer = New DispatcherTimer
-            ' Counted in seconds; the default of 30 gives a 30 second timeout.
-            _TimeOutTimer.Interval = New TimeSpan(0, 0, 0, WaitTimeOut)
-            _TimeOutTimer.IsEnabled = False
-            AddHandler _TimeOutTimer.Tick, AddressOf _TimeOutTimer_Tick
-            _TimeOutTimer.Start()
-        End If
+            If _WaitPoints.Count > 0 Then
+                ' IsBusy stays True while waiting for the wait points.
+                _IsBusy = True
+                _STADispatcher = Dispatcher.CurrentDispatcher
+                _TimeOutTimer = New DispatcherTimer
+                ' Counted in seconds; the default of 30 gives a 30 second timeout.
+                _TimeOutTimer.Interval = New TimeSpan(0, 0, 0, WaitTimeOut)
+                _TimeOutTimer.IsEnabled = False
+                AddHandler _TimeOutTimer.Tick, AddressOf _TimeOutTimer_Tick
+                _TimeOutTimer.Start()
+            End If
         End SyncLock
     End Sub
 
