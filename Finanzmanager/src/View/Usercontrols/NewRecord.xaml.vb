@@ -2,7 +2,6 @@ Imports System.Windows.Controls
 
 Namespace Finanzmanager.View.Usercontrols
 Public Class NewRecord
-    Private LastErrorTime As Date
     Private ErrorControls As New List(Of Object)
 
     ''' <summary>
@@ -12,11 +11,11 @@ Public Class NewRecord
     Private Sub TextBox_Error(sender As Object, e As System.Windows.Controls.ValidationErrorEventArgs)
         If e.Action = ValidationErrorEventAction.Added Then
             CmdSave.IsEnabled = False
-            LastErrorTime = Now
             If ErrorControls.Contains(sender) = False Then ErrorControls.Add(sender)
         Else
             ' A removal is ignored while the control still reports a validation error (a replaced
-            ' error is added before the old one is removed), so that control stays listed and Save stays disabled.
+            ' error is added before the old one is removed), so that control stays listed and Save
+            ' stays disabled.
             If Not Validation.GetHasError(DirectCast(sender, System.Windows.DependencyObject)) Then
                 ErrorControls.Remove(sender)
                 If ErrorControls.Count = 0 Then CmdSave.IsEnabled = True

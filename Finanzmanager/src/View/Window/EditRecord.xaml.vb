@@ -11,7 +11,6 @@ Namespace Finanzmanager.View.Window
 Public Class EditRecord
 
     'Mit ErrorControls wird das aktiviert/deaktiviert des Speicher-Buttons verwaltet.
-    Dim LastErrorTime As DateTime
     Dim ErrorControls As New List(Of Object)
 
     ''' <summary>
@@ -21,7 +20,6 @@ Public Class EditRecord
     Private Sub TextBox_Error(ByVal sender As Object, ByVal e As System.Windows.Controls.ValidationErrorEventArgs)
         If e.Action = ValidationErrorEventAction.Added Then
             CmdSave.IsEnabled = False
-            LastErrorTime = Now
             ' Keeps one entry per control, so a single Removed clears it.
             If ErrorControls.Contains(sender) = False Then
                 ErrorControls.Add(sender)
