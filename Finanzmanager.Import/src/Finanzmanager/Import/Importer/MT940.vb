@@ -157,14 +157,12 @@ Namespace Finanzmanager.Import.Importer
                 If Lines.Count = 0 Then
                     Lines.Add(z, UmsatzBlock)
                 End If
-                Dim InputError As Boolean = False
                 z = 0
                 For Each i As Integer In Lines.Keys
                     Dim Line As List(Of String) = CType(Lines.Item(i), List(Of String))
                     For Each dZeile As String In Line
                         Select Case Left(dZeile, 4)
                             Case ":61:"
-                                InputError = False
                                 Zeile = New Hashtable
                                 Zeile.Add("Status", "")
                                 Try
@@ -186,7 +184,6 @@ Namespace Finanzmanager.Import.Importer
                                     ' and no Betrag.
                                     Dim sKopf As String = Left(dZeile, InStr(dZeile.ToUpper, "N")).ToUpper
                                     If (InStr(sKopf, "RC") <> 0) OrElse (InStr(sKopf, "RD") <> 0) Then
-                                        InputError = True
                                         Zeile("Status") = "Fehler"
                                         Zeile.Add("Art", "Error")
                                     ElseIf InStr(dZeile, "DR") <> 0 Then
