@@ -16,7 +16,7 @@ namespace ADOX {
         }
 
         public object ActiveConnection {
-            get { return _Engine.GetType().InvokeMember("ActiveConnection", BindingFlags.GetProperty, null, _Engine, null); }
+            get { return ComEngine.Call(_Engine, "ActiveConnection"); }
         }
     }
 
@@ -31,9 +31,10 @@ namespace ADOX {
             return Activator.CreateInstance(lType);
         }
 
-        internal static object Call(object Engine, string Method, params object[] Args) {
+        // A method call or a property read, as a late-bound call in VB makes it.
+        internal static object Call(object Engine, string Member, params object[] Args) {
             try {
-                return Engine.GetType().InvokeMember(Method, BindingFlags.InvokeMethod, null, Engine, Args);
+                return Engine.GetType().InvokeMember(Member, BindingFlags.InvokeMethod | BindingFlags.GetProperty, null, Engine, Args);
             } catch (TargetInvocationException ex) when (ex.InnerException != null) {
                 throw ex.InnerException;
             }
