@@ -128,10 +128,14 @@ Partial Public Class Application
             LoadBgw.RunWorkerAsync()
 
         Catch ex As Exception
-            Current.Shutdown(1)
-            GlobalExceptionHandler(ex)
-            MsgBox("Error loading Application!" & vbNewLine & ex.Message, MsgBoxStyle.Critical)
+            LoadFailed(ex)
         End Try
+    End Sub
+
+    Private Sub LoadFailed(ex As Exception)
+        Current.Shutdown(1)
+        GlobalExceptionHandler(ex)
+        MsgBox("Error loading Application!" & vbNewLine & ex.Message, MsgBoxStyle.Critical)
     End Sub
 
     Private Sub LoadBgw_DoWork(sender As Object, e As DoWorkEventArgs) Handles LoadBgw.DoWork
@@ -141,9 +145,7 @@ Partial Public Class Application
 
     Private Sub LoadBgw_RunWorkerCompleted(sender As Object, e As RunWorkerCompletedEventArgs) Handles LoadBgw.RunWorkerCompleted
         If e.Error IsNot Nothing Then
-            Current.Shutdown(1)
-            GlobalExceptionHandler(e.Error)
-            MsgBox("Error loading Application!" & vbNewLine & e.Error.Message, MsgBoxStyle.Critical)
+            LoadFailed(e.Error)
             Exit Sub
         End If
 
