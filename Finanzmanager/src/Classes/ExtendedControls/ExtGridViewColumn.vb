@@ -94,16 +94,17 @@ Namespace Finanzmanager.Classes.ExtendedControls
         Private Shared Sub isVisible_Changed(ByVal d As DependencyObject, ByVal e As DependencyPropertyChangedEventArgs)
 
             If Not IsNothing(d) Then
+                Dim Column As ExtGridViewColumn = DirectCast(d, ExtGridViewColumn)
 
                 ' Captured before the column is set to 0, so hiding then showing returns to this
                 ' width.
-                If DirectCast(d, ExtGridViewColumn)._defaultWidth = 0 Then DirectCast(d, ExtGridViewColumn)._defaultWidth = DirectCast(d, ExtGridViewColumn).Width
+                If Column._defaultWidth = 0 Then Column._defaultWidth = Column.Width
 
                 ' NewValue is Object and is converted to Boolean by late binding.
                 If e.NewValue Then
-                    DirectCast(d, ExtGridViewColumn).Width = DirectCast(d, ExtGridViewColumn)._defaultWidth
+                    Column.Width = Column._defaultWidth
                 Else
-                    DirectCast(d, ExtGridViewColumn).Width = 0
+                    Column.Width = 0
                 End If
 
             End If
