@@ -29,6 +29,13 @@ Public Class ImportTests
                      End Function, File)
     End Function
 
+    Private Shared Function PList(File As String, Optional Culture As String = "de-DE") As DataTable
+        Return Parse(Function(lFile, lTable)
+                         Assert.True(New PList().ParseFile(lFile, lTable))
+                         Return lTable
+                     End Function, File, Culture)
+    End Function
+
     Private Shared Function DataFile(Name As String, <CallerFilePath> Optional Source As String = "") As String
         Return Path.Combine(Path.GetDirectoryName(Source), "Data", Name)
     End Function
@@ -67,10 +74,7 @@ Public Class ImportTests
 
     <Fact>
     Public Sub ParsesPListAccounts()
-        Dim lTable = Parse(Function(lFile, lValues)
-                               Assert.True(New PList().ParseFile(lFile, lValues))
-                               Return lValues
-                           End Function, DataFile("Accounts.plist"))
+        Dim lTable = PList(DataFile("Accounts.plist"))
         ' Only the account with transactions; the amount's sign gives the kind.
         Assert.Equal(2, lTable.Rows.Count)
         Assert.Equal({"Hausverwaltung", "Wohnen", New DateTime(2012, 3, 5), "Ausgabe", 12.5D, "Miete Maerz"},
@@ -81,10 +85,7 @@ Public Class ImportTests
     <Fact>
     Public Sub ReadsPListAmountsWithAPointInAnyCulture()
         ' In English the comma is the group separator, so "-12,50" would read as -1250.
-        Dim lTable = Parse(Function(lFile, lValues)
-                               Assert.True(New PList().ParseFile(lFile, lValues))
-                               Return lValues
-                           End Function, DataFile("Accounts.plist"), "en-US")
+        Dim lTable = PList(DataFile("Accounts.plist"), "en-US")
         Assert.Equal({12.5D, 500.5D}, lTable.Rows.Cast(Of DataRow)().Select(Function(lRow) lRow("Betrag")).ToArray())
     End Sub
 End Class
