@@ -292,6 +292,7 @@ namespace Finanzmanager.ViewModel.Window
                                 // Throwing here stops the loop part-way, so documents handled
                                 // earlier stay rewritten while the folder itself is not deleted.
                                 if (!main.Document.UpdateFileContent(doc.ID, Encoding.Unicode.GetBytes(FileReal))) throw new Exception("Unable to update document content!");
+                                main.Document.Update(doc, false);
                             }
                         }
 
