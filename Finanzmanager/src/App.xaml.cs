@@ -244,6 +244,9 @@ namespace Finanzmanager
             }
             catch (Exception Ex)
             {
+                ShowMsgBox(Ex, "Error loading Application!");
+                GlobalExceptionHandler(Functions.Common.CreateNewException("Function [BGW_DoWork]", Ex), false);
+                IUContainer.Resolve<ProgramSetting>().ApplicationExitCode = (int)ExitCodes.ExitCode.ApplicationError;
                 e.Result = Ex;
                 e.Cancel = true;
             }
@@ -254,8 +257,8 @@ namespace Finanzmanager
             HideDxSplashScreen();
 
             // A cancelled worker and a false or non-boolean Result both end the program. An
-            // exception stored in Result by BGW_DoWork also lands here, because e.Cancel is set
-            // alongside it.
+            // exception in BGW_DoWork is shown and logged there and also lands here, because
+            // e.Cancel is set alongside it.
             if (e.Cancelled || !Convert.ToBoolean(e.Result))
             {
                 // The exit code is whatever a failed step stored in ApplicationExitCode. Steps
