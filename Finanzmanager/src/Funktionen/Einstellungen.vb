@@ -480,9 +480,8 @@ Public Class Einstellungen
                         ' counter is written only after the copy succeeded.
                         XMLClass.XML_Wert_Speichern(XMLDok, "Finanzmanager/Einstellungen/Backup/BackupCounter", "Value", Repository.Settings.BackupCounter.ToString)
 
-                        ' This date format is read back by BackupErstellenCheck through an
-                        ' implicit string-to-Date conversion, so changing it affects the day
-                        ' difference computed there.
+                        ' BackupErstellenCheck reads this date back in exactly this format, so
+                        ' changing it affects the day difference computed there.
                         Repository.Datenbank.LastBackup = Format(Now(), "dd.MM.yyyy HH:mm:ss")
                         XMLClass.XML_Wert_Speichern(XMLDok, "Finanzmanager/Infos/Lastbackup", "Value", Repository.Datenbank.LastBackup)
                         Return True
@@ -526,13 +525,12 @@ Public Class Einstellungen
             If Not Repository.Settings.Backuppfad = "" Then
                 Dim letztesBackup As Date
                 Dim tagediff As Integer
-                ' Formatting to a date-only string and assigning it back to a Date drops the time
-                ' of day, so heute is midnight of the current day.
-                Dim heute As Date = Format(Now(), "dd.MM.yyyy")
+                ' heute is midnight of the current day.
+                Dim heute As Date = Today
 
                 If Not Repository.Datenbank.LastBackup = "" Then
                     Try
-                        letztesBackup = Repository.Datenbank.LastBackup
+                        letztesBackup = Date.ParseExact(Repository.Datenbank.LastBackup, "dd.MM.yyyy HH:mm:ss", Globalization.CultureInfo.CurrentCulture)
                     Catch ex As Exception
                         ' An unreadable stored date falls back to this early date, so the backup
                         ' counts as long overdue.
