@@ -276,16 +276,18 @@ namespace Finanzmanager.ViewModel.Usercontrol.Workspace
                             }
                         }
 
-                        // The chart expects numeric X values, so every point's XValue is converted
-                        // to double. ChartValues is cleared only once at the start, so this runs
+                        // The quarter axis expects numeric X values, so every quarter point's slot
+                        // number is converted to double; month and year points keep their dates for
+                        // the date axes. ChartValues is cleared only once at the start, so this runs
                         // over the series of all users handled so far.
-                        foreach (string BankAccountKey in ChartValues.Keys)
-                        {
-                            ChartValues[BankAccountKey].ForEach(ChartValue =>
+                        if (SelectedValueInterval == EValueInterval.Quarter)
+                            foreach (string BankAccountKey in ChartValues.Keys)
                             {
-                                ChartValue.XValue = Convert.ToDouble(ChartValue.XValue);
-                            });
-                        }
+                                ChartValues[BankAccountKey].ForEach(ChartValue =>
+                                {
+                                    ChartValue.XValue = Convert.ToDouble(ChartValue.XValue);
+                                });
+                            }
                     }
                 }
             }
