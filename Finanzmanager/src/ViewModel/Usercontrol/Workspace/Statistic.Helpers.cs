@@ -103,9 +103,9 @@ namespace Finanzmanager.ViewModel.Usercontrol.Workspace
 
         private DateTime GetQuarterStart(DateTime EvaluationDate)
         {
-            // Steps back one month at a time until the date lies in quarter 1. The day of month is
-            // discarded on return.
-            while (Common.GetQuarter(EvaluationDate) != 1)
+            // Months 1, 4, 7 and 10 start a quarter. For example, 10 May steps back to April and
+            // returns 1 Apr of that year. The day of month is discarded on return.
+            while (EvaluationDate.Month % 3 != 1)
             {
                 EvaluationDate = EvaluationDate.AddMonths(-1);
             }
