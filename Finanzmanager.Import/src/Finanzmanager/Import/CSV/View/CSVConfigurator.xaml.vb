@@ -232,6 +232,9 @@ Public Class CSVConfigurator
                     If IsNothing(Assigns) Then Continue For
                     Select Case Assigns.SelectedValue
                         Case Columns.Amount
+                            ' A blank or missing amount, such as in an empty line, leaves Art and
+                            ' Betrag empty.
+                            If String.IsNullOrWhiteSpace(Zeile(Spalte).ToString) Then Continue For
                             Dim Amount As Decimal = ParseAmount(Zeile(Spalte))
                             ' The sign decides income or expense, and Betrag always holds the
                             ' magnitude. For example, -12.50 is stored as an expense with amount
