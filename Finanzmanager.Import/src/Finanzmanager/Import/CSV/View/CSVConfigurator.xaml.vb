@@ -319,9 +319,8 @@ Public Class CSVConfigurator
                 ' in the table.
                 DataTable.Rows.Add(DataRow)
 
-                ' Delimiter is passed to Regex.Split as a pattern, not as literal text. The
-                ' default ";" has no special meaning in patterns and splits on itself.
-                For Each Column As String In System.Text.RegularExpressions.Regex.Split(Line, Me.Delimiter)
+                ' Delimiter is escaped for Regex.Split, so "|" or "." splits on itself like ";".
+                For Each Column As String In System.Text.RegularExpressions.Regex.Split(Line, Regex.Escape(Me.Delimiter))
                     ColumnIndex += 1
 
                     ' Columns C1, C2, … are created only from the first row that is kept. In later
