@@ -350,10 +350,9 @@ Public Class CSVConfigurator
     Private Sub ReadFile()
         Try
             Dim FileStream As New FileStream(_FilePath, FileMode.Open, FileAccess.Read)
-            ' ASCIIEncoding decodes every byte above 127 as "?", so umlauts in text columns arrive
-            ' as "?".
-            Dim ASCIIEncode As New ASCIIEncoding
-            Dim StreamReader As New StreamReader(FileStream, ASCIIEncode)
+            ' Encoding.Default reads the file in the system's ANSI code page, as the MT940 importer
+            ' does, so umlauts and the euro sign arrive as written.
+            Dim StreamReader As New StreamReader(FileStream, Encoding.Default)
 
             If IsNothing(StreamReader) Then Throw New Exception("Stream is null!")
 
