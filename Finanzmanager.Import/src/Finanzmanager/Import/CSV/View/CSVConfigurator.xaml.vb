@@ -360,6 +360,8 @@ Public Class CSVConfigurator
 
             'add Column Values to grid
             Dim View As New GridView()
+            ' A file read again gets its own column mappings in place of the earlier ones.
+            AssignControls.Clear()
 
             For Each Spalte As DataColumn In _CSVDataTable.Columns
                 AssignControls.Add(New AssignControl(Spalte.ColumnName))
