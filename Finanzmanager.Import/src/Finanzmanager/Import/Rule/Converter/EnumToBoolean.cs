@@ -32,8 +32,8 @@ namespace Finanzmanager.Import.Rule.Converter
 
 
         /// <summary>
-        /// The bound value is not read. Every call returns the enum member named by the parameter,
-        /// and a parse failure yields false.
+        /// A checked button returns the enum member named by the parameter; an unchecked one
+        /// leaves the source as it is. A parse failure yields false.
         /// </summary>
         public object ConvertBack (object value, Type targetType, object parameter, CultureInfo culture)
         {
@@ -41,6 +41,9 @@ namespace Finanzmanager.Import.Rule.Converter
             {
                 if (parameter == null)
                     return DependencyProperty.UnsetValue;
+
+                if (Equals (value, false))
+                    return Binding.DoNothing;
 
                 return Enum.Parse (targetType, parameter.ToString ());
             }
