@@ -374,8 +374,9 @@ Public Class ConvertRdbIsCheckedEnum : Implements IValueConverter
     Public Function ConvertBack(ByVal value As Object, ByVal targetType As Type, ByVal parameter As Object, ByVal culture As System.Globalization.CultureInfo) As Object Implements IValueConverter.ConvertBack
         Try
             If IsNothing(parameter) Then Return DependencyProperty.UnsetValue
-            ' Writes back the member named by the button's parameter. The checked state in value
-            ' is not read.
+            ' A checked button writes back the member named by its parameter; an unchecked one
+            ' leaves the source as it is.
+            If False.Equals(value) Then Return Binding.DoNothing
             Return System.Enum.Parse(targetType, parameter.ToString())
         Catch ex As Exception
             Return False
