@@ -159,13 +159,11 @@ namespace Finanzmanager.Model.Base
         /// <param name="PropertyName"></param>
         private void RemoveCustomHashcode(string PropertyName)
         {
-            // An exact key match removes only that entry and returns; otherwise every key
-            // containing the name as substring is removed, which also hits combined keys like
-            // "Name,Path".
+            // The exact key and every key containing the name as substring are removed, which
+            // also hits combined keys like "Name,Path".
             if (_CustomHashCodes.ContainsKey(PropertyName))
             {
                 _CustomHashCodes.Remove(PropertyName);
-                return;
             }
             foreach (string tmpItem in _CustomHashCodes.Keys.ToList())
             {
