@@ -37,8 +37,8 @@ Namespace Finanzmanager.ViewModel.Usercontrols
             CreateCommands()
 
             'init updater
-            _Updater = New WebUpdater.Updater(My.Application.Info.Version) With {.VersionFileUrl = "http://www.sybetro.example/downloads/finanzmanager/newest/Version.xml",
-                                                                            .UpdateCounterFile = "http://www.sybetro.example/downloads/finanzmanager/updatecounter.php",
+            _Updater = New WebUpdater.Updater(My.Application.Info.Version) With {.VersionFileUrl = "https://www.sybetro.example/downloads/finanzmanager/newest/Version.xml",
+                                                                            .UpdateCounterFile = "https://www.sybetro.example/downloads/finanzmanager/updatecounter.php",
                                                                             .UseDownloadCounterFile = True}
             _UpdateCaller = New WebUpdater.UpdateCaller(_Updater, False)
 
