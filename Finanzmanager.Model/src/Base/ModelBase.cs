@@ -159,12 +159,8 @@ namespace Finanzmanager.Model.Base
         /// <param name="PropertyName"></param>
         private void RemoveCustomHashcode(string PropertyName)
         {
-            // The exact key and every key containing the name as substring are removed, which
-            // also hits combined keys like "Name,Path".
-            if (_CustomHashCodes.ContainsKey(PropertyName))
-            {
-                _CustomHashCodes.Remove(PropertyName);
-            }
+            // Every key containing the name as substring is removed: the exact key, and combined
+            // keys like "Name,Path".
             foreach (string tmpItem in _CustomHashCodes.Keys.ToList())
             {
                 if (tmpItem.Contains(PropertyName))
